@@ -1,0 +1,690 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Net
+Imports System.Text
+
+Partial Public Class FrmMain
+    Inherits System.Windows.Forms.Form
+
+    Partial Friend NotInheritable Class dn
+        Public bed As System.Windows.Forms.Form
+        Public bee As FrmMain
+        Friend Sub beg()
+            ' WEB is saved before the device dialog opens, so it stays set even if the dialog is
+            ' cancelled.
+            Me.bee.SaveSystemSetting("WhatsAppActiveProvider", "WEB")
+            ' The host form is hidden while the modal device dialog runs and shown again once it
+            ' closes.
+            Me.bed.Hide()
+            Using deviceForm As New FrmWhatsAppDevice()
+                deviceForm.ShowDialog(CType(Me.bee, System.Windows.Forms.IWin32Window))
+            End Using
+            Me.bed.Show()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dp
+        Public beh As System.Windows.Forms.Button
+        Public bei As dn
+        Friend Sub bej(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bek()
+        End Sub
+        Friend Sub bek()
+            ' First tries to reopen a saved session, and prompts for linking only if that still
+            ' leaves no valid session.
+            If Not Zenletra7WhatsAppService.HasValidSchoolSession _
+                AndAlso Zenletra7WhatsAppService.HasSavedSchoolCredentials Then
+                Zenletra7WhatsAppService.OpenSavedSchoolSession()
+            End If
+
+            If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
+                Dim schoolCode As String = Me.bei.bee.GetSystemSetting("PlatformActivationSchoolCode", "").Trim()
+                If schoolCode = "" Then
+                    AppMsg.Warning("تعذر تحديد الرقم الوزاري للمدرسة الحالية.")
+                    Return
+                End If
+
+                Me.bei.bed.Hide()
+                Me.bei.bee.ShowWhatsAppSchoolLinkDialog(schoolCode)
+                Me.bei.bed.Show()
+                ' If the user closed the link dialog without completing it, stop silently with no
+                ' message.
+                If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
+                    Return
+                End If
+            End If
+
+            Me.beh.Enabled = False
+            Me.beh.Text = "جاري تجهيز الربط..."
+            ' The Finally block also runs on the early Return below, so the button is always
+            ' re-enabled and its label restored.
+            Try
+                Dim result As Zenletra7EmbeddedSignupStartResult = Zenletra7WhatsAppService.CreateEmbeddedSignupLink()
+                If Not result.Success Then
+                    AppMsg.Error(If(String.IsNullOrWhiteSpace(result.Message), "تعذر إنشاء رابط الربط مع Meta.", result.Message))
+                    Return
+                End If
+
+                ' The provider switches to META only after the link was created. A failed or
+                ' thrown attempt leaves the previously saved provider unchanged.
+                Me.bei.bee.SaveSystemSetting("WhatsAppActiveProvider", "META")
+                Dim psi As New ProcessStartInfo() With {
+                    .FileName = result.ConnectUrl,
+                    .UseShellExecute = True
+                }
+                Process.Start(psi)
+                Me.bei.bed.Close()
+            Catch ex As Exception
+                AppMsg.Error("تعذر فتح صفحة ربط Meta:" & vbCrLf & ex.Message)
+            Finally
+                Me.beh.Enabled = True
+                Me.beh.Text = "واتساب الرسمي عبر Meta" & vbCrLf & "ربط حساب واتساب أعمال الخاص بالمدرسة"
+            End Try
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dq
+        Public bel As Integer
+        Public bem As Panel
+        Public ben As Integer
+        Public beo As Integer
+        Public bep As Integer
+        Public beq As Integer
+        Public ber As Integer
+        Public bes As Integer
+        Public bet As Integer
+        Public beu As Label
+        Public bev As TextBox
+        Public bew As Label
+        Public bex As CheckBox
+        Public bey As Label
+        Public bez As CheckBox
+        Public bfa As Label
+        Public bfb As CheckBox
+        Public bfc As Integer
+        Public bfd As Panel
+        Public bfe As Integer
+        Public bff As Integer
+        Public bfg As Integer
+        Public bfh As Integer
+        Public bfi As Integer
+        Public bfj As Label
+        Public bfk As CheckBox
+        Public bfl As Label
+        Public bfm As CheckBox
+        Public bfn As Label
+        Public bfo As CheckBox
+        Public bfp As Label
+        Public bfq As CheckBox
+        Public bfr As TextBox
+        Public bfs As Label
+        Public bft As Button
+        Public bfu As Panel
+        Public bfv As Button
+        Public bfw As Button
+        Public bfx As CheckBox
+        Public bfy As Panel
+        Public bfz As FrmMain
+        Friend Sub bga(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgb()
+        End Sub
+        Friend Sub bgb()
+            ' Right-to-left layout: labels sit at column bel, and checkboxes sit at bep to their
+            ' left. For example, width 800, ben 20, beo 30 gives bel 750. Then beq 120, ber 10
+            ' gives bep 620, and bet 20 gives text box width max(150, 620-120-20) = 480.
+            Me.bel = Me.bem.ClientSize.Width - Me.ben - Me.beo
+            Me.bep = Me.bel - Me.beq - Me.ber
+            ' The text box is never narrower than 150 pixels, however narrow the panel gets.
+            Me.bes = Math.Max(150, Me.bep - Me.beq - Me.bet)
+            Me.beu.Left = Me.bel
+            Me.bev.Left = Me.bet
+            Me.bev.Width = Me.bes
+            Me.bew.Left = Me.bel
+            Me.bex.Left = Me.bep
+            Me.bey.Left = Me.bel
+            Me.bez.Left = Me.bep
+            Me.bfa.Left = Me.bel
+            Me.bfb.Left = Me.bep
+        End Sub
+        Friend Sub bgc(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgd()
+        End Sub
+        Friend Sub bgd()
+            ' Same two-column right-to-left layout as bgb: labels at bfc, checkboxes at bfg.
+            Me.bfc = Me.bfd.ClientSize.Width - Me.bfe - Me.bff
+            Me.bfg = Me.bfc - Me.bfh - Me.bfi
+            Me.bfj.Left = Me.bfc
+            Me.bfk.Left = Me.bfg
+            Me.bfl.Left = Me.bfc
+            Me.bfm.Left = Me.bfg
+            Me.bfn.Left = Me.bfc
+            Me.bfo.Left = Me.bfg
+            Me.bfp.Left = Me.bfc
+            Me.bfq.Left = Me.bfg
+        End Sub
+        Friend Sub bge(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgf()
+        End Sub
+        Friend Sub bgf()
+            Dim mapUrl As String = Me.bfr.Text.Trim()
+            If mapUrl = "" Then
+                Me.bfz.ShowStyledMessage("تنبيه", "الرجاء لصق رابط موقع المدرسة من Google Maps.", "warning")
+                Return
+            End If
+            Dim latitude As String = ""
+            Dim longitude As String = ""
+            ' The URL is saved before extraction, so it persists even when no coordinates are
+            ' found. On failure, the previously saved latitude and longitude are left as they
+            ' were.
+            Me.bfz.SaveSystemSetting("SchoolMapUrl", mapUrl)
+            If Me.bfz.TryExtractMapCoordinates(mapUrl, latitude, longitude) Then
+                Me.bfz.SaveSystemSetting("SchoolLatitude", latitude)
+                Me.bfz.SaveSystemSetting("SchoolLongitude", longitude)
+                Me.bfs.Text = "الإحداثيات: " & latitude & " , " & longitude
+                Me.bfz.ShowStyledMessage("تم تثبيت الموقع", "تم حفظ رابط الموقع والإحداثيات بنجاح.", "success")
+            Else
+                Me.bfs.Text = "الإحداثيات: لم يتم استخراجها من الرابط"
+                Me.bfz.ShowStyledMessage("تم حفظ الرابط", "تم حفظ رابط الموقع، لكن لم يتم استخراج الإحداثيات من الرابط." & vbCrLf & "يفضل نسخ رابط يحتوي على إحداثيات واضحة من Google Maps.", "warning")
+            End If
+        End Sub
+        Friend Sub bgg(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgh()
+        End Sub
+        Friend Sub bgh()
+            ' Buttons are right-aligned with a 45 px margin and 10 px gaps, and the text box fills
+            ' what is left, minimum 220. For example, width 900, button widths 100/80/80, text box
+            ' Left 20 gives Lefts 755, 665, 575 and text box width 545.
+            Me.bft.Left = Me.bfu.ClientSize.Width - Me.bft.Width - 45
+            Me.bfv.Left = Me.bft.Left - Me.bfv.Width - 10
+            Me.bfw.Left = Me.bfv.Left - Me.bfw.Width - 10
+            Me.bfr.Width = Math.Max(220, Me.bfw.Left - Me.bfr.Left - 10)
+        End Sub
+        Friend Sub bgi(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgj()
+        End Sub
+        Friend Sub bgj()
+            Me.bfz.SaveSystemSetting("DefaultCity", Me.bev.Text.Trim())
+            ' Booleans are stored as the strings "1" and "0".
+            Me.bfz.SaveSystemSetting("ShowHijriDate", If(Me.bex.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("ShowGregorianDate", If(Me.bez.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("UseEnglishNumbers", If(Me.bfb.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("ShowWeatherInDashboard", If(Me.bfk.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("ShowStatsTiles", If(Me.bfm.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("ShowSchoolCard", If(Me.bfo.Checked, "1", "0"))
+            Me.bfz.SaveSystemSetting("AutoRefreshStats", If(Me.bfq.Checked, "1", "0"))
+            ' This overwrites SchoolMapUrl with the current text but does not re-extract
+            ' coordinates. The saved latitude and longitude keep whatever bgf last stored.
+            Me.bfz.SaveSystemSetting("SchoolMapUrl", Me.bfr.Text.Trim())
+            Me.bfz.SaveSystemSetting("EnableFingerprintDevices", If(Me.bfx.Checked, "1", "0"))
+            ' Runs after all settings are saved so the status bar reflects the new values.
+            Me.bfz.UpdateStatusBar()
+            Me.bfz.ShowStyledMessage("تم الحفظ", "تم حفظ إعدادات النظام بنجاح.", "success")
+        End Sub
+        Friend Sub bgk(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgl()
+        End Sub
+        Friend Sub bgl()
+            Me.bfx.Left = Me.bfy.ClientSize.Width - Me.bfx.Width - 35
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dr
+        Public bgm As Color
+        Public bgn As Form
+        Friend Sub bgo(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
+            Using pen1 As New Pen(Me.bgm, 1.0F)
+                ' Width-1 and Height-1 keep the 1 px border inside the form, since DrawRectangle
+                ' draws one pixel past the given size.
+                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.bgn.Width - 1, Me.bgn.Height - 1)
+            End Using
+        End Sub
+        Friend Sub bgp(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgq()
+        End Sub
+        Friend Sub bgq()
+            Me.bgn.Close()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class ds
+        Public bgr As Color
+        Public bgs As Form
+        Public bgt As Boolean
+        Friend Sub bgu(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
+            Using pen1 As New Pen(Me.bgr, 1.0F)
+                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.bgs.Width - 1, Me.bgs.Height - 1)
+            End Using
+        End Sub
+        Friend Sub bgv(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgw()
+        End Sub
+        Friend Sub bgw()
+            ' bgt records which button closed the form and is set before Close so closing handlers
+            ' see it. It stays False if the form is closed any other way.
+            Me.bgt = True
+            Me.bgs.Close()
+        End Sub
+        Friend Sub bgx(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bgy()
+        End Sub
+        Friend Sub bgy()
+            Me.bgt = False
+            Me.bgs.Close()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class du
+        Public bgz As TextBox
+        Public bha As DataGridView
+        Public bhb As FlowLayoutPanel
+        Public bhc As Panel
+        Public bhd As Panel
+        Public bhe As Button
+        Public bhf As Panel
+        Public bhg As Panel
+        Public bhh As FrmMain
+        Public Sub New(ByVal source As du)
+            If source Is Nothing Then Return
+            Me.bgz = source.bgz
+            Me.bha = source.bha
+            Me.bhb = source.bhb
+            Me.bhc = source.bhc
+            Me.bhd = source.bhd
+            Me.bhe = source.bhe
+            Me.bhf = source.bhf
+            Me.bhg = source.bhg
+        End Sub
+        Friend Sub bhi(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhj()
+        End Sub
+        Friend Sub bhj()
+            ' This text must match the placeholder set in bhl and checked in bhn exactly, or the
+            ' placeholder will be treated as a real search.
+            If Me.bgz.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص" Then
+                Me.bgz.Text = ""
+                Me.bgz.ForeColor = Color.FromArgb(35, 45, 65)
+            End If
+        End Sub
+        Friend Sub bhk(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhl()
+        End Sub
+        Friend Sub bhl()
+            ' Whitespace-only input counts as empty and brings back the grey placeholder.
+            If Me.bgz.Text.Trim() = "" Then
+                Me.bgz.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص"
+                Me.bgz.ForeColor = Color.FromArgb(135, 145, 160)
+            End If
+        End Sub
+        Friend Sub bhm(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhn()
+        End Sub
+        Friend Sub bhn()
+            Dim text As String = Me.bgz.Text
+            ' The placeholder is treated as an empty filter so the grid is not filtered by it.
+            If text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص" Then text = ""
+            Me.bhh.FilterPremiumPeopleGrid(Me.bha, text, New String() {"FullName", "NationalID", "PhoneNumber", "Specialization"})
+        End Sub
+        Friend Sub bho(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhp()
+        End Sub
+        Friend Sub bhp()
+            Me.bhb.Left = Me.bhc.ClientSize.Width - Me.bhb.Width - 18
+            ' Integer division centres the panel vertically, rounding down by one pixel at most.
+            Me.bhb.Top = ((Me.bhc.Height - Me.bhb.Height) \ 2)
+            ' Sits 2 px left of bhb but never closer than 16 px to the right edge of bhe.
+            Me.bhd.Left = Math.Max(Me.bhe.Right + 16, Me.bhb.Left - Me.bhd.Width - 2)
+            Me.bhd.Top = Me.bhb.Top
+            Me.bhe.Top = ((Me.bhc.Height - Me.bhe.Height) \ 2)
+        End Sub
+        Friend Sub bhq(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhr()
+        End Sub
+        Friend Sub bhr()
+            Me.bhf.Width = Me.bhg.ClientSize.Width
+            ' Reserves 125 px plus the header panel height, with a minimum height of 100.
+            Me.bhf.Height = Math.Max(100, Me.bhg.ClientSize.Height - 125 - Me.bhc.Height)
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dv
+        Public bhs As DataGridView
+        Public bht As FrmMain
+        Public Sub New(ByVal source As dv)
+            If source Is Nothing Then Return
+            Me.bhs = source.bhs
+        End Sub
+        Friend Sub bhu(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhv()
+        End Sub
+        Friend Sub bhv()
+            ' The archive is reloaded after restoring so the restored rows disappear from the
+            ' grid.
+            Me.bht.RestoreSelectedDeletedTeachers(Me.bhs)
+            Me.bht.ShowDeletedTeachersArchive()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dw
+        Public bhw As UC_SendUnifiedMessage
+        Friend Sub bhx(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bhy()
+        End Sub
+        Friend Sub bhy()
+            Me.bhw.HandleStandardBackButton()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class dx
+        Public bhz As FrmMessageLogs
+        Friend Sub bia(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bib()
+        End Sub
+        Friend Sub bib()
+            Me.bhz.ExportLogsToExcel()
+        End Sub
+        Friend Sub bic(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bid()
+        End Sub
+        Friend Sub bid()
+            Me.bhz.ExportLogsToPdf()
+        End Sub
+    End Class
+
+    Partial Friend NotInheritable Class dy
+        Public bie As UmAlQuraCalendar
+        Public bif As ComboBox
+        Public big As ComboBox
+        Public bih As ComboBox
+        Public bii As Label
+        Public bij As TextBox
+        Public bik As Label
+        Public bil As TextBox
+        Public bim As Label
+        Public bin As Func(Of Date, String)
+        Public bio As DateTimePicker
+        Public bip As ComboBox
+        Public biq As String
+        Public bir As PictureBox
+        Public bis As PictureBox
+        Public bit As ComboBox
+        Public biu As Action
+        Public biv As DateTimePicker
+        Public biw As CheckBox
+        Public bix As ComboBox
+        Public biy As Label
+        Public biz As Action
+        Public bja As Func(Of String, String)
+        Public bjb As Button
+        Public bjc As Func(Of String, String)
+        Public bjd As Func(Of String, String, String, String, String, String, String, String, Date, Nullable(Of Date), Boolean)
+        Public bje As FrmMain
+        Public Sub New(ByVal source As dy)
+            If source Is Nothing Then Return
+            Me.bie = source.bie
+            Me.bif = source.bif
+            Me.big = source.big
+            Me.bih = source.bih
+            Me.bii = source.bii
+            Me.bij = source.bij
+            Me.bik = source.bik
+            Me.bil = source.bil
+            Me.bim = source.bim
+            Me.bin = source.bin
+            Me.bio = source.bio
+            Me.bip = source.bip
+            Me.biq = source.biq
+            Me.bir = source.bir
+            Me.bis = source.bis
+            Me.bit = source.bit
+            Me.biu = source.biu
+            Me.biv = source.biv
+            Me.biw = source.biw
+            Me.bix = source.bix
+            Me.biy = source.biy
+            Me.biz = source.biz
+            Me.bja = source.bja
+            Me.bjb = source.bjb
+            Me.bjc = source.bjc
+            Me.bjd = source.bjd
+        End Sub
+        ''' <summary>
+        ''' UmAlQuraCalendar throws for dates outside its supported range. Such dates fall back to a
+        ''' Gregorian yyyy/MM/dd string.
+        ''' </summary>
+        Friend Function bjf(ByVal value As Date) As String
+            Try
+                Return Me.bie.GetDayOfMonth(value).ToString("00") & " / " & Me.bie.GetMonth(value).ToString("00") & " / " & Me.bie.GetYear(value).ToString("0000") & " هـ"
+            Catch
+                Return value.ToString("yyyy/MM/dd")
+            End Try
+        End Function
+        Friend Sub bjg()
+            ' Cleared and disabled first, so a missing grade or a failed query leaves the class
+            ' list empty and disabled.
+            Me.bif.Items.Clear()
+            Me.bif.Enabled = False
+            If Me.big.SelectedItem Is Nothing Then Exit Sub
+            ' The "all classes" entry is always index 0, and it is selected after loading.
+            Me.bif.Items.Add("كل فصول الصف")
+            Try
+                Using conn As New SqlClient.SqlConnection(ModuleConnection.ConnectionString)
+                    conn.Open()
+                    ' NULL IsActive counts as active. Names are trimmed and blank class names are
+                    ' dropped, so the grade parameter is trimmed to match.
+                    Using cmd As New SqlClient.SqlCommand("SELECT DISTINCT LTRIM(RTRIM(ISNULL(ClassName,N''))) AS ClassName FROM dbo.WhatsAppContacts WHERE ISNULL(IsActive,1)=1 AND LTRIM(RTRIM(ISNULL(GradeName,N'')))=@GradeName AND LTRIM(RTRIM(ISNULL(ClassName,N'')))<>N'' ORDER BY ClassName", conn)
+                        cmd.Parameters.AddWithValue("@GradeName", Me.big.SelectedItem.ToString().Trim())
+                        Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader()
+                            Do While reader.Read()
+                                Me.bif.Items.Add(reader("ClassName").ToString())
+                            Loop
+                        End Using
+                    End Using
+                End Using
+                Me.bif.Enabled = True
+                Me.bif.SelectedIndex = 0
+            Catch ex As Exception
+                AppMsg.Error("تعذر تحميل الفصول." & vbCrLf & ex.Message)
+            End Try
+        End Sub
+        Friend Sub bjh()
+            ' Unbinds first, so the list is empty whenever grade or class is missing or the query
+            ' fails.
+            Me.bih.DataSource = Nothing
+            If Me.big.SelectedItem Is Nothing OrElse Me.bif.SelectedItem Is Nothing Then Exit Sub
+            Try
+                Dim tbl As New DataTable()
+                Using conn As New SqlClient.SqlConnection(ModuleConnection.ConnectionString)
+                    conn.Open()
+                    Using cmd As New SqlClient.SqlCommand("SELECT ContactID, LTRIM(RTRIM(ISNULL(FullName,N''))) AS FullName FROM dbo.WhatsAppContacts WHERE ISNULL(IsActive,1)=1 AND LTRIM(RTRIM(ISNULL(GradeName,N'')))=@GradeName AND LTRIM(RTRIM(ISNULL(ClassName,N'')))=@ClassName AND LTRIM(RTRIM(ISNULL(FullName,N'')))<>N'' ORDER BY FullName", conn)
+                        cmd.Parameters.AddWithValue("@GradeName", Me.big.SelectedItem.ToString().Trim())
+                        cmd.Parameters.AddWithValue("@ClassName", Me.bif.SelectedItem.ToString().Trim())
+                        Using adp As New SqlClient.SqlDataAdapter(cmd)
+                            adp.Fill(tbl)
+                        End Using
+                    End Using
+                End Using
+                ' DisplayMember and ValueMember are set before DataSource so the binding picks
+                ' them up in a single pass.
+                Me.bih.DisplayMember = "FullName"
+                Me.bih.ValueMember = "ContactID"
+                Me.bih.DataSource = tbl
+                ' Leaves no student preselected after binding.
+                Me.bih.SelectedIndex = -1
+            Catch ex As Exception
+                AppMsg.Error("تعذر تحميل الطلاب." & vbCrLf & ex.Message)
+            End Try
+        End Sub
+        Friend Sub bji()
+            ' Blank fields show placeholder text in the preview rather than an empty card.
+            Dim title As String = If(Me.bij.Text.Trim() = "", "عنوان الخبر", Me.bij.Text.Trim())
+            Dim body As String = If(Me.bil.Text.Trim() = "", "سيظهر نص الخبر هنا...", Me.bil.Text.Trim())
+            Me.bii.Text = title
+            Me.bik.Text = body
+            Me.bim.Text = Me.bin(Me.bio.Value.Date) & "   •   " & Me.bip.Text
+        End Sub
+        Friend Sub bjj(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjk()
+        End Sub
+        Friend Sub bjk()
+            Using ofd As New OpenFileDialog()
+                ofd.Title = "اختيار صورة الخبر"
+                ofd.Filter = "ملفات الصور|*.jpg;*.jpeg;*.png|JPEG|*.jpg;*.jpeg|PNG|*.png"
+                ofd.Multiselect = False
+                If ofd.ShowDialog(Me.bje) <> System.Windows.Forms.DialogResult.OK Then Exit Sub
+                Try
+                    Me.biq = ofd.FileName
+                    ' Image.FromFile keeps the file locked until the image is disposed. Copying it
+                    ' into new Bitmaps lets the Using release the file right away.
+                    Using img As Image = Image.FromFile(Me.biq)
+                        ' The previous images are disposed before being replaced. Nothing is
+                        ' disposed if FromFile throws, because the Using is never entered.
+                        If Me.bir.Image IsNot Nothing Then Me.bir.Image.Dispose()
+                        If Me.bis.Image IsNot Nothing Then Me.bis.Image.Dispose()
+                        ' Each picture box gets its own Bitmap, so disposing one box's image never
+                        ' affects the other.
+                        Me.bir.Image = New Bitmap(img)
+                        Me.bis.Image = New Bitmap(img)
+                    End Using
+                Catch ex As Exception
+                    ' On a failed load the stored path is cleared, so no image path is kept for a
+                    ' file that could not be read.
+                    Me.biq = ""
+                    AppMsg.Error("تعذر تحميل الصورة." & vbCrLf & ex.Message)
+                End Try
+            End Using
+        End Sub
+        Friend Sub bjl(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjm()
+        End Sub
+        Friend Sub bjm()
+            Me.big.SelectedIndex = -1
+            Me.bif.Items.Clear()
+            ' Index 1 is the grade-targeted option. Any other target disables both grade and class
+            ' lists, and the grade selection is always reset.
+            If Me.bit.SelectedIndex = 1 Then
+                Me.big.Enabled = True
+                Me.bif.Enabled = False
+            Else
+                Me.big.Enabled = False
+                Me.bif.Enabled = False
+            End If
+        End Sub
+        Friend Sub bjn(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjo()
+        End Sub
+        Friend Sub bjo()
+            ' Classes are reloaded only for grade targeting, and only once a grade is chosen.
+            If Me.bit.SelectedIndex = 1 Then
+                If Me.big.SelectedItem Is Nothing Then
+                    Me.bif.Items.Clear()
+                    Me.bif.Enabled = False
+                Else
+                    Me.biu.Invoke()
+                End If
+            End If
+        End Sub
+        Friend Sub bjp(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjq()
+        End Sub
+        Friend Sub bjq()
+            ' The scheduling controls are enabled and disabled together with the checkbox.
+            Me.biv.Enabled = Me.biw.Checked
+            Me.bix.Enabled = Me.biw.Checked
+            Me.biy.Enabled = Me.biw.Checked
+        End Sub
+        Friend Sub bjr(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjs()
+        End Sub
+        Friend Sub bjs()
+            Me.biz.Invoke()
+        End Sub
+        Friend Sub bjt(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bju()
+        End Sub
+        Friend Sub bju()
+            Me.biz.Invoke()
+        End Sub
+        Friend Sub bjv(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjw()
+        End Sub
+        Friend Sub bjw()
+            Me.biz.Invoke()
+        End Sub
+        Friend Sub bjx(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bjy()
+        End Sub
+        Friend Sub bjy()
+            Me.biz.Invoke()
+        End Sub
+        ''' <summary>
+        ''' Either returns True or throws; it never returns False. Every string value goes through
+        ''' bja before being placed between quotes, and the dates use the round-trip "o" format with
+        ''' the invariant culture.
+        ''' </summary>
+        Friend Function bjz(ByVal schoolCodeValue As String, ByVal schoolNameValue As String, ByVal titleValue As String, ByVal bodyValue As String, ByVal imageUrlValue As String, ByVal targetTypeValue As String, ByVal gradeNameValue As String, ByVal classNameValue As String, ByVal publishedAtValue As Date, ByVal expiresAtValue As Nullable(Of Date)) As Boolean
+            ' This sets TLS 1.2 for the whole process through ServicePointManager, so every later
+            ' HTTP connection in the app is affected too.
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
+
+            Dim url As String = "https://api.dravovo.com/api/sync-announcement"
+            Dim expiresPart As String = "null"
+            ' When there is no expiry, the value is the JSON literal null without quotes.
+            ' Otherwise it is a quoted ISO 8601 string.
+            If expiresAtValue.HasValue Then expiresPart = """" & Me.bja(expiresAtValue.Value.ToString("o", CultureInfo.InvariantCulture)) & """"
+
+            Dim json As String =
+                "{""schoolCode"":""" & Me.bja(schoolCodeValue) & """," &
+                """schoolName"":""" & Me.bja(schoolNameValue) & """," &
+                """title"":""" & Me.bja(titleValue) & """," &
+                """body"":""" & Me.bja(bodyValue) & """," &
+                """imageUrl"":""" & Me.bja(imageUrlValue) & """," &
+                """targetType"":""" & Me.bja(targetTypeValue) & """," &
+                """gradeName"":""" & Me.bja(gradeNameValue) & """," &
+                """className"":""" & Me.bja(classNameValue) & """," &
+                """targetNationalId"":""""," &
+                """publishedAt"":""" & Me.bja(publishedAtValue.ToString("o", CultureInfo.InvariantCulture)) & """," &
+                """expiresAt"":" & expiresPart & "}"
+
+            Dim request As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(url), HttpWebRequest)
+            request.Method = "POST"
+            request.ContentType = "application/json; charset=utf-8"
+            request.Accept = "application/json"
+            request.UserAgent = "DRAVOVO-Desktop/1.0"
+            ' 20-second limits apply both to getting the response and to each stream read or
+            ' write.
+            request.Timeout = 20000
+            request.ReadWriteTimeout = 20000
+            request.KeepAlive = False
+
+            ' ContentLength must be the UTF-8 byte count, not the string length, because Arabic
+            ' letters take two bytes each. For example, a 5-letter Arabic word is 10 bytes.
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(json)
+            request.ContentLength = bytes.Length
+
+            Using requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(bytes, 0, bytes.Length)
+            End Using
+
+            ' HttpWebRequest.GetResponse already throws WebException for 4xx and 5xx statuses. So
+            ' the caller sees an exception either from here or from the range check below.
+            Using response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
+                Dim responseText As String = ""
+                Using reader As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
+                    responseText = reader.ReadToEnd()
+                End Using
+
+                ' Any status outside 200–299 that reaches this point becomes an exception carrying
+                ' the server's response text.
+                If CInt(response.StatusCode) < 200 OrElse CInt(response.StatusCode) >= 300 Then
+                    Throw New Exception("فشل مزامنة الإعلان مع السيرفر." & vbCrLf & responseText)
+                End If
+            End Using
+
+            Return True
+        End Function
+        Friend Sub bka(ByVal sender As Object, ByVal e As EventArgs)
+            Me.bkb()
+        End Sub
+    End Class
+
+End Class
