@@ -6,7 +6,7 @@ Imports System.Text
 
 Module DbHelper
 
-    Public ReadOnly Property ConnectionString As String
+    Private ReadOnly Property ConnectionString As String
         Get
             Return ModuleConnection.ConnectionString
         End Get

@@ -6,7 +6,6 @@ Imports System.Text.RegularExpressions
 Partial Public Class FrmFirstSetupWizard
     Inherits Form
 
-    Private Const ACTIVATE_URL As String = "https://api.school-platform.example/api/school-client/login"
 
     Private Sub RecoverStandaloneSubscription_Click(sender As Object, e As LinkLabelLinkClickedEventArgs)
         If IsBusy OrElse ModuleConnection.IsSecondaryDevice Then Return

@@ -172,7 +172,7 @@ Partial Public Class FrmMain
 #Region "Manual Attendance"
 #End Region
 
-    Private Sub CloseZk9500Reader()
+    Private Sub CloseZk9500ReaderWindow()
         zk9500ReaderForm.Close()
     End Sub
 

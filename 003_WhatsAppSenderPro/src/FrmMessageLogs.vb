@@ -160,7 +160,6 @@ Partial Public Class FrmMessageLogs
     Friend WithEvents txtSearchPhone As TextBox
     Friend WithEvents dtpFromDate As DateTimePicker
 
-    Private Const ParentApiBaseUrl As String = "https://api.parent-service.example"
 
     Private WithEvents tmrLiveSearch As New Timer()
 

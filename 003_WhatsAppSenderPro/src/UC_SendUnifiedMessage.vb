@@ -136,7 +136,6 @@ Partial Public Class UC_SendUnifiedMessage
     Private lblAttendanceModeBannerHint As Label
 
     Private Const SearchPlaceholder As String = "بحث باسم الطالب أو رقم الهوية..."
-    Private Const ServerUploadUrl As String = "https://api.school-messaging.example/api/upload-attachment"
 
 
     Public Sub New()

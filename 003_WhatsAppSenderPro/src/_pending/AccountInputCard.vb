@@ -1,0 +1,3 @@
+Public Class AccountInputCard
+    Inherits Panel
+End Class

@@ -1,0 +1,3 @@
+Public Class ActivationApiResult
+    Inherits Object
+End Class

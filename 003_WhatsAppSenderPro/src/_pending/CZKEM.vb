@@ -1,0 +1,4 @@
+Namespace Global.zkemkeeper
+    Public Class CZKEM
+    End Class
+End Namespace

@@ -1,0 +1,3 @@
+Public Class CheckedComboBox
+    Inherits ComboBox
+End Class

@@ -1,0 +1,3 @@
+Public Class PasswordRecoveryRequestResult
+    Inherits Object
+End Class

@@ -1,0 +1,3 @@
+Public Class PasswordRecoveryVerifyResult
+    Inherits Object
+End Class

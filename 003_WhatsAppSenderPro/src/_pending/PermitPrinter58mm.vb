@@ -1,0 +1,3 @@
+Public Class PermitPrinter58mm
+    Inherits Object
+End Class

@@ -1,0 +1,3 @@
+Public Class StandardTimePickerHost
+    Inherits Control
+End Class

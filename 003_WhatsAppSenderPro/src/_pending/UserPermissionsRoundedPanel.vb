@@ -1,0 +1,3 @@
+Public Class UserPermissionsRoundedPanel
+    Inherits Panel
+End Class

@@ -1,0 +1,3 @@
+Public Class UsersManagementRoundedPanel
+    Inherits Panel
+End Class
