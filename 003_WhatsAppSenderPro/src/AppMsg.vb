@@ -31,8 +31,8 @@ Public Module AppMsg
         End Using
     End Sub
 
-    Public Function Confirm(messageText As String) As DialogResult
-        Using f As New FrmSmartMessage(messageText, "تأكيد", FrmSmartMessage.MessageKind.Confirm)
+    Public Function Confirm(messageText As String, Optional titleText As String = "تأكيد") As DialogResult
+        Using f As New FrmSmartMessage(messageText, titleText, FrmSmartMessage.MessageKind.Confirm)
             ' The dialog result is taken before End Using disposes the form, so callers still get
             ' the chosen button.
             Return f.ShowDialog()

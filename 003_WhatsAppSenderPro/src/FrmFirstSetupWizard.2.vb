@@ -109,7 +109,7 @@ Partial Public Class FrmFirstSetupWizard
             Environment.UserDomainName.Trim().ToUpperInvariant() & "|" &
             Environment.OSVersion.VersionString.Trim().ToUpperInvariant()
 
-        Using sha As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
+        Using sha As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
             Dim hash As Byte() = sha.ComputeHash(Encoding.UTF8.GetBytes(stableMachineInfo))
             ' A 32-byte SHA-256 digest becomes 64 uppercase hex characters once the dashes are
             ' removed.

@@ -31,7 +31,7 @@ Partial Public Class FrmFirstSetupWizard
         ResetPrincipalOtpProof()
         Try
             SetBusy(True, "جارٍ التحقق...")
-            Dim verify = Await Task.Run(Function() Zenletra7WhatsAppService.VerifyPrincipalOtp(adminMobile, code))
+            Dim verify = Await Task.Run(Function() Zenletra7WhatsAppService.VerifyPrincipalOtpForCurrentSchool(adminMobile, code))
             If verify Is Nothing OrElse Not verify.Success Then
                 Throw New InvalidOperationException("تعذر توثيق رمز المدير.")
             End If
@@ -65,7 +65,7 @@ Partial Public Class FrmFirstSetupWizard
             ' An interrupted earlier creation is confirmed before checking for an existing
             ' principal, so it counts as done instead of creating a second administrator.
             If SecurityManager.HasPendingPrincipalConfirmation(ActivatedSchoolCode) Then
-                Await Task.Run(AddressOf ConfirmPendingPrincipalCreation)
+                Await Task.Run(Sub() SecurityManager.FinalizePendingPrincipalCreation(ActivatedSchoolCode))
             End If
 
             ' An existing principal completes this step without reading or validating any form
@@ -127,9 +127,10 @@ Partial Public Class FrmFirstSetupWizard
             ' Copied into a local so the background call uses the id read now, even if the field
             ' is reset while awaiting.
             Dim creationOperationId = principalCreationOperationId
+            Dim creationProof = principalProof
             Try
                 SetBusy(True, "جارٍ تفويض إنشاء المدير وحفظه محلياً...")
-                Dim completion = Await Task.Run(Function() Zenletra7WhatsAppService.CompletePendingPrincipalCreation(creationOperationId))
+                Dim completion = Await Task.Run(Function() Zenletra7WhatsAppService.CompletePendingPrincipalCreation(creationOperationId, mobile, creationProof, fullName, username, pwd))
                 ' Success is accepted only for the school currently active, compared
                 ' case-insensitively.
                 If completion Is Nothing OrElse Not completion.Success OrElse
@@ -140,8 +141,7 @@ Partial Public Class FrmFirstSetupWizard
 
                 ' Server success alone is not enough; the administrator must also be readable from
                 ' the local database.
-                Dim admin = Await Task.Run(Function() SecurityAdminUserRepository.GetAdministrator())
-                If admin Is Nothing Then
+                If Not Await Task.Run(Function() HasPrincipalSetupUser()) Then
                     ShowStepError(lblAdminStatus, "لم يتم حفظ المدير في قاعدة SQL.")
                     Return False
                 End If

@@ -154,7 +154,9 @@ Partial Public Class FrmFirstSetupWizard
     Private Async Function ResolveCityFromMapAsync(latitude As String, longitude As String, mapUrl As String) As Task(Of String)
         Dim result = Await Task.Run(
             Function()
-                Return WeatherDashboardService.ResolveCityFromMapUrl(mapUrl, latitude, longitude, 20, 20)
+                Dim city = TryExtractCityFromGoogleMapsUrl(mapUrl)
+                If city = "" Then city = ReverseGeocodeCity(latitude, longitude)
+                Return city
             End Function)
         Return result
     End Function
@@ -162,7 +164,7 @@ Partial Public Class FrmFirstSetupWizard
     Private Async Function ExpandMapUrlAsync(originalUrl As String) As Task(Of String)
         Dim result = Await Task.Run(
             Function()
-                Return ExpandMapUrl(originalUrl)
+                Return FrmMain.ExpandShortMapUrl(originalUrl)
             End Function)
         Return result
     End Function

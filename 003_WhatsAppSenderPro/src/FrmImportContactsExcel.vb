@@ -3,6 +3,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports System.Windows.Forms.VisualStyles
 Imports System.Drawing
+Imports ContentAlignment = System.Drawing.ContentAlignment
 Imports ClosedXML.Excel
 Imports System.Collections.Generic
 

@@ -347,7 +347,7 @@ Partial Public Class FrmMain
         btnBackWhatsAppSettings.SetBounds(35, ActionButtonY, 48, actionBtnH)
         btnBackWhatsAppSettings.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         ApplyStandardBackButtonStyle(btnBackWhatsAppSettings)
-        AddHandler btnBackWhatsAppSettings.Click, AddressOf ReturnToMainPage
+        AddHandler btnBackWhatsAppSettings.Click, AddressOf btnBackToDashboard_Click
 
         pnlBase.Controls.Add(btnSaveSettings)
         pnlBase.Controls.Add(btnTestWhatsApp)

@@ -308,7 +308,7 @@ Partial Public Class FrmMain
         }
 
         ApplyStandardBackButtonStyle(btnBackTemplates)
-        AddHandler btnBackTemplates.Click, Sub() Back()
+        AddHandler btnBackTemplates.Click, Sub() ShowMessagesTiles()
 
         page.Controls.Add(btnBackTemplates)
         ' The back button is drawn above any control that overlaps its bottom-left spot.
@@ -439,7 +439,7 @@ Partial Public Class FrmMain
         ' 40-pixel button gives Top 9.
         btnBack.Top = (bottomBar.Height - btnBack.Height) \ 2
         btnBack.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        AddHandler btnBack.Click, Sub() Back()
+        AddHandler btnBack.Click, Sub() btnBackToDashboard_Click()
         bottomBar.Controls.Add(btnBack)
 
         ' Button widths add up to 115+100+95+105+120 = 535 of the 575 pixels. WrapContents is
@@ -475,7 +475,7 @@ Partial Public Class FrmMain
         AddHandler btnEdit.Click, AddressOf btnEditContact_Click
         AddHandler btnDelete.Click, AddressOf btnDeleteContact_Click
         AddHandler btnArchive.Click, AddressOf btnStudentsArchive_Click
-        AddHandler btnReports.Click, AddressOf btnStudentsReports_Click
+        AddHandler btnReports.Click, AddressOf ShowStudentsReport
 
         actionsPanel.Controls.Add(btnAdd)
         actionsPanel.Controls.Add(btnEdit)

@@ -407,7 +407,7 @@ Partial Public Class FrmMain
         btnBackSettingsTiles.Top = pnlPageContainer.Height - 60
         btnBackSettingsTiles.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
 
-        AddHandler btnBackSettingsTiles.Click, Sub() LoadMainDashboard()
+        AddHandler btnBackSettingsTiles.Click, Sub() btnBackToDashboard_Click()
 
         pnlPageContainer.Controls.Add(btnBackSettingsTiles)
         ' This restacks the controls so the body, and then the back button, are drawn above the
@@ -479,7 +479,7 @@ Partial Public Class FrmMain
         btnBackReportsTiles.Top = pnlPageContainer.Height - 60
         btnBackReportsTiles.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
 
-        AddHandler btnBackReportsTiles.Click, Sub() LoadArchivedDashboard()
+        AddHandler btnBackReportsTiles.Click, Sub() btnBackToDashboard_Click()
 
         pnlPageContainer.Controls.Add(btnBackReportsTiles)
         btnBackReportsTiles.BringToFront()

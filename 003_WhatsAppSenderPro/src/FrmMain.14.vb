@@ -570,7 +570,7 @@ Partial Public Class FrmMain
         btnBackTeachersReport.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         AddHandler btnBackTeachersReport.Click,
         Sub(sender As Object, e As EventArgs)
-            ShowSmsMessagingPage()
+            ShowReportsTiles()
         End Sub
 
         page.Controls.Add(btnBackTeachersReport)
@@ -928,14 +928,14 @@ Partial Public Class FrmMain
         Sub()
             If isLoadingStudentsReportFilters Then Return
             If reportTable Is Nothing Then Return
-            ' Filtering runs only once the bound grid has Grade, ClassName, StudentName,
-            ' NationalID and StudentMobile. Until then the grid is left as bound and the cards
+            ' Filtering runs only once the bound grid has GradeName, ClassName, StudentName,
+            ' NationalID and MobileNumber. Until then the grid is left as bound and the cards
             ' keep their values.
-            If Not dgvStudentsReport.Columns.Contains("Grade") OrElse
+            If Not dgvStudentsReport.Columns.Contains("GradeName") OrElse
                Not dgvStudentsReport.Columns.Contains("ClassName") OrElse
                Not dgvStudentsReport.Columns.Contains("StudentName") OrElse
                Not dgvStudentsReport.Columns.Contains("NationalID") OrElse
-               Not dgvStudentsReport.Columns.Contains("StudentMobile") Then Return
+               Not dgvStudentsReport.Columns.Contains("MobileNumber") Then Return
 
             Dim safeSearchText As String = ""
             Dim safeGradeText As String = "الكل"
@@ -1044,7 +1044,7 @@ Partial Public Class FrmMain
             Dim columnsExcel As New Dictionary(Of String, String) From {
             {"NationalID", "رقم الهوية"},
             {"StudentName", "اسم الطالب"},
-            {"StudentMobile", "رقم الجوال"},
+            {"MobileNumber", "رقم الجوال"},
             {"ClassName", "الفصل"}
         }
 
@@ -1086,7 +1086,7 @@ Partial Public Class FrmMain
             Dim columns As New Dictionary(Of String, String) From {
             {"NationalID", "رقم الهوية"},
             {"StudentName", "اسم الطالب"},
-            {"StudentMobile", "رقم الجوال"},
+            {"MobileNumber", "رقم الجوال"},
             {"ClassName", "الفصل"}
         }
 
@@ -1112,7 +1112,7 @@ Partial Public Class FrmMain
         btnBackStudentsReport.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         AddHandler btnBackStudentsReport.Click,
         Sub(sender As Object, e As EventArgs)
-            ShowStudentsMessagingPage()
+            ShowReportsTiles()
         End Sub
 
         page.Controls.Add(btnBackStudentsReport)

@@ -1312,7 +1312,7 @@ Partial Public Class FrmMain
 
         AddHandler backButton.Click,
         Sub()
-            ShowDataEntryTiles()
+            btnBackToDashboard_Click()
         End Sub
 
         page.Controls.Add(backButton)

@@ -706,7 +706,7 @@ Partial Public Class FrmMain
 
         AddHandler btnBackSystemSettings.Click,
             Sub(sender, e)
-                ShowSettingsMenu()
+                btnSettingsMenu_Click()
             End Sub
 
         page.Controls.Add(btnBackSystemSettings)
@@ -750,7 +750,7 @@ Partial Public Class FrmMain
     ''' "" on any exception and when there is no response URI, so callers must treat "" as "could
     ''' not expand".
     ''' </summary>
-    Private Function ExpandShortMapUrl(shortUrl As String) As String
+    Friend Shared Function ExpandShortMapUrl(shortUrl As String) As String
         Try
             Try
                 ' ServicePointManager.SecurityProtocol is process-wide, so this assignment applies

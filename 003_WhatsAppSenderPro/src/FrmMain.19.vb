@@ -195,7 +195,7 @@ Partial Public Class FrmMain
     ''' For all other settings, database errors reach the caller. A file write error stops the call
     ''' before the database is touched.
     ''' </summary>
-    Private Sub SaveSystemSetting(settingName As String, settingValue As String)
+    Friend Shared Sub SaveSystemSetting(settingName As String, settingValue As String)
         If IsPlatformActivationSetting(settingName) Then
             SavePlatformActivationFileSetting(settingName, settingValue)
 
@@ -208,7 +208,7 @@ Partial Public Class FrmMain
         End If
     End Sub
 
-    Private Sub SaveSystemSettingToDatabase(settingName As String, settingValue As String)
+    Private Shared Sub SaveSystemSettingToDatabase(settingName As String, settingValue As String)
         Using conn As New SqlConnection(ConnectionString)
             conn.Open()
 
@@ -234,7 +234,7 @@ Partial Public Class FrmMain
     ''' For activation settings the local file wins over the database. Database errors, a missing
     ''' row and a NULL value all return defaultValue.
     ''' </summary>
-    Private Function GetSystemSetting(settingName As String, defaultValue As String) As String
+    Friend Shared Function GetSystemSetting(settingName As String, defaultValue As String) As String
         If IsPlatformActivationSetting(settingName) Then
             Dim fileValue As String = ""
             Dim foundInFile As Boolean = False
@@ -288,7 +288,7 @@ Partial Public Class FrmMain
     ''' Exact, case-sensitive match after trimming. The file itself compares keys
     ''' case-insensitively, but a differently cased name never reaches it through here.
     ''' </summary>
-    Private Function IsPlatformActivationSetting(settingName As String) As Boolean
+    Private Shared Function IsPlatformActivationSetting(settingName As String) As Boolean
         If settingName Is Nothing Then Return False
 
         Dim cleanName As String = settingName.Trim()
@@ -304,7 +304,7 @@ Partial Public Class FrmMain
         Return False
     End Function
 
-    Private Function GetPlatformActivationSettingsFilePath() As String
+    Private Shared Function GetPlatformActivationSettingsFilePath() As String
         ' Under LocalApplicationData, so the file belongs to the current Windows user profile.
         ' Each user has a separate copy.
         Dim folderPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "DRAVOVO")
@@ -320,7 +320,7 @@ Partial Public Class FrmMain
     ''' Rewrites the whole file on each call. Lines without "name=" or with a value that fails to
     ''' decode are dropped in the rewrite. settingName must not be Nothing.
     ''' </summary>
-    Private Sub SavePlatformActivationFileSetting(settingName As String, settingValue As String)
+    Friend Shared Sub SavePlatformActivationFileSetting(settingName As String, settingValue As String)
         Dim settings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim filePath As String = GetPlatformActivationSettingsFilePath()
 
@@ -369,7 +369,7 @@ Partial Public Class FrmMain
     ''' The first matching line wins. If that line's value cannot be decoded, the catch reports not
     ''' found and GetSystemSetting falls back to the database.
     ''' </summary>
-    Private Sub ReadPlatformActivationFileSetting(settingName As String, ByRef settingValue As String, ByRef found As Boolean)
+    Private Shared Sub ReadPlatformActivationFileSetting(settingName As String, ByRef settingValue As String, ByRef found As Boolean)
         settingValue = ""
         found = False
 
@@ -535,7 +535,7 @@ Partial Public Class FrmMain
         btnCheckFolders.Top = buttonY
         btnCheckFolders.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
         StyleActionButton(btnCheckFolders, Color.FromArgb(35, 45, 65))
-        AddHandler btnCheckFolders.Click, AddressOf btnCheckOneDriveFolders_Click
+        AddHandler btnCheckFolders.Click, AddressOf CheckBackupFolders
 
         Dim btnBackBackup As New Button()
         btnBackBackup.Name = "btnBackBackup"
@@ -546,7 +546,7 @@ Partial Public Class FrmMain
         btnBackBackup.Top = buttonY
         btnBackBackup.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         ApplyStandardBackButtonStyle(btnBackBackup)
-        AddHandler btnBackBackup.Click, Sub() btnBackToTools_Click()
+        AddHandler btnBackBackup.Click, Sub() btnSettingsMenu_Click()
 
         pnlPage.Controls.Add(btnCreateBackup)
         pnlPage.Controls.Add(btnRestoreBackup)

@@ -13,6 +13,8 @@ Partial Public Class FrmMain
 
     Public Sub New()
         InitializeComponent()
+        zenletraWeatherCache = New Dictionary(Of String, Tuple(Of DateTime, WeatherInfo))()
+        ComplexSchoolsFile = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "DRAVOVO", "complex-schools.ini")
     End Sub
 
     Private Sub ShowNoorUpload()

@@ -359,7 +359,7 @@ Partial Public Class FrmMain
             ' Existence alone does not show write access, so a real file is written and removed. A
             ' missing folder is reported as not ready and is not created here.
             Dim testFile As String = IO.Path.Combine(folderPath, "dravovo_test_write.tmp")
-            IO.File.WriteAllText(testFile, "test", Text.Encoding.UTF8)
+            IO.File.WriteAllText(testFile, "test", System.Text.Encoding.UTF8)
             If IO.File.Exists(testFile) Then
                 IO.File.Delete(testFile)
             End If
@@ -460,7 +460,7 @@ Partial Public Class FrmMain
         btnBack.Top = buttonsY
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
 
-        AddHandler btnBack.Click, Sub() ShowStudentsAndParents()
+        AddHandler btnBack.Click, Sub() ShowContacts()
 
         page.Controls.Add(btnBack)
         ' The buttons are brought to the front so the anchored grid cannot paint over them.

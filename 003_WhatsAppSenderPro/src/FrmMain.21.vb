@@ -349,7 +349,7 @@ Partial Public Class FrmMain
         ' = 12.
         btnBackTeachers.Top = (bottomBar.Height - btnBackTeachers.Height) \ 2
         btnBackTeachers.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        AddHandler btnBackTeachers.Click, Sub() ShowMainScreen()
+        AddHandler btnBackTeachers.Click, Sub() btnBackToDashboard_Click()
         bottomBar.Controls.Add(btnBackTeachers)
 
         Dim teachersButtonsPanel As New FlowLayoutPanel()
@@ -380,7 +380,7 @@ Partial Public Class FrmMain
         AddHandler btnEditTeacher.Click, AddressOf btnEditTeacher_Click
         AddHandler btnDeleteTeacher.Click, AddressOf btnDeleteTeacher_Click
         AddHandler btnTeachersArchive.Click, AddressOf btnTeachersArchive_Click
-        AddHandler btnTeachersReports.Click, Sub() ShowTeacherReports()
+        AddHandler btnTeachersReports.Click, Sub() ShowTeachersReport()
 
         teachersButtonsPanel.Controls.Add(btnAddTeacher)
         teachersButtonsPanel.Controls.Add(btnEditTeacher)

@@ -245,7 +245,7 @@ Partial Public Class FrmMain
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
         StyleActionButton(btnBack, Color.FromArgb(120, 120, 120))
         AddHandler btnBack.Click, Sub(s, ev)
-                                      mw()
+                                      ShowTeachers()
                                   End Sub
         pnlPage.Controls.Add(btnBack)
 

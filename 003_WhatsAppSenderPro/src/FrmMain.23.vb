@@ -185,7 +185,7 @@ Partial Public Class FrmMain
         frm.Margin = New Padding(0)
         frm.Padding = New Padding(0)
         frm.Dock = DockStyle.Fill
-        AddHandler frm.FormClosed, AddressOf FrmImportContactsExcel_FormClosed
+        AddHandler frm.FormClosed, AddressOf btnBackToDashboard_Click
         hostPanel.Controls.Add(frm)
         frm.Show()
         frm.BringToFront()
@@ -223,7 +223,7 @@ Partial Public Class FrmMain
         ucUnifiedSend.Dock = DockStyle.Fill
         ucUnifiedSend.BackColor = Color.White
         ucUnifiedSend.RightToLeft = RightToLeft.Yes
-        AddHandler ucUnifiedSend.BackRequested, AddressOf CloseCurrentScreen
+        AddHandler ucUnifiedSend.BackRequested, AddressOf btnBackToDashboard_Click
         pnlHost.Controls.Add(ucUnifiedSend)
         pnlContainer.Controls.Add(pnlHost)
 
@@ -239,7 +239,7 @@ Partial Public Class FrmMain
                 ' Timers are stopped before closing so they do not keep firing against a screen
                 ' that is no longer shown.
                 ucUnifiedSend.StopAllTimers()
-                CloseCurrentScreen()
+                btnBackToDashboard_Click()
             End Sub
 
         pnlContainer.Controls.Add(btnBack)
@@ -296,17 +296,7 @@ Partial Public Class FrmMain
             Try
                 Dim histForm As FrmMessageLogs = DirectCast(historyHost, FrmMessageLogs)
 
-                ' Controls("dgvMessageLogs") searches only the form's direct children. If the grid
-                ' is nested in another container, this returns Nothing and the
-                ' NullReferenceException surfaces through the catch below.
-                Dim dgv As DataGridView = DirectCast(histForm.Controls("dgvMessageLogs"), DataGridView)
-
-                ' DirectCast requires the grid to be bound directly to a DataTable. A DataView or
-                ' BindingSource source throws InvalidCastException, which is reported as an export
-                ' error.
-                Dim table As DataTable = DirectCast(dgv.DataSource, DataTable)
-
-                ExportMessageLogsToExcel(table)
+                histForm.ExportLogsToExcel()
 
             Catch ex As Exception
                 AppMsg.[Error]("حدث خطأ أثناء تصدير Excel:" & vbCrLf & ex.Message)
@@ -333,9 +323,7 @@ Partial Public Class FrmMain
                Try
                    Dim histForm As FrmMessageLogs = DirectCast(historyHost, FrmMessageLogs)
 
-                   Dim dgv As DataGridView = DirectCast(histForm.Controls("dgvMessageLogs"), DataGridView)
-
-                   ExportMessageLogsToPdf(dgv)
+                   histForm.ExportLogsToPdf()
 
                Catch ex As Exception
                    AppMsg.[Error]("حدث خطأ أثناء تصدير PDF:" & vbCrLf & ex.Message)
@@ -370,7 +358,7 @@ Partial Public Class FrmMain
 
         AddHandler btnBack.Click,
             Sub()
-                CloseCurrentScreen()
+                btnBackToDashboard_Click()
             End Sub
 
         pnlContainer.Controls.Add(btnBack)
@@ -578,7 +566,7 @@ Partial Public Class FrmMain
             frm.TopLevel = False
             frm.FormBorderStyle = FormBorderStyle.None
             frm.Dock = DockStyle.Fill
-            AddHandler frm.FormClosed, AddressOf CloseSecondaryDevicesPreviewToMain
+            AddHandler frm.FormClosed, AddressOf btnBackToDashboard_Click
             pnlMainContent.Controls.Add(frm)
             frm.Show()
             frm.BringToFront()

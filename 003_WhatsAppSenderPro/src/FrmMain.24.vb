@@ -247,8 +247,8 @@ Partial Public Class FrmMain
                                                              Try
                                                                  selectedAnnouncementImageLocalPath = dlg.FileName
                                                                  Dim selectedAnnouncementImageBytes As Byte() = File.ReadAllBytes(selectedAnnouncementImageLocalPath)
-                                                                 LoadProductImageFromBytes(picAnnouncementImage, selectedAnnouncementImageBytes)
-                                                                 LoadProductImageFromBytes(picAnnouncementPreviewImage, selectedAnnouncementImageBytes)
+                                                                 picAnnouncementImage.Image = CreateImageFromBytes(selectedAnnouncementImageBytes)
+                                                                 picAnnouncementPreviewImage.Image = CreateImageFromBytes(selectedAnnouncementImageBytes)
                                                              Catch ex As Exception
                                                                  AppMsg.Error("تعذر تحميل صورة الإعلان." & vbCrLf & ex.Message)
                                                              End Try
@@ -411,6 +411,7 @@ Partial Public Class FrmMain
 
                                                              ' Title and body are saved trimmed, with their line
                                                              ' breaks kept, unlike the single-line preview.
+                                                             announcementImageUrl = UploadAnnouncementImageLocal(selectedAnnouncementImageLocalPath)
                                                              Dim ok As Boolean = InsertParentAnnouncement(txtAnnouncementTitle.Text.Trim(), txtAnnouncementBody.Text.Trim(), selectedTarget, selectedGrade, selectedClass, selectedStudent, announcementImageUrl, publishDateTime, If(chkAnnouncementHasExpiry.Checked, CType(expiryDateTime, Date?), Nothing))
                                                              If Not ok Then
                                                                  If btnPublishAnnouncement IsNot Nothing Then
@@ -419,7 +420,7 @@ Partial Public Class FrmMain
                                                                  AppMsg.Warning("لم يتم حفظ الإعلان. يرجى المحاولة مرة أخرى.")
                                                                  Return
                                                              End If
-                                                             AppMsg.Information("تم حفظ الإعلان في قاعدة البيانات بنجاح.")
+                                                             AppMsg.Info("تم حفظ الإعلان في قاعدة البيانات بنجاح.")
                                                              ' After a successful save the button is not
                                                              ' re-enabled, because rebuilding the page replaces
                                                              ' it with a fresh, empty form.
@@ -442,12 +443,12 @@ Partial Public Class FrmMain
         btnCancelAnnouncement.ForeColor = headingColor
         btnCancelAnnouncement.FlatStyle = FlatStyle.Flat
         btnCancelAnnouncement.FlatAppearance.BorderColor = borderColor
-        AddHandler btnCancelAnnouncement.Click, Sub() ShowHome()
+        AddHandler btnCancelAnnouncement.Click, Sub() ShowWelcomeScreen()
         Dim btnBackAnnouncements As Button = CreateStandardScreenBackButton("btnBackAnnouncements")
         btnBackAnnouncements.Left = 35
         btnBackAnnouncements.Top = page.Height - 46
         btnBackAnnouncements.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBackAnnouncements.Click, Sub() ShowPreviousPage()
+        AddHandler btnBackAnnouncements.Click, Sub() btnBackToDashboard_Click()
 
         ' The controls are added to the page only after all handlers are wired.
         page.Controls.AddRange(New Control() {pnlAnnouncementsEditor, lblAnnouncementPreviewHeading, pnlAnnouncementPreview, btnPublishAnnouncement, btnCancelAnnouncement, btnBackAnnouncements})

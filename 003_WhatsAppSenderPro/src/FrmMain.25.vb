@@ -536,13 +536,14 @@ Partial Public Class FrmMain
 
         ' Only scope, title, body, publish slot and publish-calendar events refresh the preview.
         ' Other inputs update it only when one of these fires next.
-        AddHandler cmbGrade.SelectedIndexChanged, AddressOf cmbGradeSelectedIndexChanged
+        Dim showDatePicker As Action(Of Boolean) = Sub(isExpiry) ShowAnnDatePicker(isExpiry, maxDate, today, formatDate, dlgAnnouncement, dtmPickExpiry, dtmPickPublish)
+        AddHandler cmbGrade.SelectedIndexChanged, Sub(s, e) AnnGradeCmb_SelectedIndexChanged(Sub() UpdateAnnClassCombo(cmbClass, cmbGrade), s, e)
         AddHandler cmbTargetScope.SelectedIndexChanged, Sub() updateAnnouncementPreview.Invoke()
-        AddHandler chkExpiry.CheckedChanged, AddressOf chkExpiryCheckedChanged
-        AddHandler btncalendarPublish.Click, AddressOf btncalendarPublishClick
-        AddHandler dtmPickPublish.Click, AddressOf dtmPickPublishClick
-        AddHandler btncalendarExpiry.Click, AddressOf btncalendarExpiryClick
-        AddHandler dtmPickExpiry.Click, AddressOf dtmPickExpiryClick
+        AddHandler chkExpiry.CheckedChanged, Sub(s, e) AnnNoExpiryChk_Checked(datePanel2, chkExpiry, s, e)
+        AddHandler btncalendarPublish.Click, Sub(s, e) BtnAnnPublishDate_Click(showDatePicker, s, e)
+        AddHandler dtmPickPublish.Click, Sub(s, e) TxtAnnPublishDate_Click(showDatePicker, s, e)
+        AddHandler btncalendarExpiry.Click, Sub(s, e) BtnAnnExpiryDate_Click(showDatePicker, s, e)
+        AddHandler dtmPickExpiry.Click, Sub(s, e) TxtAnnExpiryDate_Click(showDatePicker, s, e)
         AddHandler btnPickImage.Click, Sub() pickAnnouncementImage()
         AddHandler txtTitle.TextChanged, Sub() updateAnnouncementPreview()
         AddHandler txtBody.TextChanged, Sub() updateAnnouncementPreview()
@@ -556,8 +557,8 @@ Partial Public Class FrmMain
         ' empty until the user edits something.
         updateAnnouncementPreview()
 
-        AddHandler btnSave.Click, AddressOf btnSaveClick
-        AddHandler btnCancel.Click, AddressOf btnCancelClick
+        AddHandler btnSave.Click, Sub(s, e) BtnPublishAnnouncement_Click(txtTitle, txtBody, cmbTargetScope, cmbGrade, cmbClass, getPendingPublishDate, getPendingExpirationDate, chkExpiry, announceImagePath, dlgAnnouncement, s, e)
+        AddHandler btnCancel.Click, Sub(s, e) BtnClosePublishAnnouncement_Click(dlgAnnouncement, s, e)
 
         ' Docking is laid out from the last-added control to the first. The header and footer
         ' therefore claim the top and bottom edges first, and the Fill panel gets only the space

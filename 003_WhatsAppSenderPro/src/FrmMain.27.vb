@@ -91,7 +91,7 @@ Partial Public Class FrmMain
             AddHandler dialog.Paint,
                 Sub(sender As Object, e As PaintEventArgs)
                     Dim frmShape As Form = CType(sender, Form)
-                    Dim gBorder As System.Drawing.Drawing2D.GraphicsPath = DesignSystem.GetRoundedPath(CType(frmShape.ClientRectangle, RectangleF), 14)
+                    Dim gBorder As System.Drawing.Drawing2D.GraphicsPath = CreateRoundedPath(frmShape.ClientRectangle, 14)
                     Using pen As New Pen(Color.FromArgb(216, 226, 240), 1)
                         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                         e.Graphics.DrawPath(pen, gBorder)

@@ -606,7 +606,7 @@ Partial Public Class FrmMain
 
         AddHandler btnBack.Click,
             Sub()
-                ShowMainScreen()
+                btnBackToDashboard_Click()
             End Sub
 
         page.Controls.Add(btnBack)
@@ -879,7 +879,7 @@ Partial Public Class FrmMain
         ' edge.
         accentStrip.BringToFront()
 
-        Dim noteLabel As Label =
+        Dim noteLabel As Panel =
             CreateCompactSubscriptionNote(
                 "تتحدث بيانات الاشتراك تلقائيًا، وتبقى بيانات المدرسة محفوظة عند انتهاء الاشتراك.",
                 Color.FromArgb(247, 249, 252),
@@ -900,7 +900,7 @@ Partial Public Class FrmMain
 
         AddHandler btnFeatures.Click,
             Sub()
-                ShowFeaturesPage()
+                ShowPlatformPlansDialog()
             End Sub
 
         paymentCard.Controls.Add(btnFeatures)

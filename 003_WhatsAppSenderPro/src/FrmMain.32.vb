@@ -782,7 +782,8 @@ Partial Public Class FrmMain
         btnSaveSchool.Top = pnlMapCard.Bottom + 4
         btnSaveSchool.Anchor = AnchorStyles.Top
         StyleActionButton(btnSaveSchool, Color.FromArgb(0, 150, 90))
-        AddHandler btnSaveSchool.Click, AddressOf btnSaveSchool_Click
+        Dim schoolInfoSaver As New SchoolInfoSaver With {.txtSchoolInfo1 = txtSchoolName, .txtSchoolInfo2 = txtSchoolCode, .txtSchoolInfo3 = txtEducationDept, .txtSchoolInfo4 = txtPrincipalName, .txtSchoolInfo5 = txtSchoolMobile, .txtSchoolInfo6 = txtSchoolPhone, .txtSchoolInfo7 = txtSchoolMapUrl, .chkEnableFingerprintDevices = chkSchoolHasFingerprint, .MainForm = Me}
+        AddHandler btnSaveSchool.Click, AddressOf schoolInfoSaver.OnSaveClick
         pnlSchool.Controls.Add(btnSaveSchool)
 
         Dim btnBack = CreateStandardScreenBackButton("btnBackSchoolInfo")
@@ -791,7 +792,7 @@ Partial Public Class FrmMain
         ' when the panel grows.
         btnBack.Top = pnlSchool.ClientSize.Height - 60
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBack.Click, AddressOf GoBackFromSchoolInfo
+        AddHandler btnBack.Click, AddressOf btnBackToDashboard_Click
         pnlSchool.Controls.Add(btnBack)
         ' Both buttons are raised in the z-order so they draw over any card or checkbox they
         ' overlap. The save button is raised last so it stays on top.

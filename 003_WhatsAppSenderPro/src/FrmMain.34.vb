@@ -483,7 +483,7 @@ Partial Public Class FrmMain
         frm.Padding = New Padding(0)
         frm.Dock = DockStyle.Fill
         ' Closing the embedded import screen brings the dashboard back.
-        AddHandler frm.FormClosed, AddressOf ReturnToDashboardFromModule
+        AddHandler frm.FormClosed, AddressOf btnBackToDashboard_Click
         contentHost.Controls.Add(frm)
         frm.Show()
         frm.BringToFront()
@@ -512,7 +512,7 @@ Partial Public Class FrmMain
         frm.Margin = New Padding(0)
         frm.Padding = New Padding(0)
         frm.Dock = DockStyle.Fill
-        AddHandler frm.FormClosed, AddressOf ReturnToDashboardFromModule
+        AddHandler frm.FormClosed, AddressOf btnBackToDashboard_Click
         contentHost.Controls.Add(frm)
         frm.Show()
         frm.BringToFront()
@@ -688,7 +688,8 @@ Partial Public Class FrmMain
         restoreSelectedBtn.Top = rbBtnTop
         restoreSelectedBtn.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
         StyleActionButton(restoreSelectedBtn, Color.FromArgb(0, 150, 90))
-        AddHandler restoreSelectedBtn.Click, AddressOf RestoreSelectedDeletedStudents_Click
+        Dim restorer As New DeletedStudentsRestorer(Nothing) With {.ArchiveGrid = dgv, .MainForm = Me}
+        AddHandler restoreSelectedBtn.Click, AddressOf restorer.OnRestoreClick
         page.Controls.Add(restoreSelectedBtn)
 
         Dim backButton As New Button()
@@ -700,7 +701,7 @@ Partial Public Class FrmMain
         backButton.Top = rbBtnTop
         backButton.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
         StyleActionButton(backButton, Color.FromArgb(120, 120, 120))
-        AddHandler backButton.Click, AddressOf ReturnToDashboardFromPage
+        AddHandler backButton.Click, AddressOf btnBackToDashboard_Click
         page.Controls.Add(backButton)
 
         restoreSelectedBtn.BringToFront()

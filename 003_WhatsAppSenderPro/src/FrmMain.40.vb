@@ -495,18 +495,18 @@ Partial Public Class FrmMain
 
         ' Handlers are attached only after every default value is set, so building the page
         ' triggers no searches.
-        AddHandler btnBackAttendanceReport.Click, AddressOf AttendanceReport_BackButtonClick
+        AddHandler btnBackAttendanceReport.Click, AddressOf btnBackFromReports_Click
         AddHandler btnAttendanceReportSearchButton.Click, AddressOf AttendanceReport_SearchButtonClick
-        AddHandler btnAttendanceReportExcel.Click, AddressOf AttendanceReport_ExcelButtonClick
-        AddHandler btnAttendanceReportPdf.Click, AddressOf AttendanceReport_PdfButtonClick
-        AddHandler btnAttendanceReportPrint.Click, AddressOf AttendanceReport_PrintButtonClick
+        AddHandler btnAttendanceReportExcel.Click, AddressOf btnExportAttendanceExcel_Click
+        AddHandler btnAttendanceReportPdf.Click, AddressOf btnExportAttendancePdf_Click
+        AddHandler btnAttendanceReportPrint.Click, AddressOf btnPrintAttendance_Click
         AddHandler cmbAttendanceReportGrade.SelectedIndexChanged, AddressOf AttendanceReport_GradeChanged
-        AddHandler cmbAttendanceReportView.SelectedIndexChanged, AddressOf AttendanceReport_ViewChanged
-        AddHandler cmbAttendanceReportStatus.SelectedIndexChanged, AddressOf AttendanceReport_StatusChanged
-        AddHandler dtpAttendanceReportFrom.ValueChanged, AddressOf AttendanceReport_FromDateChanged
-        AddHandler dtpAttendanceReportTo.ValueChanged, AddressOf AttendanceReport_ToDateChanged
-        AddHandler txtAttendanceReportSearch.Enter, AddressOf AttendanceReport_SearchTextBoxEnter
-        AddHandler txtAttendanceReportSearch.Leave, AddressOf AttendanceReport_SearchTextBoxLeave
+        AddHandler cmbAttendanceReportView.SelectedIndexChanged, AddressOf cmbAttendanceReportView_SelectedIndexChanged
+        AddHandler cmbAttendanceReportStatus.SelectedIndexChanged, AddressOf cmbAttendanceReportStatus_SelectedIndexChanged
+        AddHandler dtpAttendanceReportFrom.ValueChanged, AddressOf dtpAttendanceReportFrom_ValueChanged
+        AddHandler dtpAttendanceReportTo.ValueChanged, AddressOf dtpAttendanceReportTo_ValueChanged
+        AddHandler txtAttendanceReportSearch.Enter, AddressOf txtAttendanceReportSearch_Enter
+        AddHandler txtAttendanceReportSearch.Leave, AddressOf txtAttendanceReportSearch_Leave
         AddHandler dgvAttendanceReport.CellDoubleClick, AddressOf AttendanceReportGrid_CellDoubleClick
 
         ' Layout resumes before loading so the grid has its final size. Grades load before data.

@@ -687,7 +687,7 @@ Partial Public Class FrmMain
                 ' Continuation pages have no header block, so their capacity comes from the full
                 ' margin height.
                 availableRowsOnContinuation =
-                    CInt(Math.Floor((oldBottom - bounds.Top - headerHeight) / rowHeight))
+                    CInt(System.Math.Floor((oldBottom - bounds.Top - headerHeight) / rowHeight))
 
                 availableRowsOnContinuation -= 3
                 If availableRowsOnContinuation < 1 Then availableRowsOnContinuation = 1
@@ -719,7 +719,7 @@ Partial Public Class FrmMain
 
                 ' This limits the last page to the rows that remain. For example, with 45 rows and
                 ' 30 already drawn, a page that holds 30 draws 15.
-                Dim rowsToDraw As Integer = Math.Min(rowsPerPage, dgvAttendanceReport.Rows.Count - pageIndex)
+                Dim rowsToDraw As Integer = System.Math.Min(rowsPerPage, dgvAttendanceReport.Rows.Count - pageIndex)
 
                 DrawAttendanceReportHeaderOrContinuation(g,
                                                          bounds,

@@ -142,7 +142,7 @@ Partial Public Class FrmMain
                 .ShowInTaskbar = False,
                 .Dock = DockStyle.Fill
             }
-            AddHandler frm.FormClosed, Sub(s, e) pl()
+            AddHandler frm.FormClosed, Sub(s, e) ShowSettingsTiles()
             pnlMainContent.Controls.Add(frm)
             frm.Show()
             frm.BringToFront()
@@ -335,7 +335,7 @@ Partial Public Class FrmMain
 
                                           Cursor.Current = Cursors.WaitCursor
                                           Dim success As Boolean
-                                          Dim result = Zenletra7WhatsAppService.LinkPlatformSchool(schoolCode)
+                                          Dim result = Zenletra7WhatsAppService.OpenAndRememberSchoolSession(schoolCode, key)
                                           success = result.Success
                                           lblError.Text = result.Message
                                           Cursor.Current = Cursors.Default

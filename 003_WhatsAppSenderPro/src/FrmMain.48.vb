@@ -224,7 +224,7 @@ Partial Public Class FrmMain
         End Try
     End Sub
 
-    Private Function InvokeZk9500Sdk(methodName As String, arguments As Object()) As Object
+    Private Function InvokeZk9500Sdk(methodName As String, ParamArray arguments As Object()) As Object
         If zk9500SdkType Is Nothing Then
             Throw New InvalidOperationException("لم تتم تهيئة مكتبة ZKFinger.")
         End If

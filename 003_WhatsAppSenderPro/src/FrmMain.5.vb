@@ -113,7 +113,7 @@ Partial Public Class FrmMain
                 Case ControlChars.Tab
                     builder.Append("\t")
                 Case Else
-                    If character < ControlChars.Space Then
+                    If character < " "c Then
                         builder.Append("\u")
                         builder.Append(AscW(character).ToString("x4"))
                     Else

@@ -77,7 +77,7 @@ Partial Public Class FrmMain
             ' The shape and border are applied once up front and again on every Resize, so they
             ' are in place even if the size never changes.
             Dim layoutRound As Action = Sub()
-                                            ApplyRoundedWindow(frm, 18)
+                                            FrmMessageLogs.ApplyRoundedWindow(frm, 18)
                                             DrawManualAttendanceFormBorder(frm)
                                         End Sub
             AddHandler frm.Resize, Sub() layoutRound()

@@ -419,15 +419,15 @@ Partial Public Class FrmMain
         ' control it is docked last and takes whatever space other docked controls leave.
         pageLayout.BringToFront()
 
-        AddHandler btnSelectAllPullDevices.Click, AddressOf SelectAllAttendancePullDevices
-        AddHandler btnUnselectAllPullDevices.Click, AddressOf UnselectAllAttendancePullDevices
+        AddHandler btnSelectAllPullDevices.Click, AddressOf btnPullAttendanceSelectAll_Click
+        AddHandler btnUnselectAllPullDevices.Click, AddressOf btnPullAttendanceClearAll_Click
         AddHandler btnAttendancePullConnect.Click, AddressOf ConnectSelectedAttendancePullDevices
-        AddHandler btnAttendancePullStart.Click, AddressOf PullSelectedAttendanceDevices
-        AddHandler backButton.Click, AddressOf BackToAttendancePullHome
+        AddHandler btnAttendancePullStart.Click, AddressOf btnPullAttendanceStart_Click
+        AddHandler backButton.Click, AddressOf btnPullAttendanceBack_Click
         ' In a DataGridView, a checkbox click does not raise CellValueChanged until the edit is
         ' committed, which is usually when the cell loses focus. The selection handler below
         ' depends on that commit happening.
-        AddHandler dgvAttendancePullDevices.CurrentCellDirtyStateChanged, AddressOf AttendancePullDevices_CurrentCellDirtyStateChanged
+        AddHandler dgvAttendancePullDevices.CurrentCellDirtyStateChanged, AddressOf dgvAttendancePullDevices_CurrentCellDirtyStateChanged
         AddHandler dgvAttendancePullDevices.CellValueChanged,
             Sub(sender As Object, e As DataGridViewCellEventArgs)
                 ' Any change to a device checkbox hides and disables Start and returns to stage 1.

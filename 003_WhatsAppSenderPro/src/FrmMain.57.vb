@@ -488,7 +488,7 @@ Partial Public Class FrmMain
 
         AddHandler btnBackToMainClose.Click,
            Sub(s, e)
-               HandleWhatsAppNotificationsBackNavigation()
+               btnAttendanceWizardBack_Click()
            End Sub
 
         buttonsHost.Controls.Add(btnBackToMainClose)

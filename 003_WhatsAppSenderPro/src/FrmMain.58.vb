@@ -409,7 +409,7 @@ Partial Public Class FrmMain
                                              If unifyShiftChk.Checked Then syncCommonShiftToRows()
 
                                          End Sub
-        AddHandler backBtn.Click, Sub(sender, e) rn()
+        AddHandler backBtn.Click, Sub(sender, e) ShowAttendanceTiles()
         AddHandler siSaveBtn.Click, Sub(sender, e)
 
                                         Dim newRules As New List(Of FrmMain.AttendanceShiftRule)
@@ -450,7 +450,7 @@ Partial Public Class FrmMain
                                             ' only passed on after the loop ends.
                                             If validationMessage <> "" Then
 
-                                                CustomMessageBox.Show("إعدادات الدوام غير صحيحة" & vbCrLf & editor.DayName & ": " & validationMessage, "تنبيه", "OK", "Warning")
+                                                AppMsg.Warning("إعدادات الدوام غير صحيحة" & vbCrLf & editor.DayName & ": " & validationMessage)
                                                 Return
 
                                             End If
@@ -459,7 +459,7 @@ Partial Public Class FrmMain
                                         Next
 
                                         SaveAttendanceShiftRules(newRules)
-                                        rn()
+                                        ShowAttendanceTiles()
                                     End Sub
 
         page.ResumeLayout(True)

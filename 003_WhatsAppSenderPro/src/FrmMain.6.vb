@@ -187,7 +187,7 @@ Partial Public Class FrmMain
                 AddHandler enterButton.Click,
                     Sub()
                         If selectedSchool Is Nothing Then
-                            AppMsg.Warn("اختر المرحلة أولاً.")
+                            AppMsg.Warning("اختر المرحلة أولاً.")
                             Exit Sub
                         End If
 
@@ -200,9 +200,9 @@ Partial Public Class FrmMain
                         Try
                             ' Connection setup comes before saving the selection. If setup throws,
                             ' none of the following saves run and the dialog stays open.
-                            SetupPlatformConnection(selectedSchool.ConnectionString, selectedSchool.SchoolName, "")
+                            EnsureComplexSchoolDatabase(selectedSchool.DatabaseName, selectedSchool.SchoolName, selectedSchool.MinistryNumber)
                             SaveCurrentSchoolType("Complex")
-                            SaveCurrentSelectedComplexStage(selectedSchool.SchoolId, selectedSchool.DatabaseName, selectedSchool.SchoolName, selectedSchool.StageName)
+                            ModuleConnection.SetActiveSchool(selectedSchool.StageCode, selectedSchool.SchoolName, selectedSchool.MinistryNumber, selectedSchool.DatabaseName)
                             ' This flag, not the dialog result, decides the return value, so any
                             ' way of closing other than a successful entry returns False.
                             operationSucceeded = True
@@ -380,19 +380,19 @@ Partial Public Class FrmMain
                     Dim ministryNumber = ministryNumberBox.Text.Trim()
 
                     If String.IsNullOrWhiteSpace(selectedStage) Then
-                        AppMsg.Warn("اختر المرحلة أولاً.")
+                        AppMsg.Warning("اختر المرحلة أولاً.")
                         stageCombo.Focus()
                         Exit Sub
                     End If
 
                     If String.IsNullOrWhiteSpace(schoolName) Then
-                        AppMsg.Warn("أدخل اسم المدرسة.")
+                        AppMsg.Warning("أدخل اسم المدرسة.")
                         schoolNameBox.Focus()
                         Exit Sub
                     End If
 
                     If String.IsNullOrWhiteSpace(ministryNumber) Then
-                        AppMsg.Warn("أدخل الرقم الوزاري.")
+                        AppMsg.Warning("أدخل الرقم الوزاري.")
                         ministryNumberBox.Focus()
                         Exit Sub
                     End If
@@ -401,7 +401,7 @@ Partial Public Class FrmMain
                     ' own database. The comparison is on the trimmed stage name.
                     If existingSchools IsNot Nothing AndAlso existingSchools.Any(
                         Function(x) x.StageName.Trim() = selectedStage) Then
-                        AppMsg.Warn("مرحلة " & selectedStage & " موجودة مسبقاً.")
+                        AppMsg.Warning("مرحلة " & selectedStage & " موجودة مسبقاً.")
                         stageCombo.Focus()
                         Exit Sub
                     End If

@@ -387,7 +387,7 @@ Partial Public Class FrmMain
         ' sized.
         btnBack.Top = Math.Max(8, backHost.ClientSize.Height - btnBack.Height - 8)
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBack.Click, Sub() ShowAdministrationHub()
+        AddHandler btnBack.Click, Sub() ShowFingerprintTiles()
         backHost.Controls.Add(btnBack)
         AddHandler backHost.Resize, Sub(sender As Object, e As EventArgs)
                                         btnBack.Left = 16
@@ -406,20 +406,20 @@ Partial Public Class FrmMain
         ' These handlers are attached only after construction, so setting rbFpIp.Checked at
         ' creation does not run them. Switching the radio raises CheckedChanged on both buttons,
         ' one unchecking and one checking, so both handlers run on each switch.
-        AddHandler rbFpIp.CheckedChanged, AddressOf OnFingerprintConnectionTypeChanged
-        AddHandler rbFpDns.CheckedChanged, AddressOf OnFingerprintDnsConnectionTypeChanged
+        AddHandler rbFpIp.CheckedChanged, AddressOf rbFpIp_CheckedChanged
+        AddHandler rbFpDns.CheckedChanged, AddressOf rbFpDns_CheckedChanged
         ' This is attached before the list is loaded at the end of this method, so any selection
         ' change made by loading runs OnFingerprintDeviceSelected.
-        AddHandler lstFingerprintDevices.SelectedIndexChanged, AddressOf OnFingerprintDeviceSelected
-        AddHandler btnFpAdd.Click, AddressOf OnFingerprintDeviceAdd
-        AddHandler btnFpEdit.Click, AddressOf OnFingerprintDeviceEdit
-        AddHandler btnFpDelete.Click, AddressOf OnFingerprintDeviceDelete
-        AddHandler btnFpPing.Click, AddressOf OnFingerprintDevicePing
-        AddHandler btnFpConnect.Click, AddressOf OnFingerprintDeviceConnect
-        AddHandler btnFpReadTime.Click, AddressOf OnFingerprintReadTime
-        AddHandler btnFpCopyTime.Click, AddressOf OnFingerprintSetTimeToComputer
-        AddHandler btnFpSendTime.Click, AddressOf OnFingerprintSendTimeToDevice
-        AddHandler btnFpRestart.Click, AddressOf OnFingerprintRestartDevice
+        AddHandler lstFingerprintDevices.SelectedIndexChanged, AddressOf LoadSelectedFingerprintDeviceIntoArtForm
+        AddHandler btnFpAdd.Click, Sub() SaveFingerprintDeviceFromArtForm(False)
+        AddHandler btnFpEdit.Click, AddressOf Fingerprint_btnSave_Click
+        AddHandler btnFpDelete.Click, AddressOf Fingerprint_btnDelete_Click
+        AddHandler btnFpPing.Click, AddressOf Fingerprint_btnTestPing_Click
+        AddHandler btnFpConnect.Click, AddressOf Fingerprint_btnConnect_Click
+        AddHandler btnFpReadTime.Click, AddressOf Fingerprint_btnReadTime_Click
+        AddHandler btnFpCopyTime.Click, AddressOf Fingerprint_btnSetTimeComputer_Click
+        AddHandler btnFpSendTime.Click, AddressOf Fingerprint_btnSetDeviceTime_Click
+        AddHandler btnFpRestart.Click, AddressOf Fingerprint_btnRestartDevice_Click
 
         ' The per-control settings that follow come after these passes, so they are the values
         ' left in place whatever the generic alignment changes. Keep them after these calls.

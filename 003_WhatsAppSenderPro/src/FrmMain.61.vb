@@ -424,10 +424,9 @@ Partial Public Class FrmMain
 
     Private Function CreateFingerprintSdkObject() As zkemkeeper.CZKEM
         Try
-            ' The component is created from its registered CLSID. Failure is wrapped with the
+            ' The component is created as at the other call sites. Failure is wrapped with the
             ' HResult so registration problems show up in the message.
-            Dim sdkType As Type = System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("00853A19-BD51-419B-9269-2DABE57EB61F"))
-            Return CType(Activator.CreateInstance(sdkType), zkemkeeper.CZKEM)
+            Return New zkemkeeper.CZKEM()
         Catch ex As Exception
             Throw New Exception("تعذر إنشاء كائن ZKTeco SDK." & vbCrLf & _
                                 "تم العثور على المكتبة، لكن تعذر تشغيل مكوّن COM." & vbCrLf & _

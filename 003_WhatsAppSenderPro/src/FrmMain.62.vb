@@ -127,9 +127,9 @@ Partial Public Class FrmMain
         txtStudentFingerprintSearch.Left = 18
         txtStudentFingerprintSearch.Top = 29
         txtStudentFingerprintSearch.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        AddHandler txtStudentFingerprintSearch.GotFocus, AddressOf StudentFingerprintSearch_GotFocus
-        AddHandler txtStudentFingerprintSearch.LostFocus, AddressOf StudentFingerprintSearch_LostFocus
-        AddHandler txtStudentFingerprintSearch.TextChanged, AddressOf StudentFingerprintSearch_TextChanged
+        AddHandler txtStudentFingerprintSearch.GotFocus, AddressOf txtStudentFingerprintSearch_Enter
+        AddHandler txtStudentFingerprintSearch.LostFocus, AddressOf txtStudentFingerprintSearch_Leave
+        AddHandler txtStudentFingerprintSearch.TextChanged, AddressOf BtnRefreshPResent_Click
 
         topPanel.Controls.Add(lblDevice)
         topPanel.Controls.Add(cmbStudentFingerprintDevice)
@@ -292,7 +292,7 @@ Partial Public Class FrmMain
         btnBack.Left = 12
         btnBack.Top = 3
         btnBack.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        AddHandler btnBack.Click, AddressOf StudentFingerprintBack_Click
+        AddHandler btnBack.Click, AddressOf btnBackFromStudentFingerprint_Click
 
         lblStudentFingerprintSelected = New Label()
         lblStudentFingerprintSelected.Text = "لم يتم اختيار طالب"

@@ -393,7 +393,7 @@ Partial Public Class FrmMain
         btnCancel.Height = bottomBar.Height
         btnCancel.Font = New Font("Cairo", 8.5, FontStyle.Bold)
         btnCancel.Cursor = Cursors.Hand
-        AddHandler btnCancel.Click, Sub() CancelStudentFingerEnrollmentAndClose()
+        AddHandler btnCancel.Click, Sub() Fingerprint_btnCloseStudentFingerprints_Click()
 
         studentFingerprintEnrollStatus = New Label
         studentFingerprintEnrollStatus.Left = btnCancel.Right + 8
@@ -586,8 +586,8 @@ Partial Public Class FrmMain
         btnDelete.Left = 6
         btnDelete.Top = 5
         btnDelete.Height = 34
-        AddHandler btnReplace.Click, AddressOf btnStudentFingerprintReplace_Click
-        AddHandler btnDelete.Click, AddressOf btnStudentFingerprintDelete_Click
+        AddHandler btnReplace.Click, AddressOf btnStudentFingerprintInlineConfirm_Click
+        AddHandler btnDelete.Click, AddressOf btnStudentFingerprintInlineDelete_Click
 
         studentFingerprintFingerActionPanel.Controls.Add(btnReplace)
         studentFingerprintFingerActionPanel.Controls.Add(btnDelete)

@@ -170,7 +170,7 @@ Partial Public Class FrmMain
         btnFpSyncBack.Left = 10
         btnFpSyncBack.Top = 4
         AddHandler btnFpSyncBack.Click, Sub()
-                                            ShowFingerprints()
+                                            btnFpSyncBack_Click()
                                         End Sub
 
         Dim btnFpSyncStudents As Button = CreateFpSyncButton("إرسال الطلاب والبصمات إلى الأجهزة المحددة", Color.FromArgb(0, 150, 136), 265)
@@ -442,16 +442,16 @@ Partial Public Class FrmMain
                                         layoutFingerprintSync()
                                     End Sub
 
-        AddHandler btnFpSyncSelectAll.Click, Sub() SelectAllFpSyncDevices()
-        AddHandler btnFpSyncClear.Click, Sub() DeselectAllFpSyncDevices()
-        AddHandler btnFpSyncSelectAllStudents.Click, Sub() SelectAllFpSyncStudents()
-        AddHandler btnFpSyncClearStudents.Click, Sub() DeselectAllFpSyncStudents()
-        AddHandler btnFpConnectSelected.Click, Sub() ConnectSelectedFpSyncDevices()
-        AddHandler btnDisconnectDevice.Click, Sub() DisconnectSelectedFpSyncDevices()
-        AddHandler btnDeviceTools.Click, Sub() ShowFingerprintToolsMenu()
-        AddHandler btnFpSyncStudents.Click, Sub() SyncStudentsToSelectedDevices()
-        AddHandler btnCompareDevices.Click, Sub() AnalyzeAllFingerprintDevicesDev()
-        AddHandler btnFpPullTemplates.Click, Sub() PullAllDeviceTemplatesToDravovo()
+        AddHandler btnFpSyncSelectAll.Click, Sub() btnFpSyncSelectAllDevices_Click()
+        AddHandler btnFpSyncClear.Click, Sub() btnFpSyncClearDevices_Click()
+        AddHandler btnFpSyncSelectAllStudents.Click, Sub() btnFpSyncSelectAllStudents_Click()
+        AddHandler btnFpSyncClearStudents.Click, Sub() btnFpSyncClearStudents_Click()
+        AddHandler btnFpConnectSelected.Click, Sub() btnFpSyncConnect_Click()
+        AddHandler btnDisconnectDevice.Click, Sub() btnFpSyncDisconnect_Click()
+        AddHandler btnDeviceTools.Click, Sub() btnFpSyncDeviceTools_Click()
+        AddHandler btnFpSyncStudents.Click, Sub() btnFpSyncSend_Click()
+        AddHandler btnCompareDevices.Click, Sub() btnFpSyncCompare_Click()
+        AddHandler btnFpPullTemplates.Click, Sub() btnFpSyncPull_Click()
 
         ' Clicking the checkbox column's header flips the checks for the whole grid. The
         ' ColumnIndex test ignores clicks with no column.
@@ -584,9 +584,9 @@ Partial Public Class FrmMain
                                                     ' search, so typing exactly that phrase shows all
                                                     ' students.
                                                     If txtFpSyncSearch.Text <> "بحث بالاسم أو رقم الهوية" Then
-                                                        FilterStudentsForFpSync(txtFpSyncSearch.Text)
+                                                        ApplyFpSyncStudentSearchFilter(txtFpSyncSearch.Text)
                                                     Else
-                                                        FilterStudentsForFpSync("")
+                                                        ApplyFpSyncStudentSearchFilter("")
                                                     End If
                                                 End Sub
 

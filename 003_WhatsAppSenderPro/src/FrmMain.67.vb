@@ -420,7 +420,7 @@ Partial Public Class FrmMain
         lblFpSyncSummary.Text = "الأجهزة المحددة: " & selectedDevices.ToString() & "   |   الأجهزة المتصلة: " & connectedDevices.ToString() & "   |   الطلاب المحددون: " & selectedStudents.ToString() & " من " & totalStudents.ToString()
     End Sub
 
-    Private Function ConnectSelectedFpSyncDevices(showMessage As Boolean, Optional playThankYouVoice As Boolean = True) As Integer
+    Private Function ConnectSelectedFpSyncDevices(showMessage As Boolean, Optional playThankYouVoice As Boolean = True, Optional ignoreErrors As Boolean = False) As Integer
         ' A call made while another is running returns 0, the same as when no device is
         ' selected.
         If fpSyncOperationBusy Then
@@ -442,7 +442,7 @@ Partial Public Class FrmMain
         Cursor.Current = Cursors.WaitCursor
 
         Try
-            For Each device In selectedDevices
+            For Each device As StudentFingerprintDeviceItem In selectedDevices
                 Dim row As DataGridViewRow = FindFpSyncDeviceRow(device.DeviceID)
                 ' A device already in fpSyncConnections is counted as connected without
                 ' reconnecting, and its user count is not refreshed. Voice 0 plays here
@@ -509,7 +509,7 @@ Partial Public Class FrmMain
         Catch ex As Exception
             ' An exception mid-loop leaves the devices connected so far in fpSyncConnections,
             ' and the returned count still includes them.
-            If showMessage Then AppMsg.[Error]("حدث خطأ أثناء الاتصال بأجهزة البصمة:" & vbCrLf & ex.Message)
+            If showMessage AndAlso Not ignoreErrors Then AppMsg.[Error]("حدث خطأ أثناء الاتصال بأجهزة البصمة:" & vbCrLf & ex.Message)
         Finally
             fpSyncOperationBusy = False
             Cursor.Current = Cursors.Default

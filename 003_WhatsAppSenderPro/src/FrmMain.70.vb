@@ -419,7 +419,7 @@ Partial Public Class FrmMain
             Sub()
                 Dim item As StudentFingerprintDeviceItem = GetFpSyncToolsSelectedDevice(combo)
                 If item Is Nothing Then
-                    AppMsg.ValidationError("اختر جهاز")
+                    AppMsg.Warning("اختر جهاز")
                     Exit Sub
                 End If
 
@@ -438,7 +438,7 @@ Partial Public Class FrmMain
             Sub()
                 Dim item As StudentFingerprintDeviceItem = GetFpSyncToolsSelectedDevice(combo)
                 If item Is Nothing Then
-                    AppMsg.ValidationError("اختر جهاز")
+                    AppMsg.Warning("اختر جهاز")
                     Exit Sub
                 End If
 
@@ -455,7 +455,7 @@ Partial Public Class FrmMain
             Sub()
                 Dim item As StudentFingerprintDeviceItem = GetFpSyncToolsSelectedDevice(combo)
                 If item Is Nothing Then
-                    AppMsg.ValidationError("اختر جهاز")
+                    AppMsg.Warning("اختر جهاز")
                     Exit Sub
                 End If
 

@@ -302,10 +302,10 @@ Partial Public Class FrmMain
         ' Column order here must match the argument order of dgv.Rows.Add in the scan, since rows
         ' are added by position. The two ID columns stay hidden but are read by name when
         ' deleting.
-        AddDuplicateFingerprintGridColumn(dgvDuplicates, "FirstFingerprintID", "FirstFingerprintID", 1)
+        AddDuplicateFingerprintGridColumn(dgvDuplicates, "FirstFingerprintID", "FirstFingerprintID", 5)
         dgvDuplicates.Columns("FirstFingerprintID").Visible = False
 
-        AddDuplicateFingerprintGridColumn(dgvDuplicates, "SecondFingerprintID", "SecondFingerprintID", 1)
+        AddDuplicateFingerprintGridColumn(dgvDuplicates, "SecondFingerprintID", "SecondFingerprintID", 5)
         dgvDuplicates.Columns("SecondFingerprintID").Visible = False
 
         AddDuplicateFingerprintGridColumn(dgvDuplicates, "FirstStudent", "الطالب الأول", 175)
@@ -617,10 +617,10 @@ compareBuffer,
                                 resultRow.SecondFingerprintID = templateList(j).StudentFingerprintID
                                 resultRow.FirstStudent = templateList(i).StudentName
                                 resultRow.FirstNationalID = templateList(i).NationalID
-                                resultRow.FirstFinger = GetFingerDisplayName(templateList(i).FingerIndex)
+                                resultRow.FirstFinger = GetStudentFingerName(templateList(i).FingerIndex)
                                 resultRow.SecondStudent = templateList(j).StudentName
                                 resultRow.SecondNationalID = templateList(j).NationalID
-                                resultRow.SecondFinger = GetFingerDisplayName(templateList(j).FingerIndex)
+                                resultRow.SecondFinger = GetStudentFingerName(templateList(j).FingerIndex)
                                 resultRow.Score = score
                                 ' Only the first template's device is reported for the pair.
                                 resultRow.DeviceID = templateList(i).DeviceID

@@ -54,13 +54,13 @@ Partial Public Class FrmMain
         ShowPlatformPlansDialog()
     End Sub
 
-    Private Sub tileSmsSubscription_Click()
+    Private Sub ManageSmsProviders()
         Using dlg As New FrmSmsProviders()
             dlg.ShowDialog(Me)
         End Using
     End Sub
 
-    Private Sub tileManualSenderSms_Click()
+    Private Sub ManageSmsProvidersLegacy()
         Using dlg As New FrmSmsProviders()
             dlg.ShowDialog(Me)
         End Using
@@ -492,7 +492,7 @@ Partial Public Class FrmMain
         ' Same rule as the capture button: a finger must be chosen and the enrolment form must
         ' still be open.
         If fingerIndex >= 0 AndAlso studentFingerprintEnrollForm IsNot Nothing AndAlso Not studentFingerprintEnrollForm.IsDisposed Then
-            studentFingerprintEnrollForm.BeginInvoke(New MethodInvoker(Sub() DeleteStudentFingerprintFromDevice(fingerIndex)))
+            studentFingerprintEnrollForm.BeginInvoke(New MethodInvoker(Sub() DeleteStudentRegisteredFingerprint(fingerIndex)))
         End If
     End Sub
 

@@ -81,7 +81,7 @@ Partial Public Class FrmMain
         Public ClassName As String = ""
     End Class
 
-    Private Class RoundedPanel
+    Friend Class RoundedPanel
         Inherits Panel
 
         Private _borderColor As Color = Color.LightGray

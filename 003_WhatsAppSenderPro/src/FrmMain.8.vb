@@ -137,7 +137,7 @@ Partial Public Class FrmMain
         ' Anchored bottom-left 60 px above the panel bottom, and brought to front so it draws
         ' above any tile it overlaps.
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBack.Click, AddressOf ShowMainTiles
+        AddHandler btnBack.Click, AddressOf btnBackToDashboard_Click
         pnl.Controls.Add(btnBack)
         btnBack.BringToFront()
         pnl.ResumeLayout()
@@ -224,7 +224,7 @@ Partial Public Class FrmMain
         btnBack.Left = 35
         btnBack.Top = pnl.Height - 60
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBack.Click, AddressOf ShowMainTiles
+        AddHandler btnBack.Click, AddressOf btnBackToDashboard_Click
         pnl.Controls.Add(btnBack)
         btnBack.BringToFront()
         pnl.ResumeLayout()

@@ -677,7 +677,7 @@ Partial Public Class FrmMain
         btnBack.Left = 35
         btnBack.Top = pageContainer.Height - 60
         btnBack.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        AddHandler btnBack.Click, Sub() GoBack()
+        AddHandler btnBack.Click, Sub() btnBackToDashboardFromMessages_Click()
         pageContainer.Controls.Add(btnBack)
 
         btnBack.BringToFront()

@@ -604,17 +604,26 @@ Partial Public Class FrmMain
         annDialogForm.Close()
     End Sub
 
-    Private Sub AnnInputTxt_GotFocus(inputCard As AccountInputCard, inputTxt As TextBox, focusBorderColor As Color, sender As Object, e As EventArgs)
+    Private Sub AnnInputTxt_GotFocus(inputCard As RoundedPanel, inputTxt As TextBox, focusBorderColor As Color, sender As Object, e As EventArgs)
         inputCard.BorderColor = focusBorderColor
         ' The card draws its own border, so it must be repainted to show the new color.
         inputCard.Invalidate()
         inputTxt.SelectAll()
     End Sub
 
-    Private Sub AnnInputTxt_LostFocus(inputCard As AccountInputCard, normalBorderColor As Color, sender As Object, e As EventArgs)
+    Private Sub AnnInputTxt_LostFocus(inputCard As RoundedPanel, normalBorderColor As Color, sender As Object, e As EventArgs)
         inputCard.BorderColor = normalBorderColor
         inputCard.Invalidate()
     End Sub
+
+    Partial Friend NotInheritable Class dy
+        ''' <summary>
+        ''' Publish button of this editor: the same checks and INSERT as the announcements dialog.
+        ''' </summary>
+        Friend Sub bkb()
+            Me.bje.BtnPublishAnnouncement_Click(Me.bij, Me.bil, Me.bit, Me.big, Me.bif, Function() Me.bio.Value, Function() Me.biv.Value, Me.biw, If(Me.biq, ""), Me.bjb.FindForm(), Me.bjb, EventArgs.Empty)
+        End Sub
+    End Class
 
 #End Region
 

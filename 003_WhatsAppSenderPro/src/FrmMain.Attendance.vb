@@ -409,7 +409,7 @@ Partial Public Class FrmMain
         btnDayMode.Margin = New Padding(10, 10, 0, 0)
         ' The school-day mode button is not offered inside the wizard.
         btnDayMode.Visible = Not attendanceWizardActive
-        AddHandler btnDayMode.Click, Sub(sender, e) ToggleManualAttendanceDayMode()
+        AddHandler btnDayMode.Click, Sub(sender, e) btnManualAttendanceDayMode_Click()
 
         btnManualAttendanceDeferredSend = CreateManualAttendanceActionButton("إرسال الغياب والتأخر", Color.FromArgb(245, 124, 0), 174)
         btnManualAttendanceDeferredSend.Name = "btnManualAttendanceDeferredSend"
@@ -525,7 +525,7 @@ Partial Public Class FrmMain
                                                                       combo.DropDownStyle = ComboBoxStyle.DropDownList
                                                                   End If
                                                               End Sub
-        AddHandler dgvManualAttendance.CurrentCellDirtyStateChanged, AddressOf ManualAttendanceGrid_CurrentCellDirtyStateChanged
+        AddHandler dgvManualAttendance.CurrentCellDirtyStateChanged, AddressOf dgvManualAttendance_CurrentCellDirtyStateChanged
         ' Cell values outside the status list raise DataError; it is silenced here, so such a cell
         ' shows without an exception.
         AddHandler dgvManualAttendance.DataError, Sub(sender, e) e.ThrowException = False
@@ -609,10 +609,10 @@ Partial Public Class FrmMain
         RefreshManualAttendanceDayModeUi()
 
         AddHandler btnRefresh.Click, Sub(sender, e) RunManualAttendanceControlSafely("LoadManualAttendanceGrid", Sub() LoadManualAttendanceGrid())
-        AddHandler btnAllPresent.Click, Sub(sender, e) MarkAllManualAttendancePresent()
+        AddHandler btnAllPresent.Click, Sub(sender, e) btnManualAttendanceMarkAllPresent_Click()
         AddHandler btnSave.Click, Sub(sender, e) SaveManualAttendance()
-        AddHandler btnManualAttendanceDeferredSend.Click, Sub(sender, e) ShowManualAttendanceSendDialog(True)
-        AddHandler btnBack.Click, Sub(sender, e) BackToPreviousScreen()
+        AddHandler btnManualAttendanceDeferredSend.Click, Sub(sender, e) btnManualAttendanceSendNow_Click()
+        AddHandler btnBack.Click, Sub(sender, e) btnBackFromAttendanceSub_Click()
         AddHandler dtpManualAttendanceDate.ValueChanged, Sub(sender, e) RunManualAttendanceControlSafely("LoadManualAttendanceGrid", Sub() LoadManualAttendanceGrid())
         AddHandler cmbManualAttendanceGrade.SelectedIndexChanged, Sub(sender, e) RunManualAttendanceControlSafely("LoadManualAttendanceGrid", Sub() LoadManualAttendanceGrid())
         AddHandler cmbManualAttendanceClass.SelectedIndexChanged, Sub(sender, e) RunManualAttendanceControlSafely("LoadManualAttendanceGrid", Sub() LoadManualAttendanceGrid())

@@ -552,7 +552,7 @@ Partial Public Class FrmMain
 
         AddHandler btnSmsProviders.Click,
         Sub()
-            ManageSmsProvidersLegacy()
+            ManageSmsProviders()
         End Sub
 
         smsProvidersCard.Controls.Add(lblProvidersTitle)

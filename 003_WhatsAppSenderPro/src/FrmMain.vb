@@ -32,7 +32,7 @@ Partial Public Class FrmMain
     ''' Rectangle is a structure, so each entry is a copy. Moving or resizing a button later does
     ''' not change its stored bounds.
     ''' </summary>
-    Private backButtonNormalBounds As Dictionary(Of Button, Rectangle)
+    Private backButtonNormalBounds As New Dictionary(Of Button, Rectangle)
     Private dtpMessageStatsFrom As DateTimePicker
     Private dtpMessageStatsTo As DateTimePicker
     Private picSidebarLogo As PictureBox
@@ -74,12 +74,11 @@ Partial Public Class FrmMain
     Private platformReadOnlyTimer As Timer
     ''' <summary>
     ''' Keyed by the control instance, so each control has at most one entry. Dictionary.Add throws
-    ''' on a key that is already present, while the indexer overwrites it. None of these three
-    ''' dictionaries is created here, so each is Nothing until assigned.
+    ''' on a key that is already present, while the indexer overwrites it.
     ''' </summary>
-    Private platformReadOnlyOriginalEnabled As Dictionary(Of Control, Boolean)
-    Private platformReadOnlyOriginalGridState As Dictionary(Of DataGridView, Boolean)
-    Private platformReadOnlyOriginalToolStripEnabled As Dictionary(Of ToolStripItem, Boolean)
+    Private platformReadOnlyOriginalEnabled As New Dictionary(Of Control, Boolean)
+    Private platformReadOnlyOriginalGridState As New Dictionary(Of DataGridView, Boolean)
+    Private platformReadOnlyOriginalToolStripEnabled As New Dictionary(Of ToolStripItem, Boolean)
     Private btnSidebarPlatformSettings As Button
     Private btnSidebarSecondaryDevices As Button
     Private btnSidebarFingerprintSettings As Button
@@ -88,7 +87,7 @@ Partial Public Class FrmMain
     Private btnSidebarAnnouncements As Button
     Private btnSidebarSchoolSwitch As Button
     Private btnSidebarDisplayDashboard As Button
-    Private sidebarAccordionSections As List(Of Panel)
+    Private sidebarAccordionSections As New List(Of Panel)
     Private cmbMessageStatsGrade As ComboBox
     Private cmbMessageStatsClass As ComboBox
     Private cmbMessageStatsMessageType As ComboBox
@@ -200,13 +199,13 @@ Partial Public Class FrmMain
     ''' Keyed by Integer, with one CZKEM object per key, and Nothing until created. A second Add
     ''' with the same key throws.
     ''' </summary>
-    Private attendancePullConnections As Dictionary(Of Integer, zkemkeeper.CZKEM)
-    Private attendancePullPendingLogs As List(Of AttendanceDeviceLogItem)
+    Private attendancePullConnections As New Dictionary(Of Integer, zkemkeeper.CZKEM)
+    Private attendancePullPendingLogs As New List(Of AttendanceDeviceLogItem)
     ''' <summary>
     ''' A HashSet keeps each Integer only once. Adding a value that is already present returns False
     ''' and adds nothing.
     ''' </summary>
-    Private attendancePullSuccessfulDeviceIds As HashSet(Of Integer)
+    Private attendancePullSuccessfulDeviceIds As New HashSet(Of Integer)
     Private dgvFingerprintDevices As DataGridView
     Private txtFingerprintDeviceSearch As TextBox
     Private lstFingerprintDevices As ListBox
@@ -255,11 +254,11 @@ Partial Public Class FrmMain
     Private studentFingerprintConnectedMachineNumber As Integer
     Private studentFingerprintEnrollForm As Form
     Private studentFingerprintEnrollStatus As Label
-    Private studentFingerprintFingerLabels As Dictionary(Of Integer, Label)
+    Private studentFingerprintFingerLabels As New Dictionary(Of Integer, Label)
     ''' <summary>
     ''' Same HashSet rule: each finger index can appear only once.
     ''' </summary>
-    Private studentFingerprintRegisteredFingers As HashSet(Of Integer)
+    Private studentFingerprintRegisteredFingers As New HashSet(Of Integer)
     Private studentFingerprintSelectedFingerIndex As Integer
     Private studentFingerprintEnrollmentBusy As Boolean
     Private studentFingerprintReplacingExisting As Boolean
@@ -289,8 +288,8 @@ Partial Public Class FrmMain
     ''' Same shape as the connection map above: one CZKEM per Integer key, and Nothing until
     ''' created.
     ''' </summary>
-    Private fpSyncConnections As Dictionary(Of Integer, zkemkeeper.CZKEM)
-    Private fpSyncDisconnectedSdkObjects As List(Of zkemkeeper.CZKEM)
+    Private fpSyncConnections As New Dictionary(Of Integer, zkemkeeper.CZKEM)
+    Private fpSyncDisconnectedSdkObjects As New List(Of zkemkeeper.CZKEM)
     Private fpSyncStudentsTable As DataTable
     Private fpSyncSearchInternalChange As Boolean
     Private fpSyncOperationBusy As Boolean

@@ -813,7 +813,7 @@ Partial Public Class FrmMessageLogs
     ''' A radius of zero or less gives a plain rectangle. Otherwise the four corner arcs are added
     ''' clockwise from the top-left.
     ''' </summary>
-    Private Function CreateRoundedRectanglePath(ByVal rect As Rectangle, ByVal radius As Integer) As Drawing2D.GraphicsPath
+    Private Shared Function CreateRoundedRectanglePath(ByVal rect As Rectangle, ByVal radius As Integer) As Drawing2D.GraphicsPath
         Dim path As New Drawing2D.GraphicsPath()
         Dim d As Integer = radius * 2
 

@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 Partial Public Class FrmMessageLogs
     Inherits System.Windows.Forms.Form
 
-    Private Sub ApplyRoundedWindow(frm As Form, radius As Integer)
+    Friend Shared Sub ApplyRoundedWindow(frm As Form, radius As Integer)
         If frm Is Nothing Then Exit Sub
 
         Dim rc As New Rectangle(0, 0, frm.Width, frm.Height)

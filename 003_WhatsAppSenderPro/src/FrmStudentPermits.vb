@@ -1952,7 +1952,7 @@ Public Class FrmStudentPermits
                 "ISNULL(C.FullName,N'') StudentName, " &
                 "ISNULL(C.GradeName,N'') GradeName, " &
                 "ISNULL(C.ClassName,N'') ClassName, " &
-                "ISNULL(C.MobileNumber,N'') ParentMobile " &
+                "ISNULL(C.PhoneNumber,N'') ParentMobile " &
                 "FROM dbo.WhatsAppContacts C " &
                 "WHERE C.ContactID=@ContactID " &
                 "AND ISNULL(C.IsActive,1)=1"

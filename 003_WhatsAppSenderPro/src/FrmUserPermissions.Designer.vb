@@ -1,3 +1,5 @@
+Imports UserPermissionsRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
+
 Partial Class FrmUserPermissions
     Inherits System.Windows.Forms.Form
 

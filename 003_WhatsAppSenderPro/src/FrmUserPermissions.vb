@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Drawing.Drawing2D
+Imports UserPermissionsRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
 
 Public Class FrmUserPermissions
 

@@ -1,3 +1,5 @@
+Imports UsersManagementRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
+
 Partial Class FrmUsersManagement
     Inherits System.Windows.Forms.Form
 

@@ -12,6 +12,8 @@ Module Program
 
         Try
             Dim blockingReason As String = ""
+            ' The start check counts SystemUsers and SystemRoles, which SecurityManager creates.
+            If Not ModuleConnection.IsSecondaryDevice Then SecurityManager.InitializeSecurity()
             Dim status = CheckStartupStatus(blockingReason)
 
             If status = StartupStatus.FreshSetup Then

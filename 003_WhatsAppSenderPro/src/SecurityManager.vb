@@ -684,6 +684,33 @@ WHERE U.UserName = @UserName;"
         PlatformAdminSessionExpiresAt = DateTime.MinValue
     End Sub
 
+    ''' <summary>
+    ''' Re-reads the signed-in user from the active database by user name, so CurrentUser carries
+    ''' that database's UserID, role and permissions. A user name the database no longer holds signs
+    ''' the user out. The platform administrator (UserID -1) has no row and is left as it is.
+    ''' </summary>
+    Public Shared Sub SyncCurrentUserByIdentityToDatabase()
+        Dim user As SecurityUser = CurrentUser
+        If user Is Nothing OrElse user.UserID < 0 Then Return
+
+        Dim userID As Integer = 0
+        Using con As New SqlConnection(ModuleConnection.ConnectionString)
+            con.Open()
+            Using cmd As New SqlCommand("SELECT TOP 1 UserID FROM dbo.SystemUsers WHERE UserName = @UserName;", con)
+                AddStringParameter(cmd, "@UserName", 80, user.UserName)
+                Dim value As Object = cmd.ExecuteScalar()
+                If value IsNot Nothing AndAlso value IsNot DBNull.Value Then userID = Convert.ToInt32(value)
+            End Using
+        End Using
+
+        Dim synced As SecurityUser = If(userID > 0, LoadUserByID(userID), Nothing)
+        If synced Is Nothing Then
+            SignOut()
+        Else
+            CurrentUser = synced
+        End If
+    End Sub
+
 
     ''' <summary>
     ''' An unknown key returns "", because the scalar is Nothing and Convert.ToString turns Nothing

@@ -273,7 +273,7 @@ Partial Public Class UC_SendUnifiedMessage
 
         If dtStudents IsNot Nothing Then
             Dim grades = (From r In dtStudents.AsEnumerable()
-                          Select r("GradeName").ToString()).
+                          Select x = r("GradeName").ToString()).
                           Where(Function(x) x.Trim() <> "").
                           Distinct().OrderBy(Function(x) x)
 
@@ -306,7 +306,7 @@ Partial Public Class UC_SendUnifiedMessage
 
         Dim classes = (From r In dtStudents.AsEnumerable()
                        Where r("GradeName").ToString() = gradeName
-                       Select r("ClassName").ToString()).
+                       Select x = r("ClassName").ToString()).
                        Where(Function(x) x.Trim() <> "").
                        Distinct().OrderBy(Function(x) x)
 

@@ -1,0 +1,77 @@
+Imports System.Drawing.Printing
+
+''' <summary>
+''' Prints one student permit as a 58 mm receipt ticket on the printer named by the caller: school
+''' name, permit type and number, student, grade and class, date, time and period, reason, guardian,
+''' issuer, and the ticket message saved in PermitTicketMessageStore. Errors reach the caller.
+''' </summary>
+Public Class PermitPrinter58mm
+
+    ' 58 mm paper in hundredths of an inch; the printable width leaves 2 mm on each side.
+    Private Const PaperWidth As Integer = 228
+    Private Const SideMargin As Integer = 8
+
+    Public Sub PrintPermit(record As StudentPermitRecord, printerName As String)
+        If record Is Nothing Then Throw New ArgumentNullException(NameOf(record))
+
+        Dim lines = BuildLines(record, PermitTicketMessageStore.LoadMessage())
+
+        Using doc As New PrintDocument()
+            doc.DocumentName = "Permit " & record.PermitNumber
+            doc.PrintController = New StandardPrintController()
+            If Not String.IsNullOrWhiteSpace(printerName) Then doc.PrinterSettings.PrinterName = printerName
+            doc.DefaultPageSettings.Margins = New Margins(SideMargin, SideMargin, 10, 10)
+            doc.DefaultPageSettings.PaperSize = New PaperSize("58mm", PaperWidth, 120 + lines.Count * 24)
+
+            AddHandler doc.PrintPage,
+                Sub(sender As Object, e As PrintPageEventArgs)
+                    DrawTicket(e.Graphics, e.MarginBounds.Left, e.MarginBounds.Top, e.MarginBounds.Width, lines)
+                    e.HasMorePages = False
+                End Sub
+
+            doc.Print()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Each line is (text, bold). Empty optional fields are left out.
+    ''' </summary>
+    Private Shared Function BuildLines(record As StudentPermitRecord, ticketMessage As String) As List(Of Tuple(Of String, Boolean))
+        Dim lines As New List(Of Tuple(Of String, Boolean))
+        Dim add = Sub(text As String, bold As Boolean)
+                      If Not String.IsNullOrWhiteSpace(text) Then lines.Add(Tuple.Create(text.Trim(), bold))
+                  End Sub
+
+        add(record.SchoolName, True)
+        add("إذن " & If(record.PermitType, ""), True)
+        add("رقم الإذن: " & record.PermitNumber, True)
+        add("الطالب: " & record.StudentName, False)
+        add("الصف: " & record.GradeName & "   الفصل: " & record.ClassName, False)
+        add("التاريخ: " & record.PermitDate.ToString("yyyy/MM/dd") & "   الوقت: " & record.PermitTime.ToString("hh:mm tt"), False)
+        If record.PeriodNumber > 0 OrElse Not String.IsNullOrWhiteSpace(record.PeriodName) Then add("الحصة: " & record.PeriodName, False)
+        If Not String.IsNullOrWhiteSpace(record.Reason) Then add("السبب: " & record.Reason, False)
+        If Not String.IsNullOrWhiteSpace(record.GuardianName) Then
+            add("ولي الأمر: " & record.GuardianName & If(String.IsNullOrWhiteSpace(record.GuardianRelation), "", " (" & record.GuardianRelation.Trim() & ")"), False)
+        End If
+        If Not String.IsNullOrWhiteSpace(record.GuardianMobile) Then add("الجوال: " & record.GuardianMobile, False)
+        If Not String.IsNullOrWhiteSpace(record.IssuedBy) Then add("أصدره: " & record.IssuedBy, False)
+        If Not String.IsNullOrWhiteSpace(record.Notes) Then add("ملاحظات: " & record.Notes, False)
+        If Not String.IsNullOrWhiteSpace(ticketMessage) Then add(ticketMessage, True)
+        Return lines
+    End Function
+
+    Private Shared Sub DrawTicket(g As Graphics, left As Integer, top As Integer, width As Integer, lines As List(Of Tuple(Of String, Boolean)))
+        Using regular As New Font("Cairo", 8.0F, FontStyle.Regular),
+              bold As New Font("Cairo", 9.0F, FontStyle.Bold),
+              format As New StringFormat(StringFormatFlags.DirectionRightToLeft) With {.Alignment = StringAlignment.Center}
+            Dim y As Single = top
+            For Each line In lines
+                Dim font = If(line.Item2, bold, regular)
+                Dim size = g.MeasureString(line.Item1, font, width, format)
+                g.DrawString(line.Item1, font, Brushes.Black, New RectangleF(left, y, width, size.Height), format)
+                y += size.Height + 4
+            Next
+            g.DrawLine(Pens.Black, left, y, left + width, y)
+        End Using
+    End Sub
+End Class

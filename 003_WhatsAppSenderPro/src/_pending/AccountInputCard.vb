@@ -1,3 +1,0 @@
-Public Class AccountInputCard
-    Inherits Panel
-End Class

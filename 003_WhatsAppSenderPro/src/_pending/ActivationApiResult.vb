@@ -1,3 +1,0 @@
-Public Class ActivationApiResult
-    Inherits Object
-End Class

@@ -1,4 +1,0 @@
-Namespace Global.zkemkeeper
-    Public Class CZKEM
-    End Class
-End Namespace

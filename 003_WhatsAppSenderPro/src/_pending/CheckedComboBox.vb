@@ -1,3 +1,0 @@
-Public Class CheckedComboBox
-    Inherits ComboBox
-End Class

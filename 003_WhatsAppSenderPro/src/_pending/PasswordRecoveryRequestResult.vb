@@ -1,3 +1,0 @@
-Public Class PasswordRecoveryRequestResult
-    Inherits Object
-End Class

@@ -1,3 +1,0 @@
-Public Class PasswordRecoveryVerifyResult
-    Inherits Object
-End Class

@@ -1,3 +1,0 @@
-Public Class PermitPrinter58mm
-    Inherits Object
-End Class

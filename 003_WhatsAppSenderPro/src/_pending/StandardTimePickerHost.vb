@@ -1,3 +1,0 @@
-Public Class StandardTimePickerHost
-    Inherits Control
-End Class

@@ -1,3 +1,0 @@
-Public Class UserPermissionsRoundedPanel
-    Inherits Panel
-End Class

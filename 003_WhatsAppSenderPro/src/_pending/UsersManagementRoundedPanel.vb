@@ -1,3 +1,0 @@
-Public Class UsersManagementRoundedPanel
-    Inherits Panel
-End Class

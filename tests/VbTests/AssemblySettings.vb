@@ -1,0 +1,2 @@
+' One database on the SQL Server stand-in and fixed ports serve every test: run them one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
