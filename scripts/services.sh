@@ -22,12 +22,12 @@ suite_wait_port() {  # host port seconds
 
 suite_display() {
     if [ -z "${DISPLAY:-}" ]; then
-        export DISPLAY=:99
-        if [ ! -e /tmp/.X11-unix/X99 ]; then
-            Xvfb :99 -screen 0 1600x1000x24 >/dev/null 2>&1 &
-            suite_pids+=($!)
-            sleep 1
-        fi
+        local n=99
+        while [ -e "/tmp/.X$n-lock" ]; do n=$((n + 1)); done
+        Xvfb ":$n" -screen 0 1600x1000x24 -nolisten tcp >/dev/null 2>&1 &
+        suite_pids+=($!)
+        export DISPLAY=":$n"
+        for _ in $(seq 1 50); do [ -e "/tmp/.X11-unix/X$n" ] && break; sleep 0.1; done
     fi
 }
 

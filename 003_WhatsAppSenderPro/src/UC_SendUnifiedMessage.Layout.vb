@@ -241,9 +241,14 @@ Partial Public Class UC_SendUnifiedMessage
             chk.Size = New Size(110, 30)
             chk.Margin = New Padding(4, 2, 4, 2)
         Next
+        ' The rounded region is cut from the size a check has when it is styled, so it is cut again.
+        StyleSendingMethodChecks()
 
         chkRequireAck.SetBounds(fieldRight - 170, y, 170, rowHeight)
         chkRequireReply.SetBounds(chkRequireAck.Left - 178, y, 170, rowHeight)
+        For Each chk In {chkRequireAck, chkRequireReply}
+            If chk.Appearance = Appearance.Button Then StyleOptionCheck(chk)
+        Next
         y += rowHeight + 8
 
         lblResult.SetBounds(m, y, w - m * 2, Math.Max(24, card.ClientSize.Height - y - m))
