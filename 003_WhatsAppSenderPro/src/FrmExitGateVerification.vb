@@ -617,7 +617,7 @@ Public Class FrmExitGateVerification
             Return
         End If
 
-        If AppMsg.Confirm("هل تم التحقق من المستلم وتأكيد خروج الطالب؟") = False Then
+        If AppMsg.Confirm("هل تم التحقق من المستلم وتأكيد خروج الطالب؟") <> DialogResult.Yes Then
             txtPermitCode.Focus()
             Return
         End If

@@ -6,6 +6,11 @@ Imports WhatsAppSenderPro
 ''' as the signed-in principal.
 ''' </summary>
 Public Class UsersTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SecurityManager.SignOut()
+    End Sub
 
     Private Shared Function Field(Of T)(target As Object, name As String) As T
         Return CType(target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(target), T)
