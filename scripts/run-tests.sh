@@ -1,14 +1,18 @@
 #!/usr/bin/env bash
 # Runs every test of a built tree (scripts/test.sh builds it first): starts an X display, the SQL Server stand-in on a
-# fresh data folder with 003's schema script, runs both test projects and ends with one line "N passed, N failed".
+# fresh data folder with 003's schema script and the WhatsApp Web / SMS stand-ins on fresh folders, runs both test
+# projects and ends with one line "N passed, N failed".
 set -uo pipefail
 source "$(dirname "$0")/services.sh"
 cd "$suite_root"
 
 run=$(mktemp -d /tmp/suite-test.XXXXXX)
 suite_display
+suite_sound
 suite_ntlm
+suite_printer
 suite_sql "$run/sqldata" --script "WhatsAppSenderPro=003_WhatsAppSenderPro/src/Database/WhatsAppSenderPro.schema.sql" > "$run/sql.log" 2>&1
+suite_messaging "$run" > "$run/messaging.log" 2>&1
 
 # The runner is copied beside the tests: under Mono, Application.StartupPath is the runner's folder, and 003 looks there
 # for what the build puts beside its exe (libzkfpcsharp.dll, IxteNex.exe, Dashboard/, Database/).

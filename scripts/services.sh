@@ -1,7 +1,10 @@
 # Sourced by the other scripts: starts what the programs need on this machine and stops it on exit.
-#   suite_display         an X display (Xvfb :99) unless DISPLAY is already set
+#   suite_display         an X display (Xvfb on a free number) unless DISPLAY is already set
+#   suite_sound           a null ALSA device, so that Mono's system sounds end
 #   suite_ntlm            NTLM_USER_FILE for Integrated Security through GSSAPI (gss-ntlmssp)
 #   suite_sql DATA [ARGS] the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433 / udp 1434
+#   suite_messaging DATA  the WhatsApp Web and SMS gateway stand-ins on 127.0.0.1:7078 / 7079
+#   suite_printer         a CUPS queue Receipt58 that prints to PDF (cups-pdf), for the 58 mm permit tickets
 suite_root=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 suite_pids=()
 
@@ -22,12 +25,23 @@ suite_wait_port() {  # host port seconds
 
 suite_display() {
     if [ -z "${DISPLAY:-}" ]; then
-        local n=99
-        while [ -e "/tmp/.X$n-lock" ]; do n=$((n + 1)); done
-        Xvfb ":$n" -screen 0 1600x1000x24 -nolisten tcp >/dev/null 2>&1 &
+        # Xvfb takes the first free display number itself (runs started together get different ones)
+        # and writes it once it accepts connections.
+        local number; number=$(mktemp)
+        Xvfb -displayfd 3 -screen 0 1600x1000x24 -nolisten tcp 3>"$number" >/dev/null 2>&1 &
         suite_pids+=($!)
-        export DISPLAY=":$n"
-        for _ in $(seq 1 50); do [ -e "/tmp/.X11-unix/X$n" ] && break; sleep 0.1; done
+        for _ in $(seq 1 100); do [ -s "$number" ] && break; sleep 0.1; done
+        export DISPLAY=":$(tr -d '[:space:]' < "$number")"
+        rm -f "$number"
+    fi
+}
+
+suite_sound() {
+    # No sound card here: ALSA's default device becomes a null sink. Without it every
+    # SystemSounds.*.Play (the exit gate beeps) leaves a Mono thread spinning for the whole run.
+    if [ -z "${ALSA_CONFIG_PATH:-}" ]; then
+        export ALSA_CONFIG_PATH=/tmp/suite-alsa.conf
+        echo 'pcm.!default { type null }' > "$ALSA_CONFIG_PATH"
     fi
 }
 
@@ -43,4 +57,19 @@ suite_sql() {  # data folder, then more stand-in options (e.g. --script Db=file.
     dotnet "$suite_root/stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" --data "$data" "$@" &
     suite_pids+=($!)
     suite_wait_port 127.0.0.1 1433 60
+}
+
+suite_messaging() {  # data folder: the WhatsApp Web (7078) and SMS gateway (7079) stand-ins
+    dotnet "$suite_root/stubs/WhatsAppWeb/bin/Release/net10.0/WhatsAppWebStandIn.dll" --data "$1/whatsapp" &
+    suite_pids+=($!)
+    dotnet "$suite_root/stubs/SmsGateway/bin/Release/net10.0/SmsGatewayStandIn.dll" --data "$1/sms" &
+    suite_pids+=($!)
+    suite_wait_port 127.0.0.1 7078 30 && suite_wait_port 127.0.0.1 7079 30
+}
+
+suite_printer() {
+    pgrep -x cupsd >/dev/null || cupsd
+    for _ in $(seq 1 50); do lpstat -r >/dev/null 2>&1 && break; sleep 0.1; done
+    lpstat -p Receipt58 >/dev/null 2>&1 ||
+        lpadmin -p Receipt58 -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_noopt.ppd
 }

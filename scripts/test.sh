@@ -6,6 +6,8 @@ cd "$(dirname "$0")/.."
 
 build() { dotnet build "$@" -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed (build of $1)"; exit 1; }; }
 build stubs/SqlServer/SqlServer.csproj -c Release
+build stubs/WhatsAppWeb/WhatsAppWeb.csproj -c Release
+build stubs/SmsGateway/SmsGateway.csproj -c Release
 build 001_Services/src/DRAVOVO.Dashboard.Web.csproj
 build tests/VbTests/VbTests.vbproj          # builds 003 and 002 with it
 build tests/DashboardTests/DashboardTests.csproj

@@ -366,7 +366,7 @@ Partial Public Class UC_SendUnifiedMessage
                 ' therefore survive filter changes, and students hidden by the current filter stay
                 ' selected.
                 Dim checked As Boolean = selectedStudents.Any(Function(x) x.ServerStudentId = studentId)
-                dgvStudents.Rows.Add(checked, studentId, row("NationalID").ToString(), studentName, mobileDisplay)
+                dgvStudents.Rows.Add(checked, studentId, row("NationalID").ToString(), studentName, mobileDisplay, gradeName, className)
             End If
         Next
 

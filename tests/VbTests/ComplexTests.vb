@@ -165,7 +165,7 @@ Public Class ComplexTests
         For Each f In Directory.GetFiles(Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0))))
             File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
         Next
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IxteNex.exe"), Path.Combine(folder, "IxteNex.exe"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IxteNex.exe"), Path.Combine(folder, "IxteNex.exe"), True)
         File.WriteAllText(Path.Combine(folder, "notes.txt"), "old")
         Dim zip As Byte()
         Using ms As New MemoryStream()

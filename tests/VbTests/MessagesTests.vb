@@ -143,9 +143,9 @@ Friend NotInheritable Class StandIns
                                   .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
         p.BeginOutputReadLine()
         p.BeginErrorReadLine()
-        Dim stop = Sub(sender As Object, e As EventArgs) If Not p.HasExited Then p.Kill()
-        AddHandler AppDomain.CurrentDomain.DomainUnload, stop
-        AddHandler AppDomain.CurrentDomain.ProcessExit, stop
+        Dim ending = Sub(sender As Object, e As EventArgs) If Not p.HasExited Then p.Kill()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, ending
+        AddHandler AppDomain.CurrentDomain.ProcessExit, ending
         DialogWatcher.PumpUntil(Function() Listening(port), 15000)
     End Sub
 
@@ -246,7 +246,7 @@ Public Class MessagesTests
             Ui.Click(send, "إضافة الكل")
             Ui.Click(send, "التالي")
             Ui.Field(Of TextBox)(send, "txtTitle").Text = "تنبيه"
-            Ui.Field(Of TextBox)(send, "txtBody").Text = "ولي أمر {اسم_الطالب} من {اسم_المدرسة}: اجتماع الغد " & stamp
+            Ui.Field(Of TextBox)(send, "txtBody").Text = "ولي أمر {اسم_الطالب} ({الصف} {الفصل}) من {اسم_المدرسة}: اجتماع الغد " & stamp
             Ui.Field(Of CheckBox)(send, "chkWhatsApp").Checked = True
             Ui.Click(send, "إرسال الرسالة")
             Assert.Contains("تم إرسال الرسائل بنجاح", watcher.AllText)
@@ -255,11 +255,11 @@ Public Class MessagesTests
         Assert.Equal(3, sent.Count)
         For i = 0 To 2
             Dim v = Students(i).Split("|"c)
-            Assert.Contains(sent, Function(r) r.Contains("""to"":""9665" & v(4).Substring(2) & """") AndAlso r.Contains("ولي أمر " & v(1) & " من مدرسة النموذج"))
+            Assert.Contains(sent, Function(r) r.Contains("""to"":""9665" & v(4).Substring(2) & """") AndAlso r.Contains("ولي أمر " & v(1) & " (الأول 1) من مدرسة النموذج"))
         Next
         Dim logs = TestDb.Table("SELECT StudentName, MessageBody, MessageStatus, SendChannel FROM dbo.WhatsAppMessageLogs ORDER BY StudentName")
         Assert.Equal(3, logs.Rows.Count)
-        Assert.All(logs.Rows.Cast(Of DataRow)(), Sub(r) Assert.Equal("ولي أمر " & r(0).ToString() & " من مدرسة النموذج: اجتماع الغد " & stamp & "|accepted|WhatsApp Web", String.Join("|", r(1), r(2), r(3))))
+        Assert.All(logs.Rows.Cast(Of DataRow)(), Sub(r) Assert.Equal("ولي أمر " & r(0).ToString() & " (الأول 1) من مدرسة النموذج: اجتماع الغد " & stamp & "|accepted|WhatsApp Web", String.Join("|", r(1), r(2), r(3))))
     End Sub
 
     ''' <summary>A provider saved on the providers screen with its send URL on the SMS stand-in carries the unified send.</summary>
