@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Runs every test of a built tree (scripts/test.sh builds it first): starts an X display, the SQL Server stand-in on a
 # fresh data folder with 003's schema script and the WhatsApp Web / SMS stand-ins on fresh folders, runs both test
-# projects and ends with one line "N passed, N failed".
+# projects and ends with one line "N passed, N failed". Arguments go to xunit's console runner (e.g. -class VbTests.PermitsTests).
 set -uo pipefail
 source "$(dirname "$0")/services.sh"
 cd "$suite_root"
@@ -16,8 +16,8 @@ suite_messaging "$run" > "$run/messaging.log" 2>&1
 
 # The runner is copied beside the tests: under Mono, Application.StartupPath is the runner's folder, and 003 looks there
 # for what the build puts beside its exe (libzkfpcsharp.dll, IxteNex.exe, Dashboard/, Database/).
-cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/* tests/VbTests/bin/Debug/net48/
-(cd tests/VbTests/bin/Debug/net48 && timeout 2400 mono xunit.console.exe VbTests.dll -xml "$run/vb.xml" -noshadow -verbose)
+cp "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/* tests/VbTests/bin/Debug/net48/
+(cd tests/VbTests/bin/Debug/net48 && timeout 2400 mono xunit.console.exe VbTests.dll -xml "$run/vb.xml" -noshadow -verbose "$@")
 dotnet test tests/DashboardTests/DashboardTests.csproj --no-build --logger "trx;LogFileName=$run/dash.trx"
 
 python3 - "$run/vb.xml" "$run/dash.trx" <<'PY'
