@@ -10,6 +10,22 @@ Public Class PermitsTests
         Ui.Run(main, "SectionTile_Click", New Panel With {.Tag = tag}, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' The ticket drawn as the 58 mm printer draws it carries a QR code that ZXing reads back to the
+    ''' permit number, the number the exit gate confirms.
+    ''' </summary>
+    <Fact>
+    Public Sub PermitTicket_QrCode_ReadsBackToThePermitNumber()
+        Dim record As New StudentPermitRecord With {.PermitNumber = "EX-20250907-12", .PermitType = "خروج", .SchoolName = "مدرسة النموذج", .StudentName = "خالد علي القحطاني"}
+        Dim method = Function(name As String) GetType(PermitPrinter58mm).GetMethod(name, Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+        Using ticket As New Bitmap(220, 600), g = Graphics.FromImage(ticket)
+            g.Clear(Color.White)
+            g.PageUnit = GraphicsUnit.Point
+            method("DrawTicket").Invoke(Nothing, {g, 6.0F, 7.0F, 153.0F, method("BuildLines").Invoke(Nothing, {record, ""}), record.PermitNumber})
+            Assert.Equal(record.PermitNumber, New ZXing.BarcodeReader().Decode(ticket)?.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PeriodTimes_SummerAndWinter_RefuseAnEndBeforeTheStart()
         TestDb.Reset()
