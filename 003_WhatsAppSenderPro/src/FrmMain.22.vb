@@ -232,6 +232,7 @@ Partial Public Class FrmMain
         ' this call.
         AddHandler btnRestore.Click, Sub(s, ev)
                                          RestoreSelectedDeletedTeachers(dgvArchive)
+                                         ShowDeletedTeachersArchive()
                                      End Sub
         pnlPage.Controls.Add(btnRestore)
 

@@ -36,7 +36,7 @@ Partial Public Class FrmMain
                 cn.Open()
 
                 Dim sql As String =
-                "SELECT TeacherID, NationalID, FullName, PhoneNumber, Specialization FROM Teachers WHERE 1 = 1 ORDER BY FullName"
+                "SELECT TeacherID, NationalID, FullName, PhoneNumber, Specialization FROM Teachers WHERE ISNULL(IsActive, 1) = 1 ORDER BY FullName"
 
                 Using cmd As New SqlClient.SqlCommand(sql, cn)
                     Using da As New SqlClient.SqlDataAdapter(cmd)

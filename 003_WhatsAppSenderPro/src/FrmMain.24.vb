@@ -257,7 +257,24 @@ Partial Public Class FrmMain
         ' The audience handlers are attached before the initial SelectedIndex is set further down,
         ' so that first assignment already runs the enable/disable logic.
         AddHandler cmbAnnouncementTarget.SelectedIndexChanged, Sub() UpdateAnnouncementAudienceControls()
-        AddHandler cmbAnnouncementGrade.SelectedIndexChanged, Sub() UpdateAnnouncementAudienceControls()
+        AddHandler cmbAnnouncementGrade.SelectedIndexChanged, Sub()
+                                                                  UpdateAnnouncementAudienceControls()
+                                                                  cmbAnnouncementClass.Items.Clear()
+                                                                  If cmbAnnouncementGrade.SelectedItem Is Nothing Then Return
+                                                                  Try
+                                                                      Using cn As New SqlClient.SqlConnection(ModuleConnection.ConnectionString)
+                                                                          cn.Open()
+                                                                          Using cmd As New SqlClient.SqlCommand("SELECT DISTINCT LTRIM(RTRIM(ClassName)) AS ClassName FROM dbo.WhatsAppContacts WHERE ISNULL(IsActive,1)=1 AND LTRIM(RTRIM(ISNULL(GradeName,N'')))=@GradeName AND LTRIM(RTRIM(ISNULL(ClassName,N'')))<>N'' ORDER BY ClassName", cn)
+                                                                              cmd.Parameters.AddWithValue("@GradeName", cmbAnnouncementGrade.SelectedItem.ToString())
+                                                                              Using rdr = cmd.ExecuteReader
+                                                                                  While rdr.Read() : cmbAnnouncementClass.Items.Add(rdr("ClassName").ToString()) : End While
+                                                                              End Using
+                                                                          End Using
+                                                                      End Using
+                                                                  Catch ex As Exception
+                                                                      AppMsg.Warning("تعذر تحميل الفصول:" & vbCrLf & ex.Message)
+                                                                  End Try
+                                                              End Sub
         AddHandler chkAnnouncementHasExpiry.CheckedChanged, Sub() UpdateAnnouncementPreview()
         AddHandler txtAnnouncementTitle.TextChanged, Sub() UpdateAnnouncementPreview()
         AddHandler txtAnnouncementBody.TextChanged, Sub() UpdateAnnouncementPreview()

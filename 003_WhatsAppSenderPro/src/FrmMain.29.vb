@@ -105,6 +105,14 @@ Partial Public Class FrmMain
 
         selectMenu.Items.Add(New ToolStripSeparator())
 
+        Dim addStageItem As New ToolStripMenuItem()
+        addStageItem.Text = "+ إضافة مرحلة"
+        selectMenu.Items.Add(addStageItem)
+        AddHandler addStageItem.Click,
+            Sub(s, ev)
+                If EnsureComplexSchoolSelected() Then RefreshAfterComplexSchoolSwitch()
+            End Sub
+
         Dim closeItem As New ToolStripMenuItem()
         closeItem.Text = "إغلاق القائمة"
         closeItem.ForeColor = Color.FromArgb(100, 110, 125)

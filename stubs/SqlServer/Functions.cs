@@ -97,7 +97,7 @@ public static class Functions
                 s = FormatStyle(dd, st.Value);
             else if (v is double d) s = d == Math.Floor(d) && Math.Abs(d) < 1e15 ? d.ToString("0.0###############", Inv).TrimEnd('0').TrimEnd('.') : d.ToString("R", Inv);
             else s = Types.ToText(v);
-            if (v is byte[] b) s = Encoding.Unicode.GetString(b);
+            if (v is byte[] b) s = st is 1 or 2 ? (st == 1 ? "0x" : "") + Convert.ToHexString(b) : Encoding.Unicode.GetString(b);
             if (len > 0 && s.Length > len) s = s.Substring(0, (int)len);
             return (object)s;
         });

@@ -52,22 +52,30 @@ Public Class ComplexTests
         If File.Exists(activationFile) Then File.Delete(activationFile)
         Dim stages = {({"الابتدائي", "ابتدائية النور", "T7001"}), ({"المتوسط", "متوسطة النور", "T7002"})}
         Try
-            Using main As New FrmMain(), watcher As New DialogWatcher()
+            Using main As New FrmMain(), steps As New Steps()
                 For Each stage In stages
                     Using cn As New SqlConnection(TestDb.ConnectionString("master")), cmd As New SqlCommand("IF DB_ID(N'DRAVOVO_SCHOOL_" & stage(2) & "') IS NOT NULL DROP DATABASE [DRAVOVO_SCHOOL_" & stage(2) & "];", cn)
                         cn.Open()
                         cmd.ExecuteNonQuery()
                     End Using
-                    ' The entry as the add dialog builds it from the stage, name and ministry number.
-                    Dim entry = Activator.CreateInstance(GetType(FrmMain).GetNestedType("ComplexSchoolEntry", BindingFlags.NonPublic))
-                    entry.StageName = stage(0)
-                    entry.SchoolName = stage(1)
-                    entry.MinistryNumber = stage(2)
-                    entry.StageCode = Run(main, "GetComplexStageCode", stage(0))
-                    entry.StageOrder = Run(main, "GetComplexStageOrder", stage(0))
-                    entry.DatabaseName = Run(main, "BuildComplexSchoolDatabaseName", stage(2))
-                    Run(main, "InsertComplexSchool", entry)
+                    ' Added as a user does, from the stage picker (the switch menu's add entry opens
+                    ' it) and its add dialog, first without the ministry number.
+                    steps.Add(Function(f) f.Text = "اختيار المرحلة - DRAVOVO",
+                              Sub(f)
+                                  Ui.Click(f, "+ إضافة مرحلة")
+                                  Ui.Click(f, "خروج")
+                              End Sub)
+                    steps.Add(Function(f) f.Text = "إضافة مدرسة للمجمع",
+                              Sub(f)
+                                  Ui.All(Of ComboBox)(f).Single().SelectedItem = stage(0)
+                                  Ui.All(Of TextBox)(f)(0).Text = stage(1)
+                                  Ui.Click(f, "حفظ وإضافة")
+                                  Ui.All(Of TextBox)(f)(1).Text = stage(2)
+                                  Ui.Click(f, "حفظ وإضافة")
+                              End Sub)
+                    Assert.False(CBool(Run(main, "EnsureComplexSchoolSelected")))
                 Next
+                Assert.Contains("أدخل الرقم الوزاري", steps.AllText)
 
                 Dim schools = CType(Run(main, "LoadComplexSchools"), IList)
                 Assert.Equal(2, schools.Count)
@@ -76,7 +84,7 @@ Public Class ComplexTests
                     Dim active = CStr(GetType(FrmMain).Assembly.GetType("WhatsAppSenderPro.ModuleConnection").GetProperty("ActiveSchoolDatabase").GetValue(Nothing))
                     Assert.Equal("DRAVOVO_SCHOOL_" & stages(i)(2), active)
                     Assert.Equal(stages(i)(2), ScalarIn(active, "SELECT SchoolCode FROM dbo.SchoolInfo"))
-                    Assert.Contains("تم الانتقال إلى " & stages(i)(0), watcher.AllText)
+                    Assert.Contains("تم الانتقال إلى " & stages(i)(0), steps.AllText)
                 Next
             End Using
             Assert.Equal(2, TestDb.Scalar("SELECT COUNT(*) FROM dbo.ZENLETRA7ComplexSchoolDirectory WHERE ComplexCode=N'CMPTEST7'"))
@@ -105,6 +113,24 @@ Public Class ComplexTests
     End Sub
 
     <Fact>
+    Public Sub GradeAnnouncementIsStoredWithItsGradeAndClass()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Ui.AddStudents("1000000001|سالم أحمد|الأول|1|0501000001", "1000000002|خالد علي|الأول|2|0501000002")
+        Using main As New FrmMain(), watcher As New DialogWatcher()
+            Run(main, "ShowAnnouncementsPage")
+            main.Controls.Find("txtAnnouncementTitle", True)(0).Text = "رحلة الصف الأول"
+            main.Controls.Find("txtAnnouncementBody", True)(0).Text = "يوم الخميس"
+            CType(main.Controls.Find("cmbAnnouncementTarget", True)(0), ComboBox).SelectedIndex = 1
+            CType(main.Controls.Find("cmbAnnouncementGrade", True)(0), ComboBox).SelectedItem = "الأول"
+            CType(main.Controls.Find("cmbAnnouncementClass", True)(0), ComboBox).SelectedItem = "2"
+            Click(main.Controls.Find("btnPublishAnnouncement", True)(0))
+            Assert.Contains("تم حفظ الإعلان", watcher.AllText)
+        End Using
+        Assert.Equal("class|الأول|2", String.Join("|", TestDb.Table("SELECT TargetType, GradeName, ClassName FROM dbo.DRAVOVO_ParentAnnouncements").Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
     Public Sub PendingSecondaryComputersAreApprovedOrRejected()
         TestDb.Reset()
         SignIn.AsAdministrator()
@@ -117,6 +143,8 @@ Public Class ComplexTests
             Dim preview = Find(Of FrmSecondaryDevicesPreview)(main)
             Click(Find(Of Button)(preview, "تحديث الطلبات"))
             Dim grid = Find(Of DataGridView)(preview)
+            ' The key column shows the key hash as hex (CONVERT style 2).
+            Assert.Equal(String.Concat(Enumerable.Repeat("01", 32)), grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) Guid.Parse(CStr(r.Cells(0).Value)) = devices(0)).Cells("بصمة المفتاح").Value)
             For Each item In {(devices(0), "اعتماد", "APPROVED"), (devices(1), "رفض", "REJECTED")}
                 Dim row = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) Guid.Parse(CStr(r.Cells(0).Value)) = item.Item1)
                 grid.CurrentCell = row.Cells(0)

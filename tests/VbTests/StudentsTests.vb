@@ -162,6 +162,27 @@ Public Class StudentsTests
     End Sub
 
     <Fact>
+    Public Sub Teacher_DeletedLeavesTheList_RestoredLeavesTheArchive()
+        ResetDb()
+        SignIn.AsAdministrator()
+        TestDb.Exec("INSERT INTO dbo.Teachers(NationalID,FullName,IsActive) VALUES(N'1122334455',N'أحمد المعلم',1),(N'1122334466',N'سعد المعلم',1)")
+        Using answers As New ModalAnswerer() With {.Answer = DialogResult.Yes}, main As FrmMain = OpenMain()
+            OpenPage(main, "ShowTeachers")
+            Field(Of DataGridView)(main, "dgvTeachersMain").Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("FullName").Value) = "أحمد المعلم").Cells("SelectTeacher").Value = True
+            Invoke(main, "btnDeleteTeacher_Click", main, EventArgs.Empty)
+            BindGrids(main)
+            Assert.Equal({"سعد المعلم"}, Field(Of DataGridView)(main, "dgvTeachersMain").Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("FullName").Value)))
+
+            OpenPage(main, "ShowDeletedTeachersArchive")
+            Find(Of DataGridView)(main, "dgvDeletedTeachersArchive").Rows(0).Cells("SelectTeacher").Value = True
+            Click(Find(Of Button)(main, "btnRestoreDeletedTeachers"))
+            BindGrids(main)
+            Assert.Contains("تم استرجاع عدد 1 معلم", answers.AllText)
+            Assert.Equal(0, Find(Of DataGridView)(main, "dgvDeletedTeachersArchive").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImportStudents_PreviewsTheSheet_AndImportNeedsTheSubscription()
         ResetDb()
         Dim file = Path.Combine(Path.GetTempPath(), "import_" & Guid.NewGuid().ToString("N") & ".xlsx")
