@@ -843,6 +843,9 @@ Public Class FrmImportTeachersExcel
             ' HDR=NO makes the sheet's first row a data row instead of column names, so it shows
             ' in the preview and is ticked for import like any other row. IMEX=1 asks the provider
             ' to read mixed-type columns as text.
+            ' Mono has no OleDb: its OleDbConnection throws from the constructor, and the half-made
+            ' object throws again from its finalizer, which ends the process.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then Throw New PlatformNotSupportedException()
             Using conn As New OleDb.OleDbConnection(connStr)
                 conn.Open()
 

@@ -80,10 +80,12 @@ Partial Public Class FrmMain
                     btnZk9500CompareHaifa.Enabled = True
                 End If
 
+                If lblZk9500TemplateInfo IsNot Nothing Then
                 lblZk9500TemplateInfo.Text =
                 "تم التقاط البصمة بنجاح." & vbCrLf &
                 "حجم القالب: " & templateBufferSize.ToString() & " بايت" & vbCrLf &
                 "أبعاد الصورة: " & zk9500ImageWidth.ToString() & " × " & zk9500ImageHeight.ToString()
+                End If
             End If
 
             ' zk9500CaptureSaved stops a tick that fires after a successful save from saving the

@@ -338,6 +338,9 @@ Partial Public Class FrmMain
         cmbManualAttendanceClass.SelectedIndex = 0
     End Sub
 
+    ''' <summary>True while the loader adds a row, so the grid's CellValueChanged handler leaves its values as read.</summary>
+    Private manualAttendanceGridLoading As Boolean
+
     Private Sub LoadManualAttendanceGrid()
         If dgvManualAttendance Is Nothing Then Exit Sub
         dgvManualAttendance.Rows.Clear()
@@ -441,6 +444,7 @@ Partial Public Class FrmMain
 
                         ' Values must follow the grid's column order. Later code reads the cells
                         ' by the names "AttendanceStatus" and "LateMinutes".
+                        manualAttendanceGridLoading = True
                         dgvManualAttendance.Rows.Add(
                             Convert.ToInt32(rd("ContactID")),
                             Convert.ToString(rd("NationalID")),
@@ -453,6 +457,7 @@ Partial Public Class FrmMain
                             dbLateMins,
                             Convert.ToString(rd("Notes"))
                         )
+                        manualAttendanceGridLoading = False
                     End While
                 End Using
             End Using

@@ -338,8 +338,7 @@ Partial Public Class FrmMain
             AppMsg.Warning("اختر جهازًا من القائمة للحذف")
             Return
         End If
-        ' A Confirm result of 0 cancels the delete.
-        If AppMsg.Confirm("هل تريد حذف جهاز البصمة المحدد؟") = 0 Then Return
+        If AppMsg.Confirm("هل تريد حذف جهاز البصمة المحدد؟") <> DialogResult.Yes Then Return
 
         Using conn As New SqlConnection(ConnectionString)
             conn.Open()

@@ -530,7 +530,7 @@ Partial Public Class FrmMain
         ' shows without an exception.
         AddHandler dgvManualAttendance.DataError, Sub(sender, e) e.ThrowException = False
         AddHandler dgvManualAttendance.CellValueChanged, Sub(sender, e)
-                                                             If e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso dgvManualAttendance.Columns(e.ColumnIndex).Name = "AttendanceStatus" Then
+                                                             If Not manualAttendanceGridLoading AndAlso e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso dgvManualAttendance.Columns(e.ColumnIndex).Name = "AttendanceStatus" Then
                                                                  ' Convert.ToString turns a Nothing cell into "", so
                                                                  ' an empty status is treated as not late.
                                                                  Dim selectedManualStatus As String = Convert.ToString(dgvManualAttendance.Rows(e.RowIndex).Cells("AttendanceStatus").Value).Trim()

@@ -110,6 +110,23 @@ Public Class AttendanceTests
     End Sub
 
     <Fact>
+    Public Sub ManualAttendance_ReopeningASavedDay_KeepsTheLateArrivalTime()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Dim id = MainScreens.AddStudents("1", "1000000001")(0)
+        Dim arrival = Date.Today.AddHours(7).AddMinutes(40)
+        Using watcher As New DialogWatcher(), main = MainScreens.Open()
+            MainScreens.Run(main, "EnsureManualAttendanceTable")
+            TestDb.Exec("INSERT INTO dbo.StudentAttendance(ContactID,AttendanceDate,AttendanceStatus,LateMinutes,FirstPunchTime,SourceName) VALUES(@p0,@p1,N'متأخر',40,@p2,N'Manual')", id, Date.Today, arrival)
+            MainScreens.Run(main, "ShowManualAttendance")
+            Assert.Equal("07:40:00", MainScreens.Field(Of DataGridView)(main, "dgvManualAttendance").Rows(0).Cells("FirstPunchTime").Value)
+            MainScreens.Click(main, "اعتماد وحفظ التحضير")
+            Assert.Contains("عدد الطلاب المحفوظين: 1", watcher.AllText)
+        End Using
+        Assert.Equal(arrival, CDate(TestDb.Scalar("SELECT FirstPunchTime FROM dbo.StudentAttendance WHERE ContactID=@p0", id)))
+    End Sub
+
+    <Fact>
     Public Sub ShiftSettings_SavesTheSchoolDayHours()
         TestDb.Reset()
         SignIn.AsAdministrator()

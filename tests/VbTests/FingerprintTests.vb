@@ -31,6 +31,20 @@ Public Class FingerprintTests
     End Sub
 
     <Fact>
+    Public Sub DeleteTerminal_AnsweredNo_KeepsIt()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        MainScreens.FeedTerminal("127.0.0.1")
+        Using watcher As New DialogWatcher(DialogResult.No), main = MainScreens.Open()
+            MainScreens.AddTerminal(main, "البوابة", "127.0.0.1")
+            MainScreens.Field(Of ListBox)(main, "lstFingerprintDevices").SelectedIndex = 0
+            MainScreens.Click(main, "حذف")
+            Assert.Contains("هل تريد حذف جهاز البصمة المحدد؟", watcher.AllText)
+        End Using
+        Assert.Equal(1, DeviceCount())
+    End Sub
+
+    <Fact>
     Public Sub EnrollFinger_OnTheTerminal_SavesItsTemplate()
         TestDb.Reset()
         SignIn.AsAdministrator()
@@ -69,6 +83,33 @@ Public Class FingerprintTests
         Assert.Equal(Template(3), Encoding.UTF8.GetString(saved))
         Assert.Contains("USER|1000000001|||0|1", MainScreens.TerminalLines("127.0.0.1"))
         Assert.Contains("TEMPLATE|1000000001|3|1|" & Template(3), MainScreens.TerminalLines("127.0.0.1"))
+    End Sub
+
+    <Fact>
+    Public Sub EnrollFinger_OnTheUsbReader_SavesItsTemplate()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Dim student = MainScreens.AddStudents("1", "1000000001")(0)
+        MainScreens.FeedTerminal("127.0.0.1")
+        Dim reader = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "vbtests-zk9500")).FullName
+        IO.File.WriteAllText(IO.Path.Combine(reader, "fingers.txt"), Template(4))
+        Environment.SetEnvironmentVariable("ZK9500_READER_DIR", reader)
+        Using main = MainScreens.Open(), steps As New Steps()
+            MainScreens.AddTerminal(main, "البوابة", "127.0.0.1")
+            MainScreens.Run(main, "ShowStudentFingerprints")
+            MainScreens.Field(Of DataGridView)(main, "dgvStudentFingerprints").Rows(0).Selected = True
+            ' In the hand window: press finger 4, which the reader then gives, and close the window once the capture ends.
+            steps.Add(Function(f) f Is MainScreens.Field(Of Form)(main, "studentFingerprintEnrollForm"),
+                      Sub(hand)
+                          MainScreens.Run(main, "StudentFingerHotspot_Click", hand.Controls.Find("lblStudentFinger4", True)(0), EventArgs.Empty)
+                          DialogWatcher.PumpUntil(Function() Not MainScreens.Field(Of Boolean)(main, "studentFingerprintEnrollmentBusy"))
+                          hand.Close()
+                      End Sub)
+            MainScreens.Click(MainScreens.Field(Of Button)(main, "btnStudentFingerprintUsb"))
+        End Using
+        Environment.SetEnvironmentVariable("ZK9500_READER_DIR", Nothing)
+        Dim saved = CType(TestDb.Scalar("SELECT TemplateData FROM dbo.StudentFingerprints WHERE ContactID=@p0 AND FingerIndex=4", student), Byte())
+        Assert.Equal(Template(4), Encoding.UTF8.GetString(saved))
     End Sub
 
     <Fact>
