@@ -81,10 +81,10 @@ Partial Public Class FrmMain
                 End If
 
                 If lblZk9500TemplateInfo IsNot Nothing Then
-                lblZk9500TemplateInfo.Text =
-                "تم التقاط البصمة بنجاح." & vbCrLf &
-                "حجم القالب: " & templateBufferSize.ToString() & " بايت" & vbCrLf &
-                "أبعاد الصورة: " & zk9500ImageWidth.ToString() & " × " & zk9500ImageHeight.ToString()
+                    lblZk9500TemplateInfo.Text =
+                    "تم التقاط البصمة بنجاح." & vbCrLf &
+                    "حجم القالب: " & templateBufferSize.ToString() & " بايت" & vbCrLf &
+                    "أبعاد الصورة: " & zk9500ImageWidth.ToString() & " × " & zk9500ImageHeight.ToString()
                 End If
             End If
 
