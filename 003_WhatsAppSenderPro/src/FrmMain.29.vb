@@ -928,16 +928,16 @@ Partial Public Class FrmMain
                         New Point(0, 74)
 
                     currentCard.Size =
-                        New Size(w, 112)
+                        New Size(w, 180)
 
                     paymentCard.Location =
-                        New Point(0, 186)
+                        New Point(0, 254)
 
                     paymentCard.Size =
                         New Size(w, 150)
 
                     noteLabel.Location =
-                        New Point(0, 336)
+                        New Point(0, 404)
 
                     noteLabel.Size =
                         New Size(w, 54)
@@ -955,7 +955,7 @@ Partial Public Class FrmMain
                         New Point(cardWidth + gap, 74)
 
                     currentCard.Size =
-                        New Size(cardWidth, 112)
+                        New Size(cardWidth, 180)
 
                     paymentCard.Location =
                         New Point(0, 186)
@@ -970,6 +970,27 @@ Partial Public Class FrmMain
                         New Size(w, 46)
 
                 End If
+
+                ' Inside the current card: the three metrics in one row, the two usage boxes
+                ' under the usage caption. Inside the payment card: the plans button on the
+                ' left of the title row.
+                Dim cw As Integer = currentCard.ClientSize.Width
+                Dim mw As Integer = (cw - 44) \ 3
+                Dim uw As Integer = (cw - 36) \ 2
+
+                headerLabel.Width = cw - 28
+                metricPlan.SetBounds(30 + mw * 2, 34, mw, 54)
+                metricStatus.SetBounds(22 + mw, 34, mw, 54)
+                metricRemaining.SetBounds(14, 34, mw, 54)
+                usageHeader.SetBounds(14, 92, cw - 28, 20)
+                usageStudents.SetBounds(22 + uw, 114, uw, 56)
+                usageUsers.SetBounds(14, 114, uw, 56)
+
+                Dim pw As Integer = paymentCard.ClientSize.Width
+
+                paymentHeader.SetBounds(200, 8, pw - 218, 27)
+                paymentBox.Width = pw - 32
+                btnFeatures.SetBounds(14, 6, 180, 33)
 
             End Sub
 

@@ -327,6 +327,7 @@ Partial Public Class FrmMain
         value.AutoSize = False
         value.Text = "0"
         value.Font = New Font("Cairo", 17.5F, FontStyle.Bold)
+        value.Height = value.PreferredHeight
         value.ForeColor = accentColor
         value.TextAlign = ContentAlignment.MiddleRight
         value.RightToLeft = RightToLeft.No

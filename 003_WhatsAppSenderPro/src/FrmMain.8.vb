@@ -41,6 +41,8 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub FrmMain_Resize(sender As Object, e As EventArgs) Handles Me.Resize
         If Me.WindowState = FormWindowState.Minimized Then Return
+        ' The designer's ClientSize raises Resize before the form's font scaling is applied; Load lays out the sidebar.
+        If Not Me.IsHandleCreated Then Return
 
         ArrangeMainLayout()
         FormatSidebarButtons()

@@ -241,6 +241,7 @@ Public Class FrmStudentEditor
         btnCancel.DialogResult = DialogResult.None
         mainPanel.Controls.Add(btnCancel)
         AddHandler btnCancel.Click, AddressOf btnCancel_Click
+        Me.Height = btnSave.Bottom + 24
 
     End Sub
 

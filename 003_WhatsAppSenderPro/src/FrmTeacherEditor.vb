@@ -235,6 +235,7 @@ Public Class FrmTeacherEditor
         btnCancel.DialogResult = Windows.Forms.DialogResult.None
         pnlMain.Controls.Add(btnCancel)
         AddHandler btnCancel.Click, AddressOf btnCancel_Click
+        Me.Height = btnSave.Bottom + 24
     End Sub
 
     Private Function CreateLabel(textValue As String, x As Integer, y As Integer, w As Integer, h As Integer) As Label

@@ -65,6 +65,18 @@ Public Class ShellTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SidebarEntry_KeepsItsCodedHeight_OnceTheWindowIsShown()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        ' Showing runs Load and then the activation check, which refuses and closes the window.
+        Using watcher As New DialogWatcher(), main As New FrmMain()
+            Dim entry = Find(Of Button)(main, "btnStudents")
+            main.Show()
+            Assert.Equal(29, entry.Height)
+        End Using
+    End Sub
+
     Private Shared Sub FillSchoolInfo(main As FrmMain, name As String, ministryNumber As String, principal As String)
         Click(Find(Of Button)(main, "btnSchoolInfo"))
         Find(Of TextBox)(main, "txtSchoolName").Text = name
