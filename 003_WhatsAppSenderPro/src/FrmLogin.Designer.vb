@@ -5,6 +5,7 @@ Partial Class FrmLogin
     Private picLogo As System.Windows.Forms.PictureBox
     Private lblBrandName As System.Windows.Forms.Label
     Private lblBrandHint As System.Windows.Forms.Label
+    Private lnkPlatformAdmin As System.Windows.Forms.LinkLabel
     Private lblTitle As System.Windows.Forms.Label
     Private lblHint As System.Windows.Forms.Label
     Private lblSchool As System.Windows.Forms.Label

@@ -55,9 +55,13 @@ Public Class FrmLogin
         lblBrandName.SetBounds(10, 220, 250, 44)
         lblBrandHint = New Label() With {.Text = "نظام الإدارة المدرسية", .ForeColor = Color.FromArgb(222, 233, 245), .BackColor = Color.Transparent, .TextAlign = ContentAlignment.MiddleCenter}
         lblBrandHint.SetBounds(10, 266, 250, 30)
+        lnkPlatformAdmin = New LinkLabel() With {.Text = "دخول مدير المنصة", .Font = New Font("Cairo", 7.5F), .LinkColor = Color.FromArgb(222, 233, 245), .BackColor = Color.Transparent, .LinkBehavior = LinkBehavior.HoverUnderline, .TextAlign = ContentAlignment.MiddleLeft}
+        lnkPlatformAdmin.SetBounds(70, 390, 130, 26)
+        AddHandler lnkPlatformAdmin.LinkClicked, Sub() btnLogin_Click(lnkPlatformAdmin, EventArgs.Empty)
         pnlBrand.Controls.Add(picLogo)
         pnlBrand.Controls.Add(lblBrandName)
         pnlBrand.Controls.Add(lblBrandHint)
+        pnlBrand.Controls.Add(lnkPlatformAdmin)
         Controls.Add(pnlBrand)
 
         lblTitle = CreateLabel("تسجيل الدخول", 14.0F, FontStyle.Bold, Navy)
@@ -159,7 +163,7 @@ Public Class FrmLogin
         Cursor = Cursors.WaitCursor
         btnLogin.Enabled = False
         Try
-            SignIn()
+            SignIn(sender Is lnkPlatformAdmin)
         Catch ex As Exception
             ShowStatus("تعذر تسجيل الدخول: " & ex.Message, True)
         Finally
@@ -168,7 +172,11 @@ Public Class FrmLogin
         End Try
     End Sub
 
-    Private Sub SignIn()
+    ''' <summary>
+    ''' The platform administrator signs in with the vendor's server (PlatformAdminAuthService)
+    ''' instead of a local account, then goes on as any other sign-in.
+    ''' </summary>
+    Private Sub SignIn(Optional asPlatformAdmin As Boolean = False)
         Dim reason As String = ""
 
         ' A secondary device asks the main computer for approval on every attempt; only an
@@ -201,10 +209,20 @@ Public Class FrmLogin
             End If
         End If
 
-        ' In a complex the accounts live in the directory database, not in the school's own.
-        Dim result As AuthenticationResult = SecurityManager.Authenticate(
-            txtUserName.Text, txtPassword.Text, Environment.MachineName,
-            If(complexMode, ModuleConnection.ComplexDirectoryConnectionString, Nothing))
+        Dim result As AuthenticationResult
+        If asPlatformAdmin Then
+            Dim adminResult As PlatformAdminLoginResult = PlatformAdminAuthService.Login(txtUserName.Text, txtPassword.Text, If(school Is Nothing, ModuleConnection.ActiveSchoolName, school.SchoolName))
+            result = New AuthenticationResult With {.Success = adminResult.Success, .Message = adminResult.Message}
+            If adminResult.Success Then
+                SecurityManager.ActivatePlatformAdministrator(adminResult.FullName, adminResult.UserName, adminResult.Token, adminResult.ExpiresAtUtc)
+                result.User = SecurityManager.CurrentUser
+            End If
+        Else
+            ' In a complex the accounts live in the directory database, not in the school's own.
+            result = SecurityManager.Authenticate(
+                txtUserName.Text, txtPassword.Text, Environment.MachineName,
+                If(complexMode, ModuleConnection.ComplexDirectoryConnectionString, Nothing))
+        End If
         If Not result.Success Then
             ShowStatus(result.Message, True)
             txtPassword.Clear()
@@ -215,6 +233,7 @@ Public Class FrmLogin
         If complexMode Then
             If Not CheckComplexUserSchoolAccess(result.User.UserID, result.User.RoleCode, school.MinistryNumber, reason) Then
                 SecurityManager.SignOut()
+                SecurityManager.RecordRefusedLogin(result.User.UserID, reason, ModuleConnection.ComplexDirectoryConnectionString)
                 ShowStatus(reason, True)
                 Return
             End If

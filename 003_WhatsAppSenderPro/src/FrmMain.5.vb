@@ -439,6 +439,7 @@ Partial Public Class FrmMain
         startupLoadingCompleted = True
         StartPlatformPresenceTimer()
         OpenScreenWithWait("جاري تشغيل النظام وتحميل البيانات...", AddressOf LoadApplicationStartup)
+        ScheduleZenletra7ReleaseNotesAfterLoading()
     End Sub
 
     Private Sub LoadApplicationStartup()

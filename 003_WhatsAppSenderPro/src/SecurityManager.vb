@@ -1809,6 +1809,24 @@ WHERE U.UserID = @UserID;"
         End Try
     End Sub
 
+    ''' <summary>
+    ''' For a sign-in refused after Authenticate succeeded (a complex school the user may not open):
+    ''' the success row just written for the user becomes a failure with the refusal's message.
+    ''' </summary>
+    Public Shared Sub RecordRefusedLogin(userID As Integer, messageText As String, Optional historyConnectionString As String = Nothing)
+        Try
+            Using con As New SqlConnection(If(String.IsNullOrWhiteSpace(historyConnectionString), ModuleConnection.ConnectionString, historyConnectionString))
+                con.Open()
+                Using cmd As New SqlCommand("UPDATE dbo.SystemLoginHistory SET IsSuccessful = 0, Message = @Message WHERE LoginID = (SELECT MAX(LoginID) FROM dbo.SystemLoginHistory WHERE UserID = @UserID AND IsSuccessful = 1);", con)
+                    cmd.Parameters.Add("@UserID", SqlDbType.Int).Value = userID
+                    AddNullableStringParameter(cmd, "@Message", 500, messageText)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        Catch
+        End Try
+    End Sub
+
     Private Shared Sub ExecuteSql(con As SqlConnection, sql As String)
         Using cmd As New SqlCommand(sql, con)
             ' The longer timeout is for the schema DDL run at startup.

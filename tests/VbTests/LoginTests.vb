@@ -48,6 +48,38 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub PlatformAdminSignIn_WithEmptyFields_IsRefusedWithTheCodesMessage()
+        TestDb.Reset()
+        Using watcher As New DialogWatcher(), login As New FrmLogin()
+            login.Show()
+            Application.DoEvents()
+            Dim link = Field(Of LinkLabel)(login, "lnkPlatformAdmin")
+            GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})
+            Assert.Equal("يرجى إدخال اسم المستخدم وكلمة المرور.", Field(Of Label)(login, "lblStatus").Text)
+            Assert.Null(SecurityManager.CurrentUser)
+            Assert.Empty(Application.OpenForms.OfType(Of FrmMain)())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComplexUserRefusedASchool_LeavesNoSuccessfulHistoryRow()
+        TestDb.Reset()
+        SignIn.CreateAdministrator()
+        ' A complex activation whose one school is this database; the user is made an attendance
+        ' officer with no grant for it.
+        TestDb.Exec("UPDATE dbo.SystemSettings SET SettingValue=N'CMPTST' WHERE SettingName=N'PlatformActivationSchoolCode';" &
+                    "INSERT INTO dbo.ZENLETRA7ComplexSchoolDirectory(ComplexCode,MinistryNumber,SchoolName,DatabaseName,SortOrder,IsEnabled) VALUES(N'CMPTST',N'111',N'ابتدائية',@p0,1,1);" &
+                    "UPDATE dbo.SystemUsers SET RoleID=(SELECT RoleID FROM dbo.SystemRoles WHERE RoleCode=N'ATTENDANCE_OFFICER') WHERE UserName=@p1;", TestDb.Database, SignIn.AdminUserName)
+        Using watcher As New DialogWatcher(), login As New FrmLogin()
+            SubmitLogin(login, SignIn.AdminUserName, SignIn.AdminPassword)
+            Assert.Contains("غير مسموحة", Field(Of Label)(login, "lblStatus").Text)
+            Assert.Null(SecurityManager.CurrentUser)
+            Assert.Equal(0, CInt(TestDb.Scalar("SELECT COUNT(*) FROM dbo.SystemLoginHistory WHERE UserName=@p0 AND IsSuccessful=1", SignIn.AdminUserName)))
+            Assert.Equal(1, CInt(TestDb.Scalar("SELECT COUNT(*) FROM dbo.SystemLoginHistory WHERE UserName=@p0 AND IsSuccessful=0 AND Message LIKE N'%غير مسموحة%'", SignIn.AdminUserName)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FifthWrongPassword_LocksTheAccount_EvenForTheRightPassword()
         TestDb.Reset()
         SignIn.CreateAdministrator()

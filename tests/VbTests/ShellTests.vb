@@ -65,6 +65,45 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Application.ProductVersion is the entry assembly's: in this run the xunit runner's
+    ''' ("2.9.3+commit"), which the notes skip. A second application domain has no entry assembly,
+    ''' so there it is the program's own; the notes are opened twice there.
+    ''' </summary>
+    <Fact>
+    Public Sub ReleaseNotes_OpenOncePerVersion()
+        Dim domain = AppDomain.CreateDomain("notes", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.DoCallBack(AddressOf OpenReleaseNotesTwice)
+            Dim seen = CStr(domain.GetData("notes")).Split("|"c)
+            Assert.Contains("تم تحديث المنصة إلى الإصدار 1.0.2", seen(0))
+            Assert.Equal("", seen(1))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    Private Shared Sub OpenReleaseNotesTwice()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\DRAVOVO\Desktop")
+            key.DeleteValue("LastReleaseNotesVersion", False)
+        End Using
+        Dim seen As New List(Of String)
+        For attempt = 1 To 2
+            Using main = OpenMain()
+                ' As FrmMain_Shown does once the activation check has passed.
+                GetType(FrmMain).GetField("startupLoadingCompleted", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, True)
+                main.Show()
+                Invoke(main, "ScheduleZenletra7ReleaseNotesAfterLoading")
+                Dim notes = Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "DRAVOVO - ما الجديد")
+                seen.Add(If(DialogWatcher.PumpUntil(Function() notes() IsNot Nothing, 3000), FirstWhere(notes(), Function(c) c.Text.Contains("الإصدار")).Text, ""))
+                notes()?.Close()
+            End Using
+        Next
+        AppDomain.CurrentDomain.SetData("notes", String.Join("|", seen))
+    End Sub
+
     Private Shared Sub FillSchoolInfo(main As FrmMain, name As String, ministryNumber As String, principal As String)
         Click(Find(Of Button)(main, "btnSchoolInfo"))
         Find(Of TextBox)(main, "txtSchoolName").Text = name
