@@ -419,6 +419,7 @@ Partial Public Class FrmMain
     AnchorStyles.Bottom Or
     AnchorStyles.Left Or
     AnchorStyles.Right
+        page.Controls.Add(dgvGroups)
         dgvGroups.DataSource = GetGroupsTable()
         StyleModernGrid(dgvGroups)
         If dgvGroups.Columns.Contains("GroupName") Then
@@ -439,7 +440,6 @@ Partial Public Class FrmMain
             End With
         End If
 
-        page.Controls.Add(dgvGroups)
         Dim buttonsY As Integer = page.Height - 80
         Dim btnHeight As Integer = 40
         Dim btnWidth As Integer = 130

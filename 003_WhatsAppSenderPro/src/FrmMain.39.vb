@@ -320,7 +320,7 @@ Partial Public Class FrmMain
                 sqlText.AppendLine("SUM(CASE WHEN ISNULL(SendChannel, 'WhatsApp') = 'AppNotification' AND ISNULL(AppReadStatus, N'لم يتم الاطلاع') = N'تم الاطلاع' THEN 1 ELSE 0 END) AS ViewedMessages,")
                 sqlText.AppendLine("SUM(CASE WHEN ISNULL(SendChannel, 'WhatsApp') = 'AppNotification' AND ISNULL(AppReadStatus, N'لم يتم الاطلاع') <> N'تم الاطلاع' THEN 1 ELSE 0 END) AS NotViewedMessages,")
                 sqlText.AppendLine("SUM(CASE WHEN ISNULL(SendChannel, 'WhatsApp') = 'AppNotification' THEN 1 ELSE 0 END) AS AppMessages,")
-                sqlText.AppendLine("SUM(CASE WHEN ISNULL(SendChannel, 'WhatsApp') = 'WhatsApp' THEN 1 ELSE 0 END) AS WhatsAppMessages,")
+                sqlText.AppendLine("SUM(CASE WHEN LTRIM(RTRIM(ISNULL(SendChannel, 'WhatsApp'))) IN ('WhatsApp', 'WhatsApp Web', 'WhatsApp Cloud') THEN 1 ELSE 0 END) AS WhatsAppMessages,")
                 sqlText.AppendLine("SUM(CASE WHEN ISNULL(SendChannel, 'WhatsApp') = 'SMS' THEN 1 ELSE 0 END) AS SmsMessages")
                 sqlText.AppendLine("FROM WhatsAppMessageLogs")
                 sqlText.AppendLine("WHERE SentAt >= @DateFrom AND SentAt < @DateTo")

@@ -214,13 +214,22 @@ Public Class MessagesTests
     Public Sub Groups_ListEachGroupWithItsStudentCount()
         TestDb.Reset()
         SignIn.AsAdministrator()
-        Ui.AddStudents(Students)
-        TestDb.Exec("UPDATE dbo.WhatsAppContacts SET GroupName = GradeName + N' - ' + ClassName WHERE NationalID <> @p0", "1000000005")
-        Using main = Ui.Main()
+        Using main = Ui.Main(), watcher As New DialogWatcher()
+            ' Saved in the student editor, as its add button opens it behind the platform check.
+            For Each student In Students
+                Using editor As New FrmStudentEditor()
+                    editor.Show()
+                    Dim v = student.Split("|"c)
+                    For i = 0 To 4
+                        Ui.Field(Of TextBox)(editor, {"txtNationalID", "txtFullName", "txtGradeName", "txtClassName", "txtPhoneNumber"}(i)).Text = v(i)
+                    Next
+                    Ui.Run(editor, "btnSave_Click", editor, EventArgs.Empty)
+                End Using
+            Next
             Ui.Run(main, "ShowGroups")
             Dim grid = Ui.All(Of DataGridView)(main).Single(Function(g) g.Name = "dgvGroups")
-            Dim rows = CType(grid.DataSource, DataTable).Rows.Cast(Of DataRow)().Select(Function(r) r("GroupName").ToString() & "=" & r("StudentsCount").ToString())
-            Assert.Equal({"الأول - 1=3", "الأول - 2=1", "بدون مجموعة=1"}, rows.OrderBy(Function(s) s, StringComparer.Ordinal))
+            Assert.Equal({"اسم المجموعة", "عدد الطلاب"}, grid.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.HeaderText))
+            Assert.Equal({"الأول=4", "الثاني=1"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(0).Value.ToString() & "=" & r.Cells(1).Value.ToString()))
             Assert.Equal("عدد المجموعات: 2", Ui.All(Of Label)(main).Single(Function(l) l.Name = "lblGroupsCount").Text)
         End Using
     End Sub
@@ -315,14 +324,26 @@ Public Class MessagesTests
     Public Sub MessageStatistics_CountTheLoggedMessagesByChannel()
         TestDb.Reset()
         SignIn.AsAdministrator()
-        For Each channel In {"SMS", "SMS", "WhatsApp", "WhatsApp Web"}
-            TestDb.Exec("INSERT INTO dbo.WhatsAppMessageLogs(PhoneNumber, MessageStatus, SentAt, SendChannel) VALUES(N'0501000001', N'accepted', @p0, @p1)", Date.Now, channel)
+        For Each sentAt In {Date.Now, Date.Now, Date.Today.AddDays(-40)}
+            TestDb.Exec("INSERT INTO dbo.WhatsAppMessageLogs(PhoneNumber, MessageStatus, SentAt, SendChannel) VALUES(N'0501000001', N'accepted', @p0, N'SMS')", sentAt)
         Next
-        TestDb.Exec("INSERT INTO dbo.WhatsAppMessageLogs(PhoneNumber, MessageStatus, SentAt, SendChannel) VALUES(N'0501000001', N'accepted', @p0, N'SMS')", Date.Today.AddDays(-40))
+        Ui.AddStudents(Students(0), Students(1))
+        StandIns.Ensure("WhatsAppWeb", 7078)
+        Dim device = Text.RegularExpressions.Regex.Match(StandIns.Http("POST", "http://127.0.0.1:7078/api/devices/new", "{""name"":""جوال المدرسة""}"), """deviceId"":(\d+)").Groups(1).Value
+        StandIns.Http("POST", "http://127.0.0.1:7078/api/devices/" & device & "/link", "{""phone"":""966555000111""}")
         Using main = Ui.Main(), watcher As New DialogWatcher()
+            Dim send = Ui.UnifiedSend(main)
+            Ui.Click(send, "إضافة الكل")
+            Ui.Click(send, "التالي")
+            Ui.Field(Of TextBox)(send, "txtTitle").Text = "تنبيه"
+            Ui.Field(Of TextBox)(send, "txtBody").Text = "اجتماع الغد"
+            Ui.Field(Of CheckBox)(send, "chkWhatsApp").Checked = True
+            Ui.Click(send, "إرسال الرسالة")
+            Assert.Contains("تم إرسال الرسائل بنجاح", watcher.AllText)
+            watcher.Seen.Clear()
             Ui.Run(main, "SectionTile_Click", New Panel With {.Tag = "MSG_LOGS"}, EventArgs.Empty)
             Assert.Equal("", watcher.AllText)
-            Assert.Equal("4|4|2", String.Join("|", {"lblStatTotalMessages", "lblStatTodayMessages", "lblStatSmsMessages"}.Select(Function(n) Ui.Field(Of Label)(main, n).Text)))
+            Assert.Equal("4|4|2|2", String.Join("|", {"lblStatTotalMessages", "lblStatTodayMessages", "lblStatSmsMessages", "lblStatWhatsAppMessages"}.Select(Function(n) Ui.Field(Of Label)(main, n).Text)))
         End Using
     End Sub
 
