@@ -104,8 +104,6 @@ public sealed class DashboardTests : IDisposable
         {
             if (batch.Trim() != "") Exec(ActiveDb, batch);
         }
-        // StudentAttendance as 003 creates it (FrmMain.51.vb EnsureManualAttendanceTable).
-        Exec(ActiveDb, "CREATE TABLE dbo.StudentAttendance (AttendanceID INT IDENTITY(1,1) NOT NULL PRIMARY KEY, ContactID INT NOT NULL, AttendanceDate DATE NOT NULL, AttendanceStatus NVARCHAR(20) NOT NULL);");
         Exec(ActiveDb, "INSERT INTO dbo.SchoolInfo (SchoolName, SchoolCode) VALUES (@p0, @p1);", "مدرسة الثانية", "90002");
         foreach (var (name, phone, active) in new[] { ("طالب 1", "0500000001", true), ("طالب 2", "0500000002", true), ("طالب 3", "0500000003", true), ("طالب 4", "0500000004", false) })
         {

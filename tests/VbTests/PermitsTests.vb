@@ -34,6 +34,41 @@ Public Class PermitsTests
     End Sub
 
     ''' <summary>
+    ''' Before the exit gate has scanned anything: the students-outside list opens empty and the return
+    ''' search finds no open exit for the student.
+    ''' </summary>
+    <Fact>
+    Public Sub StudentsOutside_AndTheReturnSearch_OpenBeforeAnyGateScan()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Ui.AddStudents("1000000002|خالد علي القحطاني|الأول|1|0501000002")
+        Dim outside As New List(Of String), returnStatus = ""
+        Using main = Ui.Main(), steps As New Steps()
+            steps.Add(Function(f) TypeOf f Is FrmStudentPermits,
+                      Sub(f)
+                          Ui.Click(f, "الطلاب خارج المدرسة")
+                          Ui.Click(f, "تسجيل رجوع طالب")
+                          f.Close()
+                      End Sub)
+            steps.Add(Function(f) f.Controls.Count > 0 AndAlso Ui.All(Of Label)(f).Any(Function(l) l.Text = "الطلاب خارج المدرسة الآن"),
+                      Sub(f)
+                          outside.Add(Ui.All(Of DataGridView)(f).Single().Rows.Count.ToString())
+                          f.Close()
+                      End Sub)
+            steps.Add(Function(f) f.Controls.Count > 0 AndAlso Ui.All(Of Button)(f).Any(Function(b) b.Text = "تسجيل الرجوع"),
+                      Sub(f)
+                          Ui.All(Of TextBox)(f).Single().Text = "1000000002"
+                          Ui.Click(f, "بحث")
+                          returnStatus = String.Join("|", Ui.All(Of Label)(f).Select(Function(l) l.Text))
+                          f.Close()
+                      End Sub)
+            Tile(main, "STUDENT_PERMISSION")
+        End Using
+        Assert.Equal({"0"}, outside)
+        Assert.Contains("لا يوجد إذن خروج مؤكد لهذا الطالب اليوم", returnStatus)
+    End Sub
+
+    ''' <summary>
     ''' An exit permit found by name is saved and printed; the gate confirms it once by its number; the
     ''' student is then listed outside the school until the return is recorded.
     ''' </summary>

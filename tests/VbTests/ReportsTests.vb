@@ -78,7 +78,6 @@ Public Class ReportsTests
         Dim outOfRange = AddStudent("1022222222", "خالد يوسف", "الأول", "1", "966509998877")
         Dim file = TempFile(".xlsx")
         Using answers As New ModalAnswerer With {.FilePath = file}, main As FrmMain = StudentsTests.OpenMain()
-            StudentsTests.Invoke(main, "EnsureManualAttendanceTable")
             TestDb.Exec("INSERT INTO dbo.StudentAttendance(ContactID,AttendanceDate,AttendanceStatus,LateMinutes) VALUES(@p0,@p1,N'متأخر',12),(@p2,@p3,N'حاضر',0)",
                         inRange, New Date(2025, 3, 10), outOfRange, New Date(2025, 4, 20))
 
@@ -98,6 +97,21 @@ Public Class ReportsTests
             Assert.DoesNotContain("خالد يوسف", texts)
         End Using
         IO.File.Delete(file)
+    End Sub
+
+    ''' <summary>The late-students report opened before the permits and period-times screens have run.</summary>
+    <Fact>
+    Public Sub LateStudentsReport_OnAFreshDatabase_ListsTheLateEntries()
+        StudentsTests.ResetDb()
+        Dim student = AddStudent("1012345678", "سالم أحمد", "الأول", "1", "966501112233")
+        TestDb.Exec("INSERT INTO dbo.StudentPermits(PermitNumber,ContactID,PermitType,PermitDate,PermitTime,PeriodNumber,PeriodName,Reason) VALUES(N'IN-1',@p0,N'دخول',@p1,@p2,1,N'الحصة الأولى',N'حضور متأخر')",
+                    student, Date.Today, Date.Now)
+        Using watcher As New DialogWatcher(), main As FrmMain = StudentsTests.OpenMain()
+            Ui.Run(main, "SectionTile_Click", New Panel With {.Tag = "REPORT_LATE_STUDENTS"}, EventArgs.Empty)
+            Dim report = Ui.Loaded(Ui.All(Of FrmLateStudentsReport)(main).Single())
+            Assert.Equal("", watcher.AllText)
+            Assert.Equal("سالم أحمد", Ui.Field(Of DataGridView)(report, "dgvReport").Rows(0).Cells("StudentName").Value)
+        End Using
     End Sub
 
     <Fact>

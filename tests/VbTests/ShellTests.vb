@@ -65,6 +65,23 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The statistics the main window shows after three idle minutes, on a database where no
+    ''' attendance screen has run yet.
+    ''' </summary>
+    <Fact>
+    Public Sub IdleStatistics_OnAFreshDatabase_LoadTheirFigures()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Ui.AddStudents("1000000001|سالم أحمد الحربي|الأول|1|0501000001", "1000000002|خالد علي القحطاني|الأول|1|0501000002")
+        TestDb.Exec("INSERT INTO dbo.WhatsAppMessageLogs(PhoneNumber, MessageStatus, SentAt, SendChannel) VALUES(N'0501000001', N'accepted', @p0, N'SMS')", Date.Now)
+        Using watcher As New DialogWatcher(), main = OpenMain()
+            Invoke(main, "ShowSystemStatisticsOverlay", True)
+            Assert.StartsWith("آخر تحديث", Ui.Field(Of Label)(main, "lblSystemStatsLastUpdate").Text)
+            Assert.Equal("2|0|1", String.Join("|", {"lblSystemStatsStudents", "lblSystemStatsPresent", "lblSystemStatsMessagesToday"}.Select(Function(n) Ui.Field(Of Label)(main, n).Text)))
+        End Using
+    End Sub
+
     Private Shared Sub FillSchoolInfo(main As FrmMain, name As String, ministryNumber As String, principal As String)
         Click(Find(Of Button)(main, "btnSchoolInfo"))
         Find(Of TextBox)(main, "txtSchoolName").Text = name

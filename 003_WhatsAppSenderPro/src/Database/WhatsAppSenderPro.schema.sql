@@ -294,6 +294,127 @@ ALTER TABLE dbo.Zenletra7AttendanceDayModes ADD
     CreatedAt DATETIME NULL;
 GO
 
+-- The program creates the tables below on first use of one screen, but other jobs read them
+-- before that screen has ever run. Created here as the program creates them.
+
+-- Read by the idle statistics, the attendance report, the Noor upload and the dashboard; created
+-- by the manual attendance and fingerprint-pull screens.
+IF OBJECT_ID(N'dbo.StudentAttendance', N'U') IS NULL
+CREATE TABLE dbo.StudentAttendance (
+    AttendanceID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ContactID INT NOT NULL,
+    AttendanceDate DATE NOT NULL,
+    AttendanceStatus NVARCHAR(20) NOT NULL,
+    LateMinutes INT NOT NULL CONSTRAINT DF_StudentAttendance_LateMinutes DEFAULT(0),
+    FirstPunchTime DATETIME NULL,
+    LastPunchTime DATETIME NULL,
+    DeviceID INT NULL,
+    Notes NVARCHAR(500) NULL,
+    SourceName NVARCHAR(30) NOT NULL CONSTRAINT DF_StudentAttendance_Source DEFAULT(N'Manual'),
+    CreatedAt DATETIME NOT NULL CONSTRAINT DF_StudentAttendance_CreatedAt DEFAULT(GETDATE()),
+    UpdatedAt DATETIME NULL,
+    CONSTRAINT UQ_StudentAttendance_ContactDate UNIQUE(ContactID, AttendanceDate)
+);
+GO
+
+-- Read by the students-outside list and the return search; created by the exit gate's first scan
+-- or the exit-gate report.
+IF OBJECT_ID(N'dbo.StudentPermitGateLog', N'U') IS NULL
+BEGIN
+    CREATE TABLE dbo.StudentPermitGateLog (
+        GateLogID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+        PermitID INT NULL,
+        ContactID INT NULL,
+        PermitNumber NVARCHAR(100) NOT NULL DEFAULT(N''),
+        StudentName NVARCHAR(250) NOT NULL DEFAULT(N''),
+        ScannedAt DATETIME NOT NULL DEFAULT(GETDATE()),
+        ConfirmedAt DATETIME NULL,
+        OperationResult NVARCHAR(30) NOT NULL,
+        IsConfirmed BIT NOT NULL DEFAULT(0),
+        RejectReason NVARCHAR(500) NOT NULL DEFAULT(N''),
+        GateUser NVARCHAR(150) NOT NULL DEFAULT(N''),
+        GateDevice NVARCHAR(150) NOT NULL DEFAULT(N''),
+        IPAddress NVARCHAR(60) NOT NULL DEFAULT(N'')
+    );
+    CREATE INDEX IX_StudentPermitGateLog_ScannedAt ON dbo.StudentPermitGateLog(ScannedAt);
+    CREATE INDEX IX_StudentPermitGateLog_PermitNumber ON dbo.StudentPermitGateLog(PermitNumber);
+END;
+GO
+
+-- Read by the late-students report; created by the permits and period-times screens.
+IF OBJECT_ID(N'dbo.SchoolPeriods', N'U') IS NULL
+BEGIN
+    CREATE TABLE dbo.SchoolPeriods (
+        PeriodID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+        ScheduleType NVARCHAR(20) NOT NULL,
+        PeriodNumber INT NOT NULL,
+        PeriodName NVARCHAR(100) NOT NULL,
+        StartTime TIME(0) NOT NULL,
+        EndTime TIME(0) NOT NULL,
+        IsActive BIT NOT NULL DEFAULT(1),
+        CreatedAt DATETIME NOT NULL DEFAULT(GETDATE()),
+        UpdatedAt DATETIME NULL
+    );
+    CREATE UNIQUE INDEX UX_SchoolPeriods_Schedule_Period ON dbo.SchoolPeriods(ScheduleType, PeriodNumber);
+END;
+GO
+
+-- Read by the permits screen's fingerprint entry and the USB reader's identification; created by
+-- the student fingerprints, device sync and duplicate scan screens.
+IF OBJECT_ID(N'dbo.StudentFingerprints', N'U') IS NULL
+CREATE TABLE dbo.StudentFingerprints (
+    StudentFingerprintID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ContactID INT NOT NULL,
+    NationalID NVARCHAR(20) NOT NULL,
+    DeviceID INT NOT NULL,
+    FingerIndex INT NOT NULL,
+    TemplateData VARBINARY(MAX) NULL,
+    RegisteredAt DATETIME NOT NULL CONSTRAINT DF_StudentFingerprints_RegisteredAt DEFAULT(GETDATE()),
+    IsActive BIT NOT NULL CONSTRAINT DF_StudentFingerprints_IsActive DEFAULT(1),
+    CONSTRAINT UQ_StudentFingerprints_DeviceStudentFinger UNIQUE(DeviceID, NationalID, FingerIndex)
+);
+GO
+
+-- Read by the USB reader's identification; created by the fingerprint device screens.
+IF OBJECT_ID(N'dbo.FingerprintDevices', N'U') IS NULL
+BEGIN
+    CREATE TABLE dbo.FingerprintDevices (
+        DeviceID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+        DeviceName NVARCHAR(150) NOT NULL,
+        DeviceModel NVARCHAR(100) NULL,
+        DeviceType NVARCHAR(50) NOT NULL,
+        IPAddress NVARCHAR(50) NOT NULL,
+        PortNumber INT NOT NULL CONSTRAINT DF_FingerprintDevices_Port DEFAULT(4370),
+        MachineNumber INT NOT NULL CONSTRAINT DF_FingerprintDevices_Machine DEFAULT(1),
+        CommPassword NVARCHAR(100) NULL,
+        IsActive BIT NOT NULL CONSTRAINT DF_FingerprintDevices_Active DEFAULT(1),
+        LastConnectionStatus NVARCHAR(30) NULL,
+        LastConnectionAt DATETIME NULL,
+        LastPullAt DATETIME NULL,
+        CreatedAt DATETIME NOT NULL CONSTRAINT DF_FingerprintDevices_Created DEFAULT(GETDATE()),
+        UpdatedAt DATETIME NULL
+    );
+    CREATE UNIQUE INDEX UX_FingerprintDevices_IP_Port ON dbo.FingerprintDevices(IPAddress, PortNumber);
+END;
+GO
+
+-- Read by the device sync that follows an activation or a recovery; created when the main window
+-- starts.
+IF OBJECT_ID(N'dbo.SchoolDevices', N'U') IS NULL
+BEGIN
+    CREATE TABLE dbo.SchoolDevices (
+        DeviceID INT IDENTITY(1,1) NOT NULL CONSTRAINT PK_SchoolDevices PRIMARY KEY,
+        DeviceKey NVARCHAR(200) NOT NULL,
+        DeviceName NVARCHAR(150) NOT NULL,
+        DeviceType NVARCHAR(20) NOT NULL,
+        RustDeskId NVARCHAR(50) NULL,
+        LastSeenAt DATETIME2 NOT NULL CONSTRAINT DF_SchoolDevices_LastSeenAt DEFAULT SYSUTCDATETIME(),
+        CreatedAt DATETIME2 NOT NULL CONSTRAINT DF_SchoolDevices_CreatedAt DEFAULT SYSUTCDATETIME()
+    );
+    CREATE UNIQUE INDEX UX_SchoolDevices_DeviceKey ON dbo.SchoolDevices(DeviceKey);
+END;
+GO
+
 -- Brings the school's newest subscription up to date with today and returns it: ACTIVE until
 -- EndDate, GRACE for GraceDays after it, EXPIRED after that; SUSPENDED stays as it is.
 IF OBJECT_ID(N'dbo.sp_UpdateAndGetSchoolSubscription', N'P') IS NOT NULL
