@@ -7,6 +7,7 @@ source "$(dirname "$0")/services.sh"
 cd "$suite_root"
 
 run=$(mktemp -d /tmp/suite-test.XXXXXX)
+suite_loopback || exit 1
 suite_display
 suite_sound
 suite_ntlm

@@ -5,6 +5,7 @@
 #   suite_sql DATA [ARGS] the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1:1433 / udp 1434
 #   suite_messaging DATA  the WhatsApp Web and SMS gateway stand-ins on 127.0.0.1:7078 / 7079
 #   suite_printer         a CUPS queue Receipt58 that prints to PDF (cups-pdf), for the 58 mm permit tickets
+#   suite_loopback        the fixed addresses 003 names (192.168.100.116, 203.0.113.10) on this machine's loopback
 suite_root=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 suite_pids=()
 
@@ -72,4 +73,14 @@ suite_printer() {
     for _ in $(seq 1 50); do lpstat -r >/dev/null 2>&1 && break; sleep 0.1; done
     lpstat -p Receipt58 >/dev/null 2>&1 ||
         lpadmin -p Receipt58 -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_noopt.ppd
+}
+
+suite_loopback() {
+    # 003 calls http://192.168.100.116:5218 (message statistics) and http://203.0.113.10:5218: with both addresses
+    # on lo (added once, as root) those calls stay on this machine and fail closed.
+    local address
+    for address in 192.168.100.116 203.0.113.10; do
+        ip -o addr show dev lo | grep -q " $address/32 " || ip addr add "$address/32" dev lo ||
+            { echo "can't put $address on lo (needs root)" >&2; return 1; }
+    done
 }

@@ -15,6 +15,7 @@ dotnet build 003_WhatsAppSenderPro/src/WhatsAppSenderPro.vbproj -nologo -v q -cl
 
 folder=${1:-$(mktemp -d /tmp/suite-003.XXXXXX)}
 mkdir -p "$folder"
+suite_loopback || exit 1
 suite_display
 suite_sound
 suite_ntlm

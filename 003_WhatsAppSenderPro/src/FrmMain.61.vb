@@ -424,7 +424,7 @@ Partial Public Class FrmMain
 
     Private Function CreateFingerprintSdkObject() As zkemkeeper.CZKEM
         Try
-            ' The component is created as at the other call sites. Failure is wrapped with the
+            ' The component is created from its registered CLSID. Failure is wrapped with the
             ' HResult so registration problems show up in the message.
             Return New zkemkeeper.CZKEM()
         Catch ex As Exception

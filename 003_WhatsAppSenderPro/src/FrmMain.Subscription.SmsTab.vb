@@ -552,7 +552,7 @@ Partial Public Class FrmMain
 
         AddHandler btnSmsProviders.Click,
         Sub()
-            ManageSmsProviders()
+            ManageSmsProvidersLegacy()
         End Sub
 
         smsProvidersCard.Controls.Add(lblProvidersTitle)

@@ -1,5 +1,3 @@
-Imports UserPermissionsRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
-
 Partial Class FrmUserPermissions
     Inherits System.Windows.Forms.Form
 

@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.Drawing.Drawing2D
-Imports UserPermissionsRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
 
 Public Class FrmUserPermissions
 

@@ -1,5 +1,3 @@
-Imports UsersManagementRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
-
 Partial Class FrmUsersManagement
     Inherits System.Windows.Forms.Form
 

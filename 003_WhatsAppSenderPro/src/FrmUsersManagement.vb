@@ -3,7 +3,6 @@ Imports System.Text.RegularExpressions
 Imports System.Drawing.Drawing2D
 Imports System.Security.Cryptography
 Imports DGV = System.Windows.Forms.DataGridView
-Imports UsersManagementRoundedPanel = WhatsAppSenderPro.FrmMain.RoundedPanel
 
 ''' <summary>
 ''' This form manages non-system user accounts: create and edit, activate within the subscription

@@ -12,7 +12,6 @@ Module Program
 
         Try
             Dim blockingReason As String = ""
-            ' The start check counts SystemUsers and SystemRoles, which SecurityManager creates.
             If Not ModuleConnection.IsSecondaryDevice Then SecurityManager.InitializeSecurity()
             Dim status = CheckStartupStatus(blockingReason)
 

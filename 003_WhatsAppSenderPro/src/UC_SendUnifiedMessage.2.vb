@@ -131,7 +131,6 @@ Partial Public Class UC_SendUnifiedMessage
         mobileColumn.ReadOnly = True
         dgvStudents.Columns.Add(mobileColumn)
 
-        ' Hidden: AddStudentToSelected reads grade and class from the row for the message variables.
         For Each hiddenName In {"GradeName", "ClassName"}
             dgvStudents.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = hiddenName, .Visible = False})
         Next
