@@ -99,8 +99,9 @@ Public Class UpdaterTests
             Using updater = Process.Start(psi)
                 Dim deadline = DateTime.Now.AddSeconds(90)
                 Do Until updater.WaitForExit(1000) OrElse DateTime.Now > deadline
-                    ' The 125x38 button sits at (217,264) of the 560x320 window once the update ends.
-                    Using click = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ^IxteNex$ mousemove --window %1 279 283 click 1") With {.UseShellExecute = False})
+                    ' The 125x38 button sits at (217,264) of the 560x320 window once the update ends. The pointer leaves
+                    ' first: Mono's button takes no click from a pointer that was resting there before it was shown.
+                    Using click = Process.Start(New ProcessStartInfo("xdotool", "mousemove 0 0 search --onlyvisible --name ^IxteNex$ mousemove --window %1 279 283 click 1") With {.UseShellExecute = False})
                         click.WaitForExit()
                     End Using
                 Loop
