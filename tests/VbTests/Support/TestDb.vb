@@ -47,8 +47,7 @@ Public Module TestDb
             End Using
         End Using
         Database = databaseName
-        ' Each test starts signed out, with 003 opening the database just made.
-        WhatsAppSenderPro.SecurityManager.SignOut()
+        ' 003 opens the database just made (CleanSlate signs the user out after each test).
         UseDatabase(databaseName)
         For Each batch In Regex.Split(File.ReadAllText(SchemaScriptPath(), Encoding.UTF8), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
             If batch.Trim() <> "" Then Exec(batch)
