@@ -80,7 +80,7 @@ suite_loopback() {
     # on lo (added once, as root) those calls stay on this machine and fail closed.
     local address
     for address in 192.168.100.116 203.0.113.10; do
-        ip -o addr show dev lo | grep -q " $address/32 " || ip addr add "$address/32" dev lo ||
+        [[ $(ip -o addr show dev lo) == *" $address/32 "* ]] || ip addr add "$address/32" dev lo ||
             { echo "can't put $address on lo (needs root)" >&2; return 1; }
     done
 }
