@@ -55,7 +55,7 @@ Public Class FrmLogin
         lblBrandName.SetBounds(10, 220, 250, 44)
         lblBrandHint = New Label() With {.Text = "نظام الإدارة المدرسية", .ForeColor = Color.FromArgb(222, 233, 245), .BackColor = Color.Transparent, .TextAlign = ContentAlignment.MiddleCenter}
         lblBrandHint.SetBounds(10, 266, 250, 30)
-        lnkPlatformAdmin = New LinkLabel() With {.Text = "دخول مدير المنصة", .Font = New Font("Cairo", 7.5F), .LinkColor = Color.FromArgb(222, 233, 245), .BackColor = Color.Transparent, .LinkBehavior = LinkBehavior.HoverUnderline, .TextAlign = ContentAlignment.MiddleLeft}
+        lnkPlatformAdmin = New LinkLabel() With {.Text = "دخول مدير المنصة", .LinkColor = Color.FromArgb(222, 233, 245), .BackColor = Color.Transparent, .LinkBehavior = LinkBehavior.HoverUnderline, .TextAlign = ContentAlignment.MiddleLeft}
         lnkPlatformAdmin.SetBounds(70, 390, 130, 26)
         AddHandler lnkPlatformAdmin.LinkClicked, Sub() btnLogin_Click(lnkPlatformAdmin, EventArgs.Empty)
         pnlBrand.Controls.Add(picLogo)

@@ -162,6 +162,7 @@ Partial Public Class FrmMain
             dialog.Controls.Add(rtbNotes)
 
             Dim btnOk As New Button With {
+                .Name = "btnCloseReleaseNotes",
                 .Text = "بدء الاستخدام",
                 .Font = New Font("Cairo", 9.0!, FontStyle.Bold),
                 .BackColor = Color.FromArgb(11, 48, 105),

@@ -80,7 +80,7 @@ Public Class ShellTests
     ''' <summary>
     ''' Application.ProductVersion is the entry assembly's: in this run the xunit runner's
     ''' ("2.9.3+commit"), which the notes skip. A second application domain has no entry assembly,
-    ''' so there it is the program's own; the notes are opened twice there.
+    ''' so there it is the program's own; the notes are opened twice there, view-only.
     ''' </summary>
     <Fact>
     Public Sub ReleaseNotes_OpenOncePerVersion()
@@ -89,7 +89,8 @@ Public Class ShellTests
             domain.DoCallBack(AddressOf OpenReleaseNotesTwice)
             Dim seen = CStr(domain.GetData("notes")).Split("|"c)
             Assert.Contains("تم تحديث المنصة إلى الإصدار 1.0.2", seen(0))
-            Assert.Equal("", seen(1))
+            Assert.Equal("True", seen(1)) ' its button closed it, though view-only
+            Assert.Equal("", seen(2))
         Finally
             AppDomain.Unload(domain)
         End Try
@@ -107,10 +108,16 @@ Public Class ShellTests
                 ' As FrmMain_Shown does once the activation check has passed.
                 GetType(FrmMain).GetField("startupLoadingCompleted", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, True)
                 main.Show()
+                ' As a subscription check that fails leaves it: view-only.
+                Invoke(main, "SetPlatformSubscriptionReadOnly", True)
                 Invoke(main, "ScheduleZenletra7ReleaseNotesAfterLoading")
                 Dim notes = Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "DRAVOVO - ما الجديد")
                 seen.Add(If(DialogWatcher.PumpUntil(Function() notes() IsNot Nothing, 3000), FirstWhere(notes(), Function(c) c.Text.Contains("الإصدار")).Text, ""))
-                notes()?.Close()
+                If notes() IsNot Nothing Then
+                    Invoke(main, "PlatformReadOnlyTimer_Tick", main, EventArgs.Empty)
+                    DirectCast(FirstWhere(notes(), Function(c) c.Text = "بدء الاستخدام"), Button).PerformClick()
+                    seen.Add(CStr(DialogWatcher.PumpUntil(Function() notes() Is Nothing, 3000)))
+                End If
             End Using
         Next
         AppDomain.CurrentDomain.SetData("notes", String.Join("|", seen))
