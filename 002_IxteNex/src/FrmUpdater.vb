@@ -34,6 +34,7 @@ Public Class FrmUpdater
         Me.ShowInTaskbar = True
         Me.TopMost = True
         Me.DoubleBuffered = True
+        Me.Padding = New Padding(1)
 
         pnlMain = New Panel()
         pnlMain.Dock = DockStyle.Fill
