@@ -550,7 +550,10 @@ Module Program
 
             Next
 
-        Catch
+        Catch ex As Exception
+            Throw New Exception(
+                "تعذر إعادة النسخة السابقة بالكامل." & Environment.NewLine &
+                ex.Message)
         End Try
 
     End Sub
