@@ -134,7 +134,7 @@ Module DbHelper
 
     ''' <summary>
     ''' Same matching and return rules as AddStudentContactSilent. True only when a new row is
-    ''' inserted; False when an existing row was updated or anything failed.
+    ''' inserted; False when an existing row was updated. A failure throws.
     ''' </summary>
     Public Function AddStudentContactFromImport(nationalID As String,
                                                 fullName As String,
@@ -175,7 +175,7 @@ Module DbHelper
                 End If
 
                 If existingContactID > 0 Then
-                    Dim sqlUpdate As String = "UPDATE WhatsAppContacts SET NationalID = @NationalID, FullName = @FullName, PhoneNumber = @PhoneNumber, GradeName = @GradeName, ClassName = @ClassName, IsActive = 1 WHERE ContactID = @ContactID"
+                    Dim sqlUpdate As String = "UPDATE WhatsAppContacts SET NationalID = COALESCE(NULLIF(@NationalID, ''), NationalID), FullName = @FullName, PhoneNumber = @PhoneNumber, GradeName = @GradeName, ClassName = @ClassName, IsActive = 1 WHERE ContactID = @ContactID"
 
                     Using cmd As New SqlCommand(sqlUpdate, con)
                         cmd.Parameters.AddWithValue("@NationalID", nationalID)
@@ -204,7 +204,7 @@ Module DbHelper
                 End Using
             End Using
         Catch
-            Return False
+            Throw
         End Try
     End Function
 
@@ -417,9 +417,9 @@ Module DbHelper
                                 Continue For
                             End If
 
-                            ' AddStudentContactSilent returns False both when it refreshed an
-                            ' existing row and when it failed, so the duplicate count includes
-                            ' failed saves as well as updated rows.
+                            ' AddStudentContactSilent returns False when it refreshed an
+                            ' existing row. A failed save throws and is counted as skipped
+                            ' below.
                             If AddStudentContactSilent(nationalID, fullName, phoneNumber, gradeName, className) Then
                                 importedCount += 1
                             Else
@@ -532,10 +532,10 @@ Module DbHelper
                 End If
 
                 ' A match by national ID, or by name plus phone, is updated in place. That
-                ' includes NationalID, which an empty value from the sheet overwrites. The False
+                ' includes NationalID, unless the value from the sheet is empty. The False
                 ' return means "not newly inserted".
                 If existingContactID > 0 Then
-                    Dim sqlUpdate As String = "UPDATE WhatsAppContacts SET NationalID = @NationalID, FullName = @FullName, PhoneNumber = @PhoneNumber, GradeName = @GradeName, ClassName = @ClassName, IsActive = 1 WHERE ContactID = @ContactID"
+                    Dim sqlUpdate As String = "UPDATE WhatsAppContacts SET NationalID = COALESCE(NULLIF(@NationalID, ''), NationalID), FullName = @FullName, PhoneNumber = @PhoneNumber, GradeName = @GradeName, ClassName = @ClassName, IsActive = 1 WHERE ContactID = @ContactID"
 
                     Using cmd As New SqlCommand(sqlUpdate, con)
                         cmd.Parameters.AddWithValue("@NationalID", nationalID)
@@ -565,9 +565,9 @@ Module DbHelper
                 End Using
             End Using
         Catch
-            ' Any failure ends here as False with no message, including a null nationalID reaching
+            ' Any failure is passed on to the caller, including a null nationalID reaching
             ' Trim.
-            Return False
+            Throw
         End Try
     End Function
 
@@ -747,22 +747,24 @@ Module DbHelper
                 con.Open()
 
                 ' Every row is switched off before the new one is inserted, and the two statements
-                ' run without a transaction. If the insert fails, no row stays active and sending
-                ' reports that no settings exist.
+                ' run in one transaction. If the insert fails, the old rows stay active.
+                Dim tx As SqlTransaction = con.BeginTransaction()
                 Dim disableOldSql As String = "UPDATE WhatsAppSettings SET IsActive = 0"
-                Using disableCmd As New SqlCommand(disableOldSql, con)
+                Using disableCmd As New SqlCommand(disableOldSql, con, tx)
                     disableCmd.ExecuteNonQuery()
                 End Using
 
                 Dim insertSql As String = "INSERT INTO WhatsAppSettings (PhoneNumberID, BusinessAccountID, AccessToken, ApiUrl, IsActive) VALUES (@PhoneNumberID, @BusinessAccountID, @AccessToken, @ApiUrl, 1)"
 
-                Using cmd As New SqlCommand(insertSql, con)
+                Using cmd As New SqlCommand(insertSql, con, tx)
                     cmd.Parameters.AddWithValue("@PhoneNumberID", phoneNumberID)
                     cmd.Parameters.AddWithValue("@BusinessAccountID", businessAccountID)
                     cmd.Parameters.AddWithValue("@AccessToken", accessToken)
                     cmd.Parameters.AddWithValue("@ApiUrl", apiUrl)
                     cmd.ExecuteNonQuery()
                 End Using
+
+                tx.Commit()
             End Using
 
             Return True
@@ -959,7 +961,7 @@ Module DbHelper
                 End If
 
                 If existingTeacherID > 0 Then
-                    Dim sqlUpdate As String = "UPDATE Teachers SET NationalID = @NationalID, FullName = @FullName, PhoneNumber = @PhoneNumber, Specialization = @Specialization, TeachingSubject = @TeachingSubject, IsActive = 1, UpdatedAt = GETDATE() WHERE TeacherID = @TeacherID"
+                    Dim sqlUpdate As String = "UPDATE Teachers SET NationalID = COALESCE(NULLIF(@NationalID, ''), NationalID), FullName = @FullName, PhoneNumber = @PhoneNumber, Specialization = @Specialization, TeachingSubject = @TeachingSubject, IsActive = 1, UpdatedAt = GETDATE() WHERE TeacherID = @TeacherID"
 
                     Using cmd As New SqlCommand(sqlUpdate, con)
                         cmd.Parameters.AddWithValue("@NationalID", nationalID)
@@ -988,7 +990,7 @@ Module DbHelper
             End Using
 
         Catch
-            Return False
+            Throw
         End Try
     End Function
 
