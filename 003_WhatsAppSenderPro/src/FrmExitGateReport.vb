@@ -594,7 +594,7 @@ Partial Public Class FrmExitGateReport
     Private Sub ApplySearchFilter()
         If _reportTable Is Nothing Then Return
 
-        Dim safeText = txtSearch.Text.Trim().Replace("'", "''")
+        Dim safeText = EscapeLikeValue(txtSearch.Text.Trim()).Replace("'", "''")
 
         If txtSearch.ForeColor = Color.Gray Then
             safeText = ""
@@ -610,6 +610,19 @@ Partial Public Class FrmExitGateReport
 
         lblTotal.Text = _reportTable.DefaultView.Count.ToString()
     End Sub
+
+    Private Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each ch As Char In value
+            Select Case ch
+                Case "["c, "]"c, "*"c, "%"c
+                    sb.Append("[").Append(ch).Append("]")
+                Case Else
+                    sb.Append(ch)
+            End Select
+        Next
+        Return sb.ToString()
+    End Function
 
     Private Sub ConfigureReportColumns()
         If dgvReport.Columns.Count = 0 Then Return
@@ -1158,20 +1171,21 @@ Partial Public Class FrmExitGateReport
     ''' </summary>
     Private Function SaveExitGateMoeLogoToTempFile() As String
         Try
-            Dim img As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
+            Using img As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
 
-            If img Is Nothing Then
-                Return ""
-            End If
+                If img Is Nothing Then
+                    Return ""
+                End If
 
-            Dim tempFile As String =
-            Path.Combine(Path.GetTempPath(), "DRAVOVO_MOE_Logo.png")
+                Dim tempFile As String =
+                Path.Combine(Path.GetTempPath(), "DRAVOVO_MOE_Logo.png")
 
-            Using bmp As New Bitmap(img)
-                bmp.Save(tempFile, Imaging.ImageFormat.Png)
+                Using bmp As New Bitmap(img)
+                    bmp.Save(tempFile, Imaging.ImageFormat.Png)
+                End Using
+
+                Return tempFile
             End Using
-
-            Return tempFile
 
         Catch
             Return ""
