@@ -173,7 +173,20 @@ Partial Public Class FrmFirstSetupWizard
         Dim pattern As String = q & Regex.Escape(propertyName) & q & "\s*:\s*" & q & "((?:\\.|[^" & q & "])*)" & q
         Dim m As Match = Regex.Match(json, pattern, RegexOptions.IgnoreCase)
         If Not m.Success Then Return ""
-        Return m.Groups(1).Value.Replace("\" & q, q).Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab).Replace("\\", "\")
+        Return Regex.Replace(m.Groups(1).Value, "\\(u[0-9A-Fa-f]{4}|.)", AddressOf UnescapeJsonToken)
+    End Function
+
+    Private Function UnescapeJsonToken(token As Match) As String
+        Dim s As String = token.Groups(1).Value
+        If s.Length = 5 Then Return ChrW(Convert.ToInt32(s.Substring(1), 16)).ToString()
+        Select Case s
+            Case "r" : Return vbCr
+            Case "n" : Return vbLf
+            Case "t" : Return vbTab
+            Case "b" : Return vbBack
+            Case "f" : Return vbFormFeed
+            Case Else : Return s
+        End Select
     End Function
 
 
@@ -547,12 +560,12 @@ Partial Public Class FrmFirstSetupWizard
             dialog.Filter = "ملفات الصور|*.png;*.jpg;*.jpeg;*.bmp"
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
-                SelectedLogoPath = dialog.FileName
                 ' Image.FromFile keeps the file locked until disposed. Copying into a new Bitmap
                 ' lets the Using block release the file while the picture stays shown.
-                Using img As Image = Image.FromFile(SelectedLogoPath)
+                Using img As Image = Image.FromFile(dialog.FileName)
                     picSchoolLogoSetup.Image = New Bitmap(img)
                 End Using
+                SelectedLogoPath = dialog.FileName
                 lblLogoPath.Text = Path.GetFileName(SelectedLogoPath)
             Catch ex As Exception
                 MessageBox.Show("تعذر قراءة صورة الشعار." & vbCrLf & ex.Message, "DRAVOVO", MessageBoxButtons.OK, MessageBoxIcon.Warning)
