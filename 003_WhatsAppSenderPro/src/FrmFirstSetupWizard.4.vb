@@ -353,7 +353,7 @@ Partial Public Class FrmFirstSetupWizard
             Return ""
         End If
 
-        Return match.Groups(1).Value.Replace("\u0026", "&").Replace("\" & quote, quote).Replace("\\", "\").Trim()
+        Return Regex.Replace(match.Groups(1).Value, "\\(u[0-9A-Fa-f]{4}|.)", AddressOf UnescapeJsonToken).Trim()
 
     End Function
 
@@ -629,9 +629,9 @@ Partial Public Class FrmFirstSetupWizard
             If Not SaveSettingValue(SETTING_FIRST_SETUP_COMPLETED, "1") Then
                 Throw New Exception("تعذر حفظ حالة اكتمال الإعداد في قاعدة البيانات.")
             End If
-            ' A custom format still takes the calendar from the current culture, so the year
-            ' follows the machine's regional settings.
-            If Not SaveSettingValue("FirstSetupCompletedAt", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")) Then
+            ' The invariant culture keeps the year Gregorian whatever the machine's regional
+            ' settings.
+            If Not SaveSettingValue("FirstSetupCompletedAt", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)) Then
                 Throw New Exception("تعذر حفظ وقت اكتمال الإعداد في قاعدة البيانات.")
             End If
             DialogResult = System.Windows.Forms.DialogResult.OK
@@ -660,7 +660,7 @@ Partial Public Class FrmFirstSetupWizard
 
         Dim schoolName As String = (If(ActivatedSchoolName, "")).Trim()
         Dim deviceKey As String = GetPlatformDeviceKey()
-        Dim activationDate As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
+        Dim activationDate As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
 
         Using conn As New SqlConnection(ComplexDirectoryConnectionString)
             conn.Open()
