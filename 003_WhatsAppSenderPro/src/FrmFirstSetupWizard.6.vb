@@ -71,16 +71,22 @@ Partial Public Class FrmFirstSetupWizard
 
             Dim mapUrl = $"https://www.google.com/maps?q={lat},{lon}"
 
-            SaveSettingValue("DefaultCity", city)
-            SaveSettingValue("SchoolMapUrl", mapUrl)
-            SaveSettingValue("SchoolLatitude", lat)
-            SaveSettingValue("SchoolLongitude", lon)
-            SaveSettingValue("ShowWeatherInDashboard", "1")
+            Dim settingsSaved As Boolean =
+                SaveSettingValue("DefaultCity", city) AndAlso
+                SaveSettingValue("SchoolMapUrl", mapUrl) AndAlso
+                SaveSettingValue("SchoolLatitude", lat) AndAlso
+                SaveSettingValue("SchoolLongitude", lon) AndAlso
+                SaveSettingValue("ShowWeatherInDashboard", "1")
+
+            If Not settingsSaved Then
+                ShowStepError(lblLocationStatus, "تعذر حفظ موقع المدرسة في الإعدادات.")
+                Return False
+            End If
 
             UpdateSchoolMapUrl(mapUrl)
 
-            ' LocationCompleted is set only after every setting is saved. A failing save ends in
-            ' the Catch and returns False.
+            ' LocationCompleted is set only after every setting is saved. A failing save shows
+            ' an error and returns False.
             SavedLatitude = lat
             SavedLongitude = lon
             LocationCompleted = True
