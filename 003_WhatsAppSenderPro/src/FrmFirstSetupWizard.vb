@@ -447,7 +447,7 @@ Partial Public Class FrmFirstSetupWizard
 
         ' The strip is rebuilt from scratch on every call, so labels follow the current mode and
         ' step.
-        pnlSteps.Controls.Clear()
+        ClearAndDisposeChildren(pnlSteps)
 
         Dim rightMargin As Integer = 25
         Dim itemWidth As Integer = (pnlSteps.Width - rightMargin * 2) \ stepNames.Length
@@ -539,7 +539,7 @@ Partial Public Class FrmFirstSetupWizard
     ''' </summary>
     Private Sub ShowCurrentStep()
 
-        pnlContent.Controls.Clear()
+        ClearAndDisposeChildren(pnlContent)
 
         Select Case currentStep
             Case 0
@@ -598,6 +598,27 @@ Partial Public Class FrmFirstSetupWizard
         If password Then txt.UseSystemPasswordChar = True
         Return txt
     End Function
+
+    Private Sub ClearAndDisposeChildren(host As Control)
+        Dim fonts As New List(Of Font)
+        CollectLocalFonts(host, fonts)
+        Dim items(host.Controls.Count - 1) As Control
+        host.Controls.CopyTo(items, 0)
+        host.Controls.Clear()
+        For Each ctl As Control In items
+            ctl.Dispose()
+        Next
+        For Each f As Font In fonts
+            f.Dispose()
+        Next
+    End Sub
+
+    Private Sub CollectLocalFonts(parent As Control, fonts As List(Of Font))
+        For Each ctl As Control In parent.Controls
+            If ctl.Font IsNot parent.Font AndAlso Not fonts.Contains(ctl.Font) Then fonts.Add(ctl.Font)
+            CollectLocalFonts(ctl, fonts)
+        Next
+    End Sub
 
     Private Function CreateSetupLabel(text As String, x As Integer, y As Integer, width As Integer) As Label
         Return New Label With {
