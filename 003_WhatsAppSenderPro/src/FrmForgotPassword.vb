@@ -48,9 +48,9 @@ Public Class FrmForgotPassword
         Me.ClientSize = New Size(470, 352)
         ' The form is borderless, so Size equals ClientSize, and locking both limits fixes the
         ' dialog at 470x352.
+        Me.FormBorderStyle = FormBorderStyle.None
         Me.MinimumSize = Me.Size
         Me.MaximumSize = Me.Size
-        Me.FormBorderStyle = FormBorderStyle.None
         Me.BackColor = Color.White
         Me.Font = New Font("Cairo", 8.0F, FontStyle.Regular)
         Me.RightToLeft = RightToLeft.Yes
@@ -467,9 +467,9 @@ Public Class FrmForgotPassword
         Catch ex As Exception
             ShowStatus(ex.Message, True)
         Finally
-            ' SetBusy overwrites the label ShowStep set. "التالي" matches the OTP step reached on
-            ' success, which is also where a resend starts from.
-            SetBusy(False, "التالي")
+            ' SetBusy overwrites the label ShowStep set, so the label is chosen from the step we
+            ' ended on. "التالي" matches the OTP step, which is also where a resend starts from.
+            SetBusy(False, If(currentStep = StepOtp, "التالي", "إرسال الرمز"))
         End Try
     End Sub
 
