@@ -11,6 +11,7 @@ Public Class FrmImportContactsExcel
 
     Private excelData As DataTable
     Private selectedExcelFile As String = ""
+    Private visibleImportButtons As New List(Of Control)()
     Private Const ImportSelectColumnName As String = "ImportSelected"
 
     ' رأس عمود مخصص يحتوي على مربع اختيار لتحديد كل الطلاب بضغطة واحدة
@@ -538,6 +539,7 @@ Private Sub BuildModernImportLayout()
     AddHandler backButton.Click, Sub() Me.Close()
 
     backHost.Controls.Add(backButton)
+    visibleImportButtons.AddRange(New Control() {chooseFileBtn, clearBtn, backButton})
 
     actionBar.Controls.Add(backHost, 0, 0)
     actionBar.Controls.Add(progressPanel, 1, 0)
@@ -688,6 +690,7 @@ Private Sub ConfigureImportSelectionColumn()
     dgvPreview.ReadOnly = False
     For Each column As DataGridViewColumn In dgvPreview.Columns
         column.ReadOnly = True
+        column.SortMode = DataGridViewColumnSortMode.NotSortable
     Next
 
     Dim selectionColumn As New DataGridViewCheckBoxColumn With {
@@ -1280,6 +1283,9 @@ End Function
         btnImport.Enabled = False
         btnSelectExcel.Enabled = False
         btnClose.Enabled = False
+        For Each visibleButton As Control In visibleImportButtons
+            visibleButton.Enabled = False
+        Next
         ' Lets the disabled buttons and the 0% text repaint before the loop starts. The loop runs
         ' on the UI thread and uses DoEvents to keep the form responsive.
         Application.DoEvents()
@@ -1361,6 +1367,9 @@ End Function
             btnImport.Enabled = True
             btnSelectExcel.Enabled = True
             btnClose.Enabled = True
+            For Each visibleButton As Control In visibleImportButtons
+                visibleButton.Enabled = True
+            Next
             Application.DoEvents()
         End Try
 
