@@ -252,6 +252,7 @@ Public Class FrmImportTeachersExcel
         btnChooseExcelVisible.Cursor = Cursors.Hand
 
         AddHandler btnChooseExcelVisible.Click, AddressOf btnSelectExcel_Click
+        AddHandler btnSelectExcel.EnabledChanged, Sub() btnChooseExcelVisible.Enabled = btnSelectExcel.Enabled
 
         fileLayout.Controls.Add(filePathBorder, 0, 0)
         fileLayout.Controls.Add(btnChooseExcelVisible, 1, 0)
@@ -478,6 +479,7 @@ Public Class FrmImportTeachersExcel
         StyleTeachersImportButton(btnImport, "تنفيذ الاستيراد", Color.FromArgb(22, 170, 95))
         btnImport.Size = New Size(185, 38)
         btnImport.Margin = New Padding(10, 0, 0, 0)
+        AddHandler btnImport.EnabledChanged, Sub() btnClear.Enabled = btnImport.Enabled
         ' With RightToLeft flow, the first control added, btnImport, sits at the right edge and
         ' btnClear sits to its left.
         actionButtonsPanel.Controls.Add(btnImport)
@@ -494,6 +496,7 @@ Public Class FrmImportTeachersExcel
         backButton.Top = 6
         backButton.Anchor = AnchorStyles.Top Or AnchorStyles.Left
         AddHandler backButton.Click, Sub() Close()
+        AddHandler btnClose.EnabledChanged, Sub() backButton.Enabled = btnClose.Enabled
         backButtonPanel.Controls.Add(backButton)
 
         actionLayout.Controls.Add(backButtonPanel, 0, 0)
@@ -639,6 +642,7 @@ Public Class FrmImportTeachersExcel
         ' too.
         For Each column As DataGridViewColumn In dgvPreview.Columns
             column.ReadOnly = True
+            column.SortMode = DataGridViewColumnSortMode.NotSortable
         Next
 
         Dim checkColumn As New DataGridViewCheckBoxColumn()
@@ -1262,8 +1266,8 @@ Public Class FrmImportTeachersExcel
                         'الإضافة للمعلم
                         Dim ok As Boolean = DbHelper.AddTeacherFromImport(IdentificationID, FullName, MobileNumber, specialization, subject)
 
-                        ' Any False from AddTeacherFromImport counts as a duplicate, whatever the
-                        ' cause.
+                        ' AddTeacherFromImport returns False when it refreshed an existing row. A
+                        ' failed save throws and is counted as skipped below.
                         If ok Then
                             addedCount += 1
                         Else
