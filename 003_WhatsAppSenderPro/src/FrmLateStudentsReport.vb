@@ -170,7 +170,11 @@ Public Class FrmLateStudentsReport
                                                      ' The pending debounce is stopped so that Enter does
                                                      ' not trigger a second reload when the timer ticks.
                                                      studentSearchTimer.Stop()
-                                                     LoadReport()
+                                                     Try
+                                                         LoadReport()
+                                                     Catch ex As Exception
+                                                         AppMsg.Error("تعذر تحميل تقرير التأخر:" & vbCrLf & ex.Message)
+                                                     End Try
                                                      ' This swallows the key so the single-line box does
                                                      ' not beep.
                                                      e.SuppressKeyPress = True
@@ -396,9 +400,10 @@ Public Class FrmLateStudentsReport
         studentSearchTimer.Stop()
 
         Dim keyword As String = txtStudentSearch.Text.Trim()
-        ' The placeholder text is treated as empty. It must match exactly the string set in Enter,
-        ' Leave, btnClear and LoadReport, or it would be searched as a name.
-        If keyword = "" OrElse keyword = "اكتب اسم الطالب..." Then Return
+        ' The placeholder text is never searched, while empty text reloads the unfiltered list. It
+        ' must match exactly the string set in Enter, Leave, btnClear and LoadReport, or it would be
+        ' searched as a name.
+        If keyword = "اكتب اسم الطالب..." Then Return
 
         studentSearchTimer.Start()
     End Sub
@@ -646,7 +651,11 @@ Public Class FrmLateStudentsReport
         txtStudentSearch.Text = "اكتب اسم الطالب..."
         txtStudentSearch.ForeColor = Color.FromArgb(145, 150, 160)
         studentSearchInternalChange = False
-        LoadReport()
+        Try
+            LoadReport()
+        Catch ex As Exception
+            AppMsg.Error("تعذر تحميل تقرير التأخر:" & vbCrLf & ex.Message)
+        End Try
     End Sub
 
     Private Sub btnExcel_Click(sender As Object, e As EventArgs)
@@ -1406,15 +1415,16 @@ Public Class FrmLateStudentsReport
         Try
             ' This returns an empty string when the resource is missing or the save throws, and
             ' callers then skip the logo.
-            Dim img As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
-            If img Is Nothing Then Return ""
+            Using img As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
+                If img Is Nothing Then Return ""
 
-            ' The file has a fixed name in the temp folder and is overwritten on each export.
-            Dim tempFile As String = Path.Combine(Path.GetTempPath(), "DRAVOVO_MOE_Logo.png")
-            Using bmp As New Bitmap(img)
-                bmp.Save(tempFile, Imaging.ImageFormat.Png)
+                ' The file has a fixed name in the temp folder and is overwritten on each export.
+                Dim tempFile As String = Path.Combine(Path.GetTempPath(), "DRAVOVO_MOE_Logo.png")
+                Using bmp As New Bitmap(img)
+                    bmp.Save(tempFile, Imaging.ImageFormat.Png)
+                End Using
+                Return tempFile
             End Using
-            Return tempFile
         Catch
             Return ""
         End Try
