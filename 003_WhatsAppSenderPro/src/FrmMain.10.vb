@@ -197,7 +197,14 @@ Partial Public Class FrmMain
         popup.Controls.Add(btnOk)
 
         popup.AcceptButton = btnOk
-        popup.ShowDialog(Me)
+        Try
+            popup.ShowDialog(Me)
+        Finally
+            popup.Dispose()
+            lblTitle.Font.Dispose()
+            lblBody.Font.Dispose()
+            btnOk.Font.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
