@@ -13,6 +13,13 @@ Partial Public Class FrmMain
 
         menu.Font = New Font("Cairo", 9, FontStyle.Regular)
         menu.RightToLeft = RightToLeft.Yes
+        AddHandler menu.Closed, Sub()
+                                    BeginInvoke(New MethodInvoker(Sub()
+                                                                      Dim menuFont As Font = menu.Font
+                                                                      menu.Dispose()
+                                                                      menuFont.Dispose()
+                                                                  End Sub))
+                                End Sub
 
         Dim allItem As New ToolStripMenuItem("الكل")
         AddHandler allItem.Click, Sub()
@@ -80,6 +87,12 @@ Partial Public Class FrmMain
             AddHandler item.Click, Sub()
                                        If dgvContactsMain.Columns.Contains("SelectStudent") Then
 
+                                           Dim cm As CurrencyManager = Nothing
+                                           If dgvContactsMain.DataSource IsNot Nothing Then
+                                               cm = TryCast(dgvContactsMain.BindingContext(dgvContactsMain.DataSource, dgvContactsMain.DataMember), CurrencyManager)
+                                           End If
+                                           If cm IsNot Nothing Then cm.SuspendBinding()
+
                                            For Each row As DataGridViewRow In dgvContactsMain.Rows
 
                                                If row.IsNewRow OrElse row.ReadOnly Then Continue For
@@ -114,6 +127,8 @@ Partial Public Class FrmMain
                                                row.Visible = (value = x)
 
                                            Next
+
+                                           If cm IsNot Nothing Then cm.ResumeBinding()
 
                                            UpdateStudentsCount(dgvContactsMain)
 
