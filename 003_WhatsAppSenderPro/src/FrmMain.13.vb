@@ -3,7 +3,11 @@ Partial Public Class FrmMain
 
     Private Function CreatePageContainer(pageTitle As String, pageSubTitle As String) As Panel
         pnlMainContent.SuspendLayout()
+        Dim oldPageContainers As Control() = pnlMainContent.Controls.Find("pnlPageContainer", False)
         pnlMainContent.Controls.Clear()
+        For Each oldPageContainer As Control In oldPageContainers
+            oldPageContainer.Dispose()
+        Next
 
         pnlMainContent.AutoScroll = False
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
@@ -43,6 +47,7 @@ Partial Public Class FrmMain
         lblPageTitle.RightToLeft = RightToLeft.No
         lblPageTitle.TextAlign = ContentAlignment.MiddleRight
         lblPageTitle.Font = New Font("Cairo", 14, FontStyle.Bold)
+        AddHandler lblPageTitle.Disposed, Sub(s, e) lblPageTitle.Font.Dispose()
         lblPageTitle.ForeColor = Color.FromArgb(35, 45, 65)
         lblPageTitle.BackColor = Color.Transparent
         ' This 28 px right padding, plus the header's 35 px, ends the text 63 px from the right
@@ -58,6 +63,7 @@ Partial Public Class FrmMain
         lblPageSubTitle.RightToLeft = RightToLeft.No
         lblPageSubTitle.TextAlign = ContentAlignment.MiddleRight
         lblPageSubTitle.Font = New Font("Cairo", 9, FontStyle.Regular)
+        AddHandler lblPageSubTitle.Disposed, Sub(s, e) lblPageSubTitle.Font.Dispose()
         lblPageSubTitle.ForeColor = Color.FromArgb(120, 130, 145)
         lblPageSubTitle.BackColor = Color.Transparent
         lblPageSubTitle.Padding = New Padding(0, 0, 28, 0)
@@ -124,6 +130,7 @@ Partial Public Class FrmMain
         iconBox.Cursor = Cursors.Hand
         iconBox.Tag = actionName
         iconBox.Image = GetSectionTileImage(actionName)
+        AddHandler iconBox.Disposed, Sub(s, e) If iconBox.Image IsNot Nothing Then iconBox.Image.Dispose()
 
 
 
@@ -131,6 +138,7 @@ Partial Public Class FrmMain
         titleLabel.Text = tileTitle
         titleLabel.AutoSize = False
         titleLabel.Font = New Font("Cairo", 14, FontStyle.Bold)
+        AddHandler titleLabel.Disposed, Sub(s, e) titleLabel.Font.Dispose()
         titleLabel.ForeColor = Color.White
         titleLabel.TextAlign = ContentAlignment.MiddleRight
         titleLabel.RightToLeft = RightToLeft.Yes
@@ -143,6 +151,7 @@ Partial Public Class FrmMain
         subLabel.Text = subTitle
         subLabel.AutoSize = False
         subLabel.Font = New Font("Cairo", 9, FontStyle.Regular)
+        AddHandler subLabel.Disposed, Sub(s, e) subLabel.Font.Dispose()
         subLabel.ForeColor = Color.FromArgb(235, 235, 235)
         subLabel.TextAlign = ContentAlignment.TopRight
         subLabel.RightToLeft = RightToLeft.No
