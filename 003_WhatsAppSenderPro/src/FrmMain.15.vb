@@ -124,7 +124,7 @@ Partial Public Class FrmMain
             ' Below 3 columns no logo block is merged. With 5 columns this merges D3:E6, the last
             ' two columns over the header rows.
             If columnsCount >= 3 Then
-                logoStartColumn = Math.Max(1, columnsCount - 1)
+                logoStartColumn = Math.Max(headerMergeTo + 1, columnsCount - 1)
                 ws.Range(3, logoStartColumn, 6, columnsCount).Merge()
             End If
 
