@@ -150,20 +150,26 @@ Partial Public Class FrmMain
             Dim tableLeft As Integer = marginBounds.Left
             Dim tableWidth As Integer = marginBounds.Width
 
-            ' Widths are worked out again on every page from the grid's current column widths, so
-            ' resizing the grid changes the printed layout.
+            ' Widths are worked out again on every page from the fill weights of the printed
+            ' columns.
             Dim columnWidths As New List(Of Integer)
 
             Dim totalColumnWidth As Integer = 0
 
+            Dim totalFillWeight As Single = 0
+
+            For Each weightColumn As DataGridViewColumn In printColumns
+                totalFillWeight += weightColumn.FillWeight
+            Next
+
             For Each columnDefinition As DataGridViewColumn In printColumns
 
-                ' The width is the column's FillWeight scaled by tableWidth over the summed pixel
-                ' width of all grid columns, hidden ones included. With tableWidth 1119,
-                ' FillWeight 200 and a grid total of 1000, the column is 224 wide. The widths need
-                ' not add up to tableWidth.
+                ' The width is the column's share of the summed FillWeight of the printed
+                ' columns, scaled by tableWidth. With tableWidth 1119, FillWeight 200 and a
+                ' summed weight of 1000, the column is 224 wide. The widths add up to tableWidth
+                ' apart from rounding.
                 Dim newWidth As Integer =
-                CInt(tableWidth * columnDefinition.FillWeight / dgv.Columns.GetColumnsWidth(DataGridViewElementStates.None))
+                CInt(tableWidth * columnDefinition.FillWeight / totalFillWeight)
 
                 columnWidths.Add(newWidth)
 
@@ -364,6 +370,19 @@ Partial Public Class FrmMain
                     reportDocument.Print()
 
                     AppMsg.Success("تم حفظ تقرير المعلمين بصيغة PDF بنجاح.")
+
+                End Using
+
+            Else
+
+                Using printDialogBox As New PrintDialog()
+
+                    printDialogBox.Document = reportDocument
+                    printDialogBox.UseEXDialog = True
+
+                    If printDialogBox.ShowDialog(Me) = DialogResult.OK Then
+                        reportDocument.Print()
+                    End If
 
                 End Using
 
@@ -981,10 +1000,16 @@ Partial Public Class FrmMain
 
             Dim totalColumnWidth As Integer = 0
 
+            Dim totalFillWeight As Single = 0
+
+            For Each weightColumn As DataGridViewColumn In printColumns
+                totalFillWeight += weightColumn.FillWeight
+            Next
+
             For Each columnDefinition As DataGridViewColumn In printColumns
 
                 Dim newWidth As Integer =
-                CInt(tableWidth * columnDefinition.FillWeight / dgv.Columns.GetColumnsWidth(DataGridViewElementStates.None))
+                CInt(tableWidth * columnDefinition.FillWeight / totalFillWeight)
 
                 columnWidths.Add(newWidth)
 
@@ -1161,6 +1186,19 @@ Partial Public Class FrmMain
                     reportDocument.Print()
 
                     AppMsg.Success("تم حفظ تقرير الطلاب بصيغة PDF بنجاح.")
+
+                End Using
+
+            Else
+
+                Using printDialogBox As New PrintDialog()
+
+                    printDialogBox.Document = reportDocument
+                    printDialogBox.UseEXDialog = True
+
+                    If printDialogBox.ShowDialog(Me) = DialogResult.OK Then
+                        reportDocument.Print()
+                    End If
 
                 End Using
 
