@@ -566,7 +566,7 @@ Partial Public Class FrmMain
 
     Private Sub btnRestoreBackup_Click(sender As Object, e As EventArgs)
         Try
-            Dim dlg As New OpenFileDialog()
+            Using dlg As New OpenFileDialog()
             dlg.Title = "اختيار نسخة احتياطية للاسترجاع"
             dlg.Filter = "SQL Backup (*.bak)|*.bak"
             dlg.InitialDirectory = GetBestLocalBackupFolder()
@@ -594,6 +594,7 @@ Partial Public Class FrmMain
             ' Reached only when RestoreDatabaseBackup returns without throwing. Any exception
             ' skips the restart and shows the error instead.
             Application.Restart()
+            End Using
 
         Catch ex As Exception
             ShowStyledMessage("خطأ",
@@ -693,6 +694,10 @@ Partial Public Class FrmMain
         ' Modal and owned by this form, so CenterParent centres it over FrmMain and the caller
         ' waits until OK closes it.
         msgForm.ShowDialog(Me)
+        msgForm.Dispose()
+        lblTitle.Font.Dispose()
+        txtMessage.Font.Dispose()
+        btnOK.Font.Dispose()
     End Sub
 
 
