@@ -26,7 +26,12 @@ Partial Public Class FrmMain
             EnsureNoorUploadTables()
             pnlMainContent.SuspendLayout()
 
+            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+            pnlMainContent.Controls.CopyTo(oldControls, 0)
             pnlMainContent.Controls.Clear()
+            For Each oldControl As Control In oldControls
+                oldControl.Dispose()
+            Next
             pnlMainContent.BackColor = Color.FromArgb(242, 247, 247)
             pnlMainContent.Padding = New Padding(16, 10, 16, 10)
             pnlMainContent.RightToLeft = RightToLeft.Yes
@@ -257,7 +262,7 @@ Partial Public Class FrmMain
         dgvNoorUpload.RowHeadersVisible = False
         dgvNoorUpload.RightToLeft = RightToLeft.Yes
         dgvNoorUpload.EnableHeadersVisualStyles = False
-        dgvNoorUpload.ColumnHeadersHeight = ZK9500_MIN_SCORE_DIFFERENCE
+        dgvNoorUpload.ColumnHeadersHeight = 30
         dgvNoorUpload.RowTemplate.Height = 28
         dgvNoorUpload.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
         dgvNoorUpload.Font = New Font("Cairo", 8.0F, FontStyle.Regular)
