@@ -23,9 +23,11 @@ Partial Public Class FrmMain
         Dim dlgAccent As Color = Color.FromArgb(BgR, BgG, BgB)
         AddHandler dlg.Paint,
             Sub(s, ev)
-                ev.Graphics.DrawRectangle(
-                    New Pen(dlgAccent, 2),
-                    0, 0, dlg.ClientSize.Width - 1, dlg.ClientSize.Height - 1)
+                Using framePen As New Pen(dlgAccent, 2)
+                    ev.Graphics.DrawRectangle(
+                        framePen,
+                        0, 0, dlg.ClientSize.Width - 1, dlg.ClientSize.Height - 1)
+                End Using
             End Sub
         Dim pnlTop As New Panel()
         pnlTop.Dock = DockStyle.Top
@@ -87,6 +89,7 @@ Partial Public Class FrmMain
         dlg.Controls.Add(btnYes)
         dlg.Controls.Add(btnNo)
         dlg.ShowDialog(Me)
+        dlg.Dispose()
         Return confirmed
     End Function
 
@@ -130,7 +133,17 @@ Partial Public Class FrmMain
                 ' than the 30-second default.
                 cmd.CommandTimeout = 0
                 cmd.Parameters.AddWithValue("@BackupFile", backupFile)
-                cmd.ExecuteNonQuery()
+                Try
+                    cmd.ExecuteNonQuery()
+                Catch
+                    Try
+                        Using resetCmd As New SqlClient.SqlCommand("ALTER DATABASE [" & safeDbName & "] SET MULTI_USER;", conn)
+                            resetCmd.ExecuteNonQuery()
+                        End Using
+                    Catch
+                    End Try
+                    Throw
+                End Try
             End Using
         End Using
     End Sub
