@@ -280,6 +280,8 @@ Partial Public Class FrmMain
         AddHandler txtAnnouncementBody.TextChanged, Sub() UpdateAnnouncementPreview()
         AddHandler dtpAnnouncementPublishDate.ValueChanged, Sub() UpdateAnnouncementPreview()
         AddHandler cmbAnnouncementPublishTime.SelectedIndexChanged, Sub() UpdateAnnouncementPreview()
+        AddHandler dtpAnnouncementExpiryDate.ValueChanged, Sub() UpdateAnnouncementPreview()
+        AddHandler cmbAnnouncementExpiryTime.SelectedIndexChanged, Sub() UpdateAnnouncementPreview()
         ' The backslash must be escaped first. Otherwise the backslashes added for quotes, CR, LF
         ' and tab would be doubled.
         Dim JsonString As Func(Of String, String) = Function(value As String) If(value, "").Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
