@@ -33,7 +33,7 @@ Partial Public Class FrmMain
                 Return hour12.ToString("00") & ":" & value.Minute.ToString("00") & " " & ampm
             End Function
 
-        ' Both values are read only here. The pending publish and expiry functions take their day
+        ' Both values are set here. The pending publish and expiry functions take their day
         ' part from these locals, not from the read-only text boxes.
         Dim today As Date = DateTime.Now
         ' The default expiry is the same time slot seven days after opening.
@@ -256,8 +256,14 @@ Partial Public Class FrmMain
         ' = 615, which is index 41 ("10:15 ص"). An exact quarter such as 10:15:00 stays at 615.
         Dim defaultStartMinutes As Integer = CInt(Math.Ceiling(publishNow.TimeOfDay.TotalMinutes / 15.0) * 15)
         ' From 23:45:01 onward the rounding reaches 1440 minutes. That wraps to slot 0 (midnight),
-        ' and the date text is left unchanged.
-        If defaultStartMinutes >= 24 * 60 Then defaultStartMinutes = 0
+        ' and both dates move forward one day.
+        If defaultStartMinutes >= 24 * 60 Then
+            defaultStartMinutes = 0
+            today = today.AddDays(1)
+            maxDate = maxDate.AddDays(1)
+            dtmPickPublish.Text = formatDate(today)
+            dtmPickExpiry.Text = formatDate(maxDate)
+        End If
         Dim defaultStartIndex As Integer = defaultStartMinutes \ 15
 
         ' Both combos start on the same slot. The expiry therefore defaults to exactly seven days
@@ -458,9 +464,15 @@ Partial Public Class FrmMain
 
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
 
-            announceImagePath = dlg.FileName
-
             Try
+                ' A Bitmap opened from a file keeps that file locked for the Bitmap's lifetime.
+                ' Copying it into a second Bitmap and disposing the source releases the file while
+                ' the copy stays displayed.
+                Dim bmp As Bitmap = Nothing
+                Using bmpSource As New Bitmap(dlg.FileName)
+                    bmp = New Bitmap(bmpSource)
+                End Using
+
                 ' The old image is disposed before it is replaced so its GDI+ resources are
                 ' released straight away, not left for the finalizer.
                 If picImage.Image IsNot Nothing Then
@@ -469,17 +481,13 @@ Partial Public Class FrmMain
                     oldImage.Dispose()
                 End If
 
-                ' A Bitmap opened from a file keeps that file locked for the Bitmap's lifetime.
-                ' Copying it into a second Bitmap and disposing the source releases the file while
-                ' the copy stays displayed.
-                Using bmpSource As New Bitmap(dlg.FileName)
-                    Dim bmp As New Bitmap(bmpSource)
-                    picImage.Image = bmp
-                End Using
-            Catch
+                picImage.Image = bmp
+                picPreviewImage.Image = bmp
+                announceImagePath = dlg.FileName
+                lblImageState.Text = Path.GetFileName(dlg.FileName)
+            Catch ex As Exception
+                AppMsg.Warning("تعذر تحميل الصورة:" & vbCrLf & ex.Message)
             End Try
-
-            lblImageState.Text = Path.GetFileName(dlg.FileName)
         End Using
     End Sub
 
@@ -526,6 +534,7 @@ Partial Public Class FrmMain
         lblPreviewTitle.Text = If(titleText = "", "عنوان الخبر", titleText)
         lblPreviewBody.Text = If(bdyText = "", "سيظهر نص الخبر هنا...", bdyText)
         lblPreviewMeta.Text = dtmPickPublish.Text & " · " & If(targetIdx = 0, "كل المدرسة", cmbGrade.Text & " / " & cmbClass.Text)
+        picPreviewImage.Image = picImage.Image
         picPreviewImage.Visible = hasImage
         ' With no image, the text labels move up and widen to 560 so they cover the space the
         ' 72-px preview image would use (x 625–697).
@@ -538,7 +547,15 @@ Partial Public Class FrmMain
         ' Other inputs update it only when one of these fires next.
         Dim showDatePicker As Action(Of Boolean) = Sub(isExpiry) ShowAnnDatePicker(isExpiry, maxDate, today, formatDate, dlgAnnouncement, dtmPickExpiry, dtmPickPublish)
         AddHandler cmbGrade.SelectedIndexChanged, Sub(s, e) AnnGradeCmb_SelectedIndexChanged(Sub() UpdateAnnClassCombo(cmbClass, cmbGrade), s, e)
-        AddHandler cmbTargetScope.SelectedIndexChanged, Sub() updateAnnouncementPreview.Invoke()
+        AddHandler cmbTargetScope.SelectedIndexChanged,
+            Sub()
+                Dim specificGrade As Boolean = cmbTargetScope.SelectedIndex <> 0
+                lblGrade.Visible = specificGrade
+                cmbGrade.Visible = specificGrade
+                lblClass.Visible = specificGrade
+                cmbClass.Visible = specificGrade
+                updateAnnouncementPreview.Invoke()
+            End Sub
         AddHandler chkExpiry.CheckedChanged, Sub(s, e) AnnNoExpiryChk_Checked(datePanel2, chkExpiry, s, e)
         AddHandler btncalendarPublish.Click, Sub(s, e) BtnAnnPublishDate_Click(showDatePicker, s, e)
         AddHandler dtmPickPublish.Click, Sub(s, e) TxtAnnPublishDate_Click(showDatePicker, s, e)
@@ -569,6 +586,7 @@ Partial Public Class FrmMain
 
         ' The dialog is modal, so this method does not return until it closes.
         dlgAnnouncement.ShowDialog(Me)
+        dlgAnnouncement.Dispose()
     End Sub
 
     ''' <summary>
