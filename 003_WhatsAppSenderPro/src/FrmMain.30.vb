@@ -338,7 +338,7 @@ Partial Public Class FrmMain
 
         host.Controls.Add(lblValue)
         host.Controls.Add(lblCaption)
-        lblCaption.BringToFront()
+        lblValue.BringToFront()
         Return host
     End Function
 
