@@ -9,7 +9,12 @@ Partial Public Class FrmMain
         ' Layout is held while the old screen is removed and the two docked children are added,
         ' then resumed so that docking runs once.
         pnlMainContent.SuspendLayout()
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
         pnlMainContent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
 
         ' pnlMainContent is shared by every screen, and ShowSchoolInfo leaves 25/20 padding on it.
         ' Padding and AutoScroll are reset here before anything is measured.
@@ -416,7 +421,12 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ShowImportOperations()
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
         pnlMainContent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
 
         ' ================= عنوان الصفحة =================
@@ -447,9 +457,9 @@ Partial Public Class FrmMain
         Dim rightMargin As Integer = 320
         ' Columns are measured leftwards from the right edge of pnlMainContent. For example, a
         ' width of 1400 gives col1X = 1400 − 320 − 300 − 25 − 300 = 455 and col2X = 455 − 25 − 300
-        ' = 130. A width below 1270 makes col2X negative, so the student tile starts off the left
-        ' edge.
-        Dim col1X As Integer = pnlMainContent.Width - rightMargin - cardWidth - gapX - cardWidth
+        ' = 130. Below a width of 1270 col1X is held at cardWidth + gapX, so col2X stays at 0
+        ' and the student tile is not placed off the left edge.
+        Dim col1X As Integer = Math.Max(cardWidth + gapX, pnlMainContent.Width - rightMargin - cardWidth - gapX - cardWidth)
         Dim col2X As Integer = col1X - gapX - cardWidth
 
 
@@ -505,7 +515,12 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub ShowSchoolInfo()
         ' إعداد قسم بيانات المدرسة بتنسيق بطاقات المنصة مع لوجو بجانب البيانات لتقليل الفراغات
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
         pnlMainContent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
         ' The padding shrinks pnlSchool, which is docked Fill; all sizes below are measured from
         ' its ClientSize.
