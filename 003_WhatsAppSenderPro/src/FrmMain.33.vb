@@ -710,11 +710,12 @@ Partial Public Class FrmMain
             }
 
             For Each possibleResourceName As String In possibleResourceNames
-                Dim resourceImage As Image = TryCast(My.Resources.ResourceManager.GetObject(possibleResourceName), Image)
+                Using resourceImage As Image = TryCast(My.Resources.ResourceManager.GetObject(possibleResourceName), Image)
 
-                If resourceImage IsNot Nothing Then
-                    Return New Bitmap(resourceImage)
-                End If
+                    If resourceImage IsNot Nothing Then
+                        Return New Bitmap(resourceImage)
+                    End If
+                End Using
             Next
         Catch
         End Try
