@@ -329,6 +329,9 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub ShowMessageStatistics()
         pnlMainContent.SuspendLayout()
+        For controlIndex = pnlMainContent.Controls.Count - 1 To 0 Step -1
+            pnlMainContent.Controls(controlIndex).Dispose()
+        Next
         pnlMainContent.Controls.Clear()
         pnlMainContent.AutoScroll = False
         pnlMainContent.Padding = New Padding(0)
