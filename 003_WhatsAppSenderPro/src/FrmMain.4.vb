@@ -195,12 +195,16 @@ Partial Public Class FrmMain
                 lblNoorStatus.Text = "تم تجهيز " & selectedRows.Count.ToString() & " حالة غياب وتأخر. تابع من لوحة DRAVOVO داخل نور؛ الصف والفصل يتزامنان هناك."
                 lblNoorStatus.ForeColor = Color.FromArgb(0, 153, 102)
             End If
-            LoadNoorUploadGrid()
-            OpenNoorInChrome()
+            Try
+                LoadNoorUploadGrid()
+                OpenNoorInChrome()
+            Catch postEx As Exception
+                MessageBox.Show("تم تجهيز دفعة نور، لكن تعذر تحديث القائمة أو فتح نور:" & Environment.NewLine & postEx.Message, "الرفع إلى نور", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         Catch ex As Exception
             ' This is reached for failures before the commit, when the transaction has rolled back
-            ' and no batch row remains. It is also reached when the queue file, grid reload or
-            ' browser step throws after the batch has been committed.
+            ' and no batch row remains. It is also reached when the queue file step throws after
+            ' the batch has been committed.
             MarkNoorBatchAsError(batchId, ex.Message)
             MessageBox.Show("تعذر تجهيز دفعة نور:" & Environment.NewLine & ex.Message, "الرفع إلى نور", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -332,7 +336,7 @@ Partial Public Class FrmMain
             gridHost.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
             gridHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 48))
             AddHandler grid.SelectionChanged, Sub()
-                                                If grid.SelectedRows.Count > 0 Then details.Text = Convert.ToString(review.Rows(grid.SelectedRows(0).Index)("Reason"))
+                                                If grid.SelectedRows.Count > 0 Then details.Text = Convert.ToString(DirectCast(grid.SelectedRows(0).DataBoundItem, DataRowView)("Reason"))
                                             End Sub
             ' Shows the first reason straight away, before the user changes the selection.
             If review.Rows.Count > 0 Then details.Text = Convert.ToString(review.Rows(0)("Reason"))
