@@ -512,6 +512,10 @@ Partial Public Class FrmMain
                                  New RectangleF(infoBoxX, boxStartY + 44.0F, infoBoxWidth, 22),
                                  sfCenter)
 
+                    fBoxTitle.Dispose()
+                    fBoxLine.Dispose()
+                    sfCenter.Dispose()
+
                 End If
 
                 ' ============================================================
@@ -563,7 +567,7 @@ Partial Public Class FrmMain
                     Dim maxColumnsPerPage As Integer = 1
                     Dim usedWidth As Single = 0.0F
 
-                    For i As Integer = pageIndex To visibleColumns.Count - 1
+                    For i As Integer = 0 To visibleColumns.Count - 1
 
                         Dim w As Single = GetAttendancePrintColumnWeight(visibleColumns(i)) * baseColWidth
 
@@ -578,8 +582,8 @@ Partial Public Class FrmMain
 
                     ' This keeps GetRange inside the list when fewer columns remain than would
                     ' fit.
-                    If pageIndex + maxColumnsPerPage > visibleColumns.Count Then
-                        maxColumnsPerPage = visibleColumns.Count - pageIndex
+                    If maxColumnsPerPage > visibleColumns.Count Then
+                        maxColumnsPerPage = visibleColumns.Count
                     End If
 
                     ' When no columns remain, printing stops here and nothing is drawn.
@@ -593,7 +597,7 @@ Partial Public Class FrmMain
                     End If
 
                     selectedCols =
-                        visibleColumns.GetRange(pageIndex, maxColumnsPerPage)
+                        visibleColumns.GetRange(0, maxColumnsPerPage)
 
                 End If
 
@@ -643,14 +647,17 @@ Partial Public Class FrmMain
                         g.DrawRectangle(Pens.Black,
                                         semesterX, semesterY, semesterWidth, 22)
 
-                        g.DrawString(semesterText,
-                                     New System.Drawing.Font("Tahoma", 10.0F, FontStyle.Bold),
-                                     Brushes.Black,
-                                     New RectangleF(semesterX, semesterY, semesterWidth, 22),
-                                     New StringFormat() With {
-                                         .Alignment = StringAlignment.Center,
-                                         .LineAlignment = StringAlignment.Center
-                                     })
+                        Using fSemester As New System.Drawing.Font("Tahoma", 10.0F, FontStyle.Bold),
+                              sfSemester As New StringFormat() With {
+                                  .Alignment = StringAlignment.Center,
+                                  .LineAlignment = StringAlignment.Center
+                              }
+                            g.DrawString(semesterText,
+                                         fSemester,
+                                         Brushes.Black,
+                                         New RectangleF(semesterX, semesterY, semesterWidth, 22),
+                                         sfSemester)
+                        End Using
 
                         y = y + 75.0F
 
@@ -747,7 +754,7 @@ Partial Public Class FrmMain
                                               colWidth,
                                               y)
 
-                If pageIndex = 0 OrElse pageIndex + rowsToDraw < dgvAttendanceReport.Rows.Count Then
+                If pageIndex = 0 OrElse pageIndex + rowsToDraw <= dgvAttendanceReport.Rows.Count Then
 
                     For i As Integer = pageIndex To pageIndex + rowsToDraw - 1
 
@@ -935,17 +942,18 @@ Partial Public Class FrmMain
 
             ' A missing resource returns "". File.Exists then finds no file, so the page prints
             ' without a logo.
-            Dim logoImage As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
-            If logoImage Is Nothing Then
-                Return ""
-            End If
+            Using logoImage As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
+                If logoImage Is Nothing Then
+                    Return ""
+                End If
 
-            ' The file name is fixed, so each call overwrites the same temporary file.
-            Dim logoPath As String = Path.Combine(Path.GetTempPath(), "DRAVOVO_Attendance_MOE.png")
-            Using logoBitmap As New Bitmap(logoImage)
-                logoBitmap.Save(logoPath, ImageFormat.Png)
+                ' The file name is fixed, so each call overwrites the same temporary file.
+                Dim logoPath As String = Path.Combine(Path.GetTempPath(), "DRAVOVO_Attendance_MOE.png")
+                Using logoBitmap As New Bitmap(logoImage)
+                    logoBitmap.Save(logoPath, ImageFormat.Png)
+                End Using
+                Return logoPath
             End Using
-            Return logoPath
 
         Catch
             Return ""
