@@ -8,6 +8,8 @@ Imports System.Net
 Partial Public Class FrmMain
     Inherits Form
 
+    Private ReadOnly platformReadOnlyOriginalGridAddDelete As New Dictionary(Of DataGridView, Tuple(Of Boolean, Boolean))
+
     Private Sub ApplyPlatformReadOnlyToControl(parentControl As Control)
         If parentControl Is Nothing Then Return
 
@@ -28,6 +30,9 @@ Partial Public Class FrmMain
             If grid IsNot Nothing Then
                 If Not platformReadOnlyOriginalGridState.ContainsKey(grid) Then
                     platformReadOnlyOriginalGridState.Add(grid, grid.ReadOnly)
+                End If
+                If Not platformReadOnlyOriginalGridAddDelete.ContainsKey(grid) Then
+                    platformReadOnlyOriginalGridAddDelete.Add(grid, Tuple.Create(grid.AllowUserToAddRows, grid.AllowUserToDeleteRows))
                 End If
                 grid.ReadOnly = True
                 grid.AllowUserToAddRows = False
@@ -100,14 +105,22 @@ Partial Public Class FrmMain
         ' Each map is cleared after restoring, so the next apply records fresh original states.
         platformReadOnlyOriginalEnabled.Clear()
 
-        ' Only ReadOnly is put back. AllowUserToAddRows and AllowUserToDeleteRows were set to
-        ' False without being recorded, so they stay False after restore.
+        ' ReadOnly, AllowUserToAddRows and AllowUserToDeleteRows are put back to their recorded
+        ' values.
         For Each pair As KeyValuePair(Of DataGridView, Boolean) In platformReadOnlyOriginalGridState
             If pair.Key IsNot Nothing AndAlso Not pair.Key.IsDisposed Then
                 pair.Key.ReadOnly = pair.Value
             End If
         Next
         platformReadOnlyOriginalGridState.Clear()
+
+        For Each pair As KeyValuePair(Of DataGridView, Tuple(Of Boolean, Boolean)) In platformReadOnlyOriginalGridAddDelete
+            If pair.Key IsNot Nothing AndAlso Not pair.Key.IsDisposed Then
+                pair.Key.AllowUserToAddRows = pair.Value.Item1
+                pair.Key.AllowUserToDeleteRows = pair.Value.Item2
+            End If
+        Next
+        platformReadOnlyOriginalGridAddDelete.Clear()
 
         For Each pair As KeyValuePair(Of ToolStripItem, Boolean) In platformReadOnlyOriginalToolStripEnabled
             If pair.Key IsNot Nothing Then
@@ -482,10 +495,13 @@ Partial Public Class FrmMain
                     Return ""
                 End If
 
+                ' Both streams are drained while waiting, so a full pipe cannot block the child.
+                Dim outputTask As System.Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
+                Dim errorTask As System.Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
                 p.WaitForExit()
 
-                Dim output As String = p.StandardOutput.ReadToEnd()
-                Dim errorOutput As String = p.StandardError.ReadToEnd()
+                Dim output As String = outputTask.Result
+                Dim errorOutput As String = errorTask.Result
 
                 File.AppendAllText(debugPath,
                     "RustDesk output = [" & output & "]" & Environment.NewLine &
