@@ -478,18 +478,21 @@ Partial Public Class FrmMain
                                 ' Keeps the top two scores. A new best pushes the old best
                                 ' down to second. The student fields follow only the best row.
                                 ' A score equal to the best is not a new best, so the earlier
-                                ' row in query order keeps the match. The second best may be
-                                ' another finger of the same student.
+                                ' row in query order keeps the match. The second best only
+                                ' counts templates of a different student.
+                                Dim rowContactId As Integer = Convert.ToInt32(reader("ContactID"))
                                 If score > bestScore Then
-                                    secondBestScore = bestScore
+                                    If rowContactId <> result.ContactID Then
+                                        secondBestScore = bestScore
+                                    End If
                                     bestScore = score
-                                    result.ContactID = Convert.ToInt32(reader("ContactID"))
+                                    result.ContactID = rowContactId
                                     result.StudentName = reader("FullName").ToString().Trim()
                                     result.NationalID = reader("NationalID").ToString().Trim()
                                     result.FingerIndex = Convert.ToInt32(reader("FingerIndex"))
                                     result.FingerName = GetStudentFingerName(result.FingerIndex)
                                     result.DeviceName = reader("DeviceName").ToString().Trim()
-                                ElseIf score > secondBestScore Then
+                                ElseIf score > secondBestScore AndAlso rowContactId <> result.ContactID Then
                                     secondBestScore = score
                                 End If
                             Catch ex As Exception
