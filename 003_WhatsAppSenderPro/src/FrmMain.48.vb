@@ -430,7 +430,12 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub OpenStudentActionsInsideMain()
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
         pnlMainContent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
 
         Dim form As New FrmStudentActions()
 
