@@ -427,11 +427,11 @@ Partial Public Class FrmMain
                                             Dim graceMinutes As Integer = If(unifyShiftChk.Checked, samGrace, CInt(editor.GraceBox.Value))
                                             Dim cutoffTime As System.TimeSpan = If(unifyShiftChk.Checked, samCutoff, editor.AbsencePicker.Value.TimeOfDay)
 
-                                            ' CheckoutStartTime is StartTime plus 30 minutes and
-                                            ' ShiftEndTime is StartTime plus 330 minutes, so a
-                                            ' 07:00 start gives 07:30 and 12:30. TimeSpan.Add does
-                                            ' not wrap at midnight, so a start of 18:30 or later
-                                            ' yields a ShiftEndTime of 24:00 or more.
+                                            ' CheckoutStartTime and ShiftEndTime keep the values
+                                            ' loaded for the day, or the default rule's values
+                                            ' when the day had no stored row.
+                                            Dim loadedRule As FrmMain.AttendanceShiftRule = rules.Find(Function(r) r.DayOfWeekNumber = editor.DayOfWeekNumber)
+                                            If loadedRule Is Nothing Then loadedRule = CreateDefaultAttendanceShiftRule(editor.DayOfWeekNumber)
                                             Dim newRule As New FrmMain.AttendanceShiftRule With {
                                                 .DayOfWeekNumber = editor.DayOfWeekNumber,
                                                 .DayName = editor.DayName,
@@ -439,8 +439,8 @@ Partial Public Class FrmMain
                                                 .StartTime = startTime,
                                                 .LateGraceMinutes = graceMinutes,
                                                 .AbsenceCutoffTime = cutoffTime,
-                                                .CheckoutStartTime = startTime.Add(System.TimeSpan.FromMinutes(30)),
-                                                .ShiftEndTime = startTime.Add(System.TimeSpan.FromMinutes(330))
+                                                .CheckoutStartTime = loadedRule.CheckoutStartTime,
+                                                .ShiftEndTime = loadedRule.ShiftEndTime
                                             }
                                             Dim validationMessage As String = ValidateAttendanceShiftRule(newRule)
 
