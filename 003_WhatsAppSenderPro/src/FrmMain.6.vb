@@ -219,14 +219,18 @@ Partial Public Class FrmMain
 
                 AddHandler addSchoolButton.Click,
                     Sub()
-                        Dim addDialog = ShowAddComplexSchoolDialog(complexSchools)
-                        If addDialog Is Nothing Then Exit Sub
+                        Try
+                            Dim addDialog = ShowAddComplexSchoolDialog(complexSchools)
+                            If addDialog Is Nothing Then Exit Sub
 
-                        ' After a stage is added, the list is reloaded from storage rather than
-                        ' patched in memory, so the buttons reflect what was actually saved.
-                        InsertComplexSchool(addDialog)
-                        complexSchools = LoadComplexSchools()
-                        rebuildStageButtons.Invoke()
+                            ' After a stage is added, the list is reloaded from storage rather than
+                            ' patched in memory, so the buttons reflect what was actually saved.
+                            InsertComplexSchool(addDialog)
+                            complexSchools = LoadComplexSchools()
+                            rebuildStageButtons.Invoke()
+                        Catch ex As Exception
+                            AppMsg.Error("تعذر إضافة المرحلة: " & ex.Message)
+                        End Try
                     End Sub
 
                 AddHandler cancelButton.Click, Sub() form.Close()
@@ -566,21 +570,24 @@ Partial Public Class FrmMain
                         dataLogicalName.Replace("'", "''") & "' TO N'" & dataFilePath.Replace("'", "''") & "', MOVE N'" &
                         logLogicalName.Replace("'", "''") & "' TO N'" & logFilePath.Replace("'", "''") & "', RECOVERY;"
 
-                    Using restoreCommand As New SqlCommand(restoreSql, masterConnection)
-                        restoreCommand.CommandTimeout = 0
-                        restoreCommand.Parameters.AddWithValue("@BackupPath", tempBackupPath)
-                        restoreCommand.ExecuteNonQuery()
-                    End Using
-
-                    ' Removing the temporary backup is best effort. Errors are swallowed both in
-                    ' T-SQL and here, so a leftover .bak file never fails a clone that has already
-                    ' completed.
                     Try
-                        Using deleteBackupCommand As New SqlCommand("BEGIN TRY EXEC master.dbo.xp_delete_file 0,@BackupPath; END TRY BEGIN CATCH END CATCH;", masterConnection)
-                            deleteBackupCommand.Parameters.AddWithValue("@BackupPath", tempBackupPath)
-                            deleteBackupCommand.ExecuteNonQuery()
+                        Using restoreCommand As New SqlCommand(restoreSql, masterConnection)
+                            restoreCommand.CommandTimeout = 0
+                            restoreCommand.Parameters.AddWithValue("@BackupPath", tempBackupPath)
+                            restoreCommand.ExecuteNonQuery()
                         End Using
-                    Catch
+                    Finally
+
+                        ' Removing the temporary backup is best effort. Errors are swallowed both in
+                        ' T-SQL and here, so a leftover .bak file never fails a clone that has already
+                        ' completed.
+                        Try
+                            Using deleteBackupCommand As New SqlCommand("BEGIN TRY EXEC master.dbo.xp_delete_file 0,@BackupPath; END TRY BEGIN CATCH END CATCH;", masterConnection)
+                                deleteBackupCommand.Parameters.AddWithValue("@BackupPath", tempBackupPath)
+                                deleteBackupCommand.ExecuteNonQuery()
+                            End Using
+                        Catch
+                        End Try
                     End Try
                 End If
             End Using
