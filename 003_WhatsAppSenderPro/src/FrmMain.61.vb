@@ -79,8 +79,8 @@ Partial Public Class FrmMain
     Private Function CreateFingerprintArtTextBox(placeholder As String, rtlValue As RightToLeft, alignmentValue As HorizontalAlignment) As TextBox
         Dim txt As New TextBox With {
             .Font = New Font("Cairo", 8.5, FontStyle.Regular),
-            .RightToLeft = RightToLeft.No,
-            .TextAlign = HorizontalAlignment.Center,
+            .RightToLeft = rtlValue,
+            .TextAlign = alignmentValue,
             .ForeColor = Color.FromArgb(120, 128, 142),
             .Text = placeholder,
             .BorderStyle = BorderStyle.FixedSingle
