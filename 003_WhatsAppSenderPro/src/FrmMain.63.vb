@@ -29,7 +29,7 @@ Partial Public Class FrmMain
         Try
             ' This runs before fingerprintSdk is replaced below, while the field still refers to
             ' the previous connection's object.
-            DetachStudentFingerprintEnrollmentEvent()
+            DisconnectFingerprintDevice()
             fingerprintSdk = CreateFingerprintSdkObject()
             fingerprintSdkConnected = fingerprintSdk.Connect_Net(selected.Address, selected.Port)
 
@@ -70,6 +70,10 @@ Partial Public Class FrmMain
             ' Every connection flag is reset here, so the send, action and USB buttons all show
             ' the disconnected state even if the failure happened after Connect_Net succeeded.
             studentFingerprintConnectedDeviceId = 0
+            Try
+                If fingerprintSdkConnected AndAlso fingerprintSdk IsNot Nothing Then fingerprintSdk.Disconnect()
+            Catch
+            End Try
             fingerprintSdkConnected = False
             lblStudentFingerprintConnection.Text = "● غير متصل"
             lblStudentFingerprintConnection.ForeColor = Color.FromArgb(210, 55, 65)
@@ -492,11 +496,10 @@ Partial Public Class FrmMain
         lbl.Tag = fingerIndex
         lbl.Left = locationValue.X
         lbl.Top = locationValue.Y
-        ' The hotspot size comes from ZK9500_MIN_SCORE_DIFFERENCE, so each circle is 30 by 30
-        ' pixels. Changing that constant also resizes every finger circle and shifts where the
-        ' action panel is placed.
-        lbl.Width = ZK9500_MIN_SCORE_DIFFERENCE
-        lbl.Height = ZK9500_MIN_SCORE_DIFFERENCE
+        ' Each hotspot circle is 30 by 30 pixels, and the action panel is placed relative to
+        ' this size.
+        lbl.Width = 30
+        lbl.Height = 30
         lbl.Text = fingerIndex.ToString()
         lbl.Font = New Font("Arial", 11, FontStyle.Bold)
         lbl.ForeColor = Color.FromArgb(35, 45, 65)
@@ -508,6 +511,7 @@ Partial Public Class FrmMain
 
         Dim toolTip As New ToolTip()
         toolTip.SetToolTip(lbl, fingerName & " — اضغط للتسجيل أو الإدارة")
+        AddHandler lbl.Disposed, Sub() toolTip.Dispose()
         AddHandler lbl.Click, AddressOf StudentFingerHotspot_Click
         parentPicture.Controls.Add(lbl)
         lbl.BringToFront()
