@@ -73,11 +73,10 @@ Partial Public Class FrmMain
             fingerprintSdk.SSR_DeleteEnrollData(studentFingerprintModalMachineNumber, studentFingerprintModalNationalId, fingerIndex)
             fingerprintSdk.SSR_SetUserInfo(studentFingerprintModalMachineNumber, studentFingerprintModalNationalId, "", "", 0, True)
 
-            ' The ID is passed through Int64, so leading zeros are dropped: "0123" becomes "123".
-            ' A non-numeric ID throws here and is handled by the Catch below. The template is
-            ' later read back using the enroll number the SDK event reports, not the ID stored on
-            ' this form.
-            If Not fingerprintSdk.StartEnrollEx(CStr(Convert.ToInt64(studentFingerprintModalNationalId)), fingerIndex, 1) Then
+            ' The ID is passed as stored, so leading zeros are kept and it matches the device user
+            ' created above. The template is later read back using the enroll number the SDK
+            ' event reports, not the ID stored on this form.
+            If Not fingerprintSdk.StartEnrollEx(studentFingerprintModalNationalId, fingerIndex, 1) Then
                 studentFingerprintEnrollmentBusy = False
                 ' The busy flag is cleared first. This call then needs the replacing flag and the
                 ' backup, which are still set, to restore the old template. The selected index is
