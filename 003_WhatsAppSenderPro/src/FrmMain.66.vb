@@ -408,6 +408,7 @@ Partial Public Class FrmMain
 
         pageRoot.Controls.Add(tabsFingerprintSync)
         pageRoot.Controls.Add(btnFpSyncBack)
+        btnFpSyncBack.BringToFront()
         ' This runs again on every page resize. The margin is the width divided by 34, held
         ' between 14 and 30, and the usable width never drops below 720. For a 1200-pixel client
         ' the margin is 30 and the width 1140. For 600 the margin is 17 and the width is held at
