@@ -446,12 +446,12 @@ Partial Public Class FrmMain
                 Dim row As DataGridViewRow = FindFpSyncDeviceRow(device.DeviceID)
                 ' A device already in fpSyncConnections is counted as connected without
                 ' reconnecting, and its user count is not refreshed. Voice 0 plays here
-                ' whatever playThankYouVoice is, and a voice failure is ignored.
+                ' only when playThankYouVoice is set, and a voice failure is ignored.
                 If fpSyncConnections.ContainsKey(device.DeviceID) Then
                     connectedCount += 1
                     If row IsNot Nothing Then row.Cells("ConnectionStatus").Value = "متصل"
                     Try
-                        fpSyncConnections(device.DeviceID).PlayVoiceByIndex(0)
+                        If playThankYouVoice Then fpSyncConnections(device.DeviceID).PlayVoiceByIndex(0)
                         Continue For
                     Catch
                         Continue For
