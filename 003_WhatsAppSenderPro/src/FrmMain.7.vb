@@ -446,6 +446,10 @@ Partial Public Class FrmMain
         frm.Controls.Add(btnClose)
         frm.Controls.Add(lblTitle)
         frm.ShowDialog()
+        frm.Dispose()
+        lblTitle.Font.Dispose()
+        txtMessage.Font.Dispose()
+        btnClose.Font.Dispose()
     End Sub
 
     Private Function DownloadZenletraWeatherText(requestUrl As String) As String
