@@ -199,6 +199,7 @@ Partial Public Class FrmMain
         ' Also forces a borderless white form and paints the rounded border on every Paint.
         ApplyModernRoundedFrame(dlg, Color.FromArgb(25, 48, 94))
         dlg.ShowDialog(Me)
+        dlg.Dispose()
     End Sub
     Private Sub SaveFpSyncResult(contactId As Integer?, nationalId As String, deviceId As Integer,
                                  serverFingerprintCount As Integer, deviceFingerprintCount As Integer,
@@ -492,6 +493,7 @@ Partial Public Class FrmMain
             End Sub
         ApplyModernRoundedFrame(dlg, Color.FromArgb(239, 108, 0), 18, 2.4F)
         dlg.ShowDialog(Me)
+        dlg.Dispose()
     End Sub
 
     ''' <summary>
