@@ -72,14 +72,13 @@ Partial Public Class FrmMain
             ' inside the client area.
             Dim rect As New Rectangle(0, 0, frm.ClientSize.Width - 1, frm.ClientSize.Height - 1)
 
-            Using g As Graphics = e.Graphics
-                g.SmoothingMode = SmoothingMode.AntiAlias
-                g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
+            Dim g As Graphics = e.Graphics
+            g.SmoothingMode = SmoothingMode.AntiAlias
+            g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
 
-                Using path As GraphicsPath = CreateRoundedRectanglePath(rect, cornerRadius)
-                    Using pen As New Pen(borderColor, 1)
-                        g.DrawPath(pen, path)
-                    End Using
+            Using path As GraphicsPath = CreateRoundedRectanglePath(rect, cornerRadius)
+                Using pen As New Pen(borderColor, 1)
+                    g.DrawPath(pen, path)
                 End Using
             End Using
         End Sub
