@@ -241,6 +241,11 @@ Partial Public Class FrmMain
 
             Dim schoolSelected As Boolean = False
 
+            ' The last row released with the left button and when, so a second release on the same
+            ' row within the system double-click time counts as a double-click.
+            Dim lastClickButton As Button = Nothing
+            Dim lastClickTime As DateTime = DateTime.MinValue
+
             Dim reloadList As Action =
             Sub()
                 listHost.SuspendLayout()
@@ -299,13 +304,21 @@ Partial Public Class FrmMain
                     End Sub
 
                     ' A double-click selects the row and then continues in one step.
-                    AddHandler btn.DoubleClick,
-                    Sub(sender, e)
+                    AddHandler btn.MouseUp,
+                    Sub(sender, e As MouseEventArgs)
+                        If e.Button <> MouseButtons.Left Then Return
                         Dim clickedButton As Button = DirectCast(sender, Button)
-                        ' Runs the row's own Click handler first, so selectedSchool is set before
-                        ' Continue checks it.
-                        clickedButton.PerformClick()
-                        btnSelect.PerformClick()
+                        Dim clickTime As DateTime = DateTime.Now
+                        If clickedButton Is lastClickButton AndAlso (clickTime - lastClickTime).TotalMilliseconds <= SystemInformation.DoubleClickTime Then
+                            lastClickButton = Nothing
+                            ' Runs the row's own Click handler first, so selectedSchool is set before
+                            ' Continue checks it.
+                            clickedButton.PerformClick()
+                            btnSelect.PerformClick()
+                        Else
+                            lastClickButton = clickedButton
+                            lastClickTime = clickTime
+                        End If
                     End Sub
 
                     listHost.Controls.Add(btn)
@@ -386,7 +399,12 @@ Partial Public Class FrmMain
 
                 ' The database is ensured again before the school becomes active, in case it was
                 ' removed after registration.
-                EnsureComplexSchoolDatabase(selectedSchool.DatabaseName, selectedSchool.SchoolName, selectedSchool.MinistryNumber)
+                Try
+                    EnsureComplexSchoolDatabase(selectedSchool.DatabaseName, selectedSchool.SchoolName, selectedSchool.MinistryNumber)
+                Catch ex As Exception
+                    AppMsg.Error("تعذر إنشاء قاعدة بيانات المدرسة:" & Environment.NewLine & ex.Message)
+                    Return
+                End Try
                 ModuleConnection.SetActiveSchool(selectedSchool.StageCode, selectedSchool.SchoolName, selectedSchool.MinistryNumber, selectedSchool.DatabaseName)
                 schoolSelected = True
                 dlg.DialogResult = DialogResult.OK
