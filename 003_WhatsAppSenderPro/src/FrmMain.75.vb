@@ -332,7 +332,7 @@ Partial Public Class FrmMain
                 Dim list As List(Of String) = New List(Of String)()
                 ' Quotes are doubled to keep the value inside the RowFilter string literal. '['
                 ' becomes '[[]' because in a LIKE pattern a bracket opens a character set.
-                Dim text As String = Me.bam.Text.Trim().Replace("'", "''").Replace("[", "[[]")
+                Dim text As String = Me.bam.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
                 Dim text2 As String = Me.bal.Text.Trim().Replace("'", "''")
                 Dim text3 As String = Me.azz.Text.Trim()
                 If text <> "" Then
