@@ -83,14 +83,46 @@ Partial Public Class FrmMain
                 isLoading = False
             End Sub
 
+        loadGrades =
+            Sub()
+                isLoading = True
+
+                cmbGroup.Items.Clear()
+                cmbGroup.Items.Add("الكل")
+
+                For Each gradeName As String In dtReport.AsEnumerable().
+                    Select(Function(r) r("GradeName").ToString().Trim()).
+                    Where(Function(value) value <> "").
+                    Distinct().
+                    OrderBy(Function(value) value)
+                    cmbGroup.Items.Add(gradeName)
+                Next
+
+                isLoading = False
+            End Sub
+
+        selectGrade =
+            Sub(preferredGrade As String)
+                isLoading = True
+
+                If preferredGrade <> "" AndAlso cmbGroup.Items.Contains(preferredGrade) Then
+                    cmbGroup.SelectedItem = preferredGrade
+                Else
+                    cmbGroup.SelectedIndex = 0
+                End If
+
+                isLoading = False
+            End Sub
+
         Dim applyFilter As Action =
             Sub()
                 If isLoading Then Return
 
                 Dim conditions As New List(Of String)
                 ' A single quote is doubled to stay valid inside RowFilter string literals. "[" is
-                ' wrapped as "[[]" because inside LIKE a bracket starts a literal group.
-                Dim searchText As String = txtSearch.Text.Trim().Replace("'", "''").Replace("[", "[[]")
+                ' wrapped as "[[]" because inside LIKE a bracket starts a literal group. "*" and "%"
+                ' are wrapped the same way so they match literally.
+                Dim searchText As String = txtSearch.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
                 Dim gradeFilter As String = cmbGroup.Text.Trim().Replace("'", "''")
                 Dim classFilter As String = cmbClass.Text.Trim().Replace("'", "''")
 
@@ -319,13 +351,15 @@ Partial Public Class FrmMain
                 e.Graphics.FillRectangle(infoBg, infoRect)
             End Using
 
-            e.Graphics.DrawString(
-            GetStudentsReportFilterText(latestClassFilter, latestGroupFilter),
-            fontInfo,
-            New SolidBrush(Color.FromArgb(8, 31, 78)),
-            infoRect,
-            headerFormat
-        )
+            Using infoTextBrush As New SolidBrush(Color.FromArgb(8, 31, 78))
+                e.Graphics.DrawString(
+                GetStudentsReportFilterText(latestClassFilter, latestGroupFilter),
+                fontInfo,
+                infoTextBrush,
+                infoRect,
+                headerFormat
+            )
+            End Using
 
             startY += infoHeight
 
@@ -448,7 +482,7 @@ Partial Public Class FrmMain
                    e.MarginBounds.Bottom Then
 
                     e.HasMorePages = True
-                    Return
+                    Exit While
 
                 End If
 
@@ -530,10 +564,9 @@ Partial Public Class FrmMain
 
             End While
 
-            e.HasMorePages = False
+            e.HasMorePages = currentRow < dgv.Rows.Count
 
-            ' These resources are created on every page, and only a page that ends here reaches
-            ' this cleanup.
+            ' These resources are created on every page, and every page reaches this cleanup.
             fontTitle.Dispose()
             fontInfo.Dispose()
             fontHeader.Dispose()
@@ -545,20 +578,23 @@ Partial Public Class FrmMain
         End Sub
 
         Try
-            Dim printPreview As New PrintPreviewDialog()
-            printPreview.Document = printDoc
-            printPreview.Width = 1200
-            printPreview.Height = 800
-            printPreview.StartPosition = FormStartPosition.CenterScreen
-            printPreview.ShowDialog(Me)
-
-            printDoc.Dispose()
+            Using printPreview As New PrintPreviewDialog()
+                printPreview.Document = printDoc
+                printPreview.Width = 1200
+                printPreview.Height = 800
+                printPreview.StartPosition = FormStartPosition.CenterScreen
+                printPreview.ShowDialog(Me)
+            End Using
 
             Return
 
         Catch
 
             AppMsg.Error("تعذر فتح معاينة الطباعة.")
+
+        Finally
+
+            printDoc.Dispose()
 
         End Try
 
@@ -789,7 +825,7 @@ Partial Public Class FrmMain
                    e.MarginBounds.Bottom Then
 
                     e.HasMorePages = True
-                    Return
+                    Exit While
 
                 End If
 
@@ -864,7 +900,7 @@ Partial Public Class FrmMain
 
             End While
 
-            e.HasMorePages = False
+            e.HasMorePages = currentRow < dgv.Rows.Count
 
             fontTitle.Dispose()
             fontInfo.Dispose()
@@ -877,12 +913,13 @@ Partial Public Class FrmMain
         End Sub
 
         Try
-            Dim printPreview As New PrintPreviewDialog()
-            printPreview.Document = printDoc
-            printPreview.Width = 1200
-            printPreview.Height = 800
-            printPreview.StartPosition = FormStartPosition.CenterScreen
-            printPreview.ShowDialog(Me)
+            Using printPreview As New PrintPreviewDialog()
+                printPreview.Document = printDoc
+                printPreview.Width = 1200
+                printPreview.Height = 800
+                printPreview.StartPosition = FormStartPosition.CenterScreen
+                printPreview.ShowDialog(Me)
+            End Using
 
             printDoc.Dispose()
 
