@@ -82,7 +82,7 @@ Partial Public Class FrmMain
             tb.SetBounds(startX + i * (boxW + gap), startY, boxW, boxH)
             tb.TextAlign = HorizontalAlignment.Center
             tb.Font = New Font("Bahij TheSansArabic", 20.0F, FontStyle.Bold)
-            tb.MaxLength = 1
+            tb.MaxLength = 0
             tb.BorderStyle = BorderStyle.FixedSingle
             tb.ForeColor = Color.FromArgb(18, 42, 64)
             tb.BackColor = coloring.ActiveBg
@@ -115,6 +115,12 @@ Partial Public Class FrmMain
                                            End If
                                        End If
                                    End Sub
+
+            AddHandler tb.KeyPress, Sub(s, e)
+                                        ' A digit typed into a filled box replaces its digit, so only
+                                        ' a paste brings several digits at once.
+                                        If Char.IsDigit(e.KeyChar) AndAlso tb.SelectionLength = 0 Then tb.SelectAll()
+                                    End Sub
 
             AddHandler tb.TextChanged, Sub(s, e)
                                            If busy Then Return
@@ -223,6 +229,14 @@ Partial Public Class FrmMain
         If frm.ShowDialog(Me) = DialogResult.OK Then
             resultCode = Convert.ToString(frm.Tag)
         End If
+        Dim dialogFonts As New List(Of Drawing.Font)()
+        For Each c As Control In frm.Controls
+            dialogFonts.Add(c.Font)
+        Next
+        frm.Dispose()
+        For Each f As Drawing.Font In dialogFonts
+            f.Dispose()
+        Next
         Return resultCode
     End Function
 
@@ -452,6 +466,7 @@ Partial Public Class FrmMain
         lblArrow.Location = New Point(16, 16)
         lblArrow.TextAlign = ContentAlignment.MiddleCenter
         lblArrow.Cursor = Cursors.Hand
+        lblArrow.Tag = accent
         accordionHeader.Controls.Add(lblArrow)
 
         ' The lists are created on the first section. Header and body are added together so their
@@ -526,6 +541,9 @@ Partial Public Class FrmMain
                                                                 ' BuildSidebarAccordionSection adds the title first
                                                                 ' and the arrow second.
                                                                 If hdr.Controls.Count > 1 Then arrow = TryCast(hdr.Controls(1), Label)
+                                                                Dim titleLbl As Label = If(hdr.Controls.Count > 0, TryCast(hdr.Controls(0), Label), Nothing)
+                                                                If titleLbl IsNot Nothing Then titleLbl.ForeColor = If(act, Color.White, CardText)
+                                                                If arrow IsNot Nothing AndAlso TypeOf arrow.Tag Is Color Then arrow.ForeColor = If(act, Color.White, CType(arrow.Tag, Color))
                                                                 If act Then
                                                                     active = True
                                                                     _sidebarLastExpandedSection = body
@@ -576,10 +594,10 @@ Partial Public Class FrmMain
                                                     ' ceil(119/7) = 17, and so on, until the last tick
                                                     ' snaps to the target.
                                                     Dim step_ = CInt(Math.Ceiling((newHeight - selectedBody.Height) / (_sidebarAccordionStepsLeft + 1)))
-                                                    ' The height is clamped between 0 and newHeight, so
-                                                    ' a rounded-up step never overshoots the open
-                                                    ' height.
-                                                    selectedBody.Height = Math.Max(0, Math.Min(newHeight, selectedBody.Height + step_))
+                                                    ' The height is clamped at newHeight in the direction
+                                                    ' of travel, so a rounded step never overshoots the
+                                                    ' target height.
+                                                    selectedBody.Height = If(step_ >= 0, Math.Min(newHeight, selectedBody.Height + step_), Math.Max(newHeight, selectedBody.Height + step_))
                                                 End Sub
         _sidebarAccordionTimer.Start()
     End Sub
