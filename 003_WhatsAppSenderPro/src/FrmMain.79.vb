@@ -21,7 +21,7 @@ Partial Public Class FrmMain
                     Return
                 End If
 
-                Dim path As New GraphicsPath()
+                Using path As New GraphicsPath()
                 ' Radius is passed as the arc's box size, so each corner curve spans Radius
                 ' pixels.
                 path.AddArc(rect.X, rect.Y, Radius, Radius, 180.0F, 90.0F)
@@ -32,6 +32,7 @@ Partial Public Class FrmMain
 
                 Using borderPen As New Pen(BorderColor, 1.6F)
                     e.Graphics.DrawPath(borderPen, path)
+                End Using
                 End Using
             Catch
             End Try
@@ -285,7 +286,9 @@ Partial Public Class FrmMain
                 e.Graphics.FillRectangle(infoBrush, infoRect)
             End Using
 
-            e.Graphics.DrawString(infoText, infoFont, New SolidBrush(Color.FromArgb(8, 31, 78)), infoRect, sf)
+            Using infoTextBrush As New SolidBrush(Color.FromArgb(8, 31, 78))
+                e.Graphics.DrawString(infoText, infoFont, infoTextBrush, infoRect, sf)
+            End Using
             y += infoHeight
 
             Dim totalWeight As Single = 0
@@ -355,6 +358,12 @@ Partial Public Class FrmMain
 
                 If y + rowHeight > e.MarginBounds.Bottom Then
                     e.HasMorePages = True
+                    titleFont.Dispose()
+                    infoFont.Dispose()
+                    headerFont.Dispose()
+                    rowFont.Dispose()
+                    percentFont.Dispose()
+                    sf.Dispose()
                     Return
                 End If
 
