@@ -399,8 +399,8 @@ Partial Public Class FrmMain
                 ElseIf parentZenletra7AllDataSnapshot IsNot Nothing Then
                     shownCount = parentZenletra7AllDataSnapshot.Rows.Count
                 End If
-                ' Zero rows with no search text shows the loading message.
-                If shownCount <= 0 AndAlso String.IsNullOrWhiteSpace(parentZenletra7LastSearchText) Then
+                ' No loaded snapshot yet shows the loading message.
+                If parentZenletra7AllDataSnapshot Is Nothing Then
                     parentZenletra7ResultSummaryLabel.Text = "جاري قراءة بيانات التفعيل..."
                 ElseIf String.IsNullOrWhiteSpace(parentZenletra7LastSearchText) Then
                     parentZenletra7ResultSummaryLabel.Text = "عرض جميع الحسابات المفعلة: " & shownCount.ToString() & " من إجمالي " & parentZenletra7TotalCount.ToString()
@@ -413,7 +413,7 @@ Partial Public Class FrmMain
         pnlToolbar.Controls.Add(cmbPlatform)
         pnlToolbar.Controls.Add(btnRefreshParentZenletra7Sync)
         pnlToolbar.Controls.Add(parentZenletra7ResultSummaryLabel)
-        AddHandler pnlToolbar.Resize,
+        Dim layoutParentZenletra7Toolbar As New Action(
             Sub()
                 Dim controlsGap As Integer = 10
                 Dim buttonWidth As Integer = 92
@@ -434,7 +434,9 @@ Partial Public Class FrmMain
                 txtParentZenletra7Search.Top = (pnlToolbar.Height - txtParentZenletra7Search.Height) \ 2
                 parentZenletra7ResultSummaryLabel.Top = (pnlToolbar.Height - parentZenletra7ResultSummaryLabel.Height) \ 2
                 txtParentZenletra7Search.SelectionStart = txtParentZenletra7Search.Text.Length
-            End Sub
+            End Sub)
+        AddHandler pnlToolbar.Resize, Sub() layoutParentZenletra7Toolbar.Invoke()
+        layoutParentZenletra7Toolbar.Invoke()
         matchSummary.Invoke()
 
         dgvParentZenletra7Sync = New DataGridView()
