@@ -311,6 +311,8 @@ Partial Public Class FrmMain
         Dim isGradeSelected = cmbTarget.SelectedIndex = 1
         classLblMain.Visible = isGradeSelected
         cmbGrade.Visible = isGradeSelected
+        cmbGrade.Enabled = isGradeSelected
+        cmbClass.Enabled = isGradeSelected
         classLblSub.Visible = isGradeSelected
         cmbClass.Visible = isGradeSelected
         ' Clearing the grade and classes when leaving the grade target stops a stale class
@@ -393,6 +395,11 @@ Partial Public Class FrmMain
         ' ShowDialog blocks until the picker closes, so the copy-back below sees any choice
         ' made in it.
         pickerForm.ShowDialog(annDialogForm)
+        Dim labelFont As Font = lblSelectedDate.Font
+        Dim buttonFont As Font = btnChoose.Font
+        pickerForm.Dispose()
+        labelFont.Dispose()
+        buttonFont.Dispose()
 
         expiryDate = selectedExpiry
         publishDate = selectedPublish
@@ -425,8 +432,8 @@ Partial Public Class FrmMain
             lblImageHint.Text = Path.GetFileName(annImagePath)
 
             Try
-                If picAnnImage.Image IsNot Nothing Then picAnnImage.Image.Dispose()
-                If picAnnMessagePreview.Image IsNot Nothing Then picAnnMessagePreview.Image.Dispose()
+                If picAnnImage.Image IsNot Nothing Then picAnnImage.Image.Dispose() : picAnnImage.Image = Nothing
+                If picAnnMessagePreview.Image IsNot Nothing Then picAnnMessagePreview.Image.Dispose() : picAnnMessagePreview.Image = Nothing
 
                 ' Image.FromFile keeps the file locked until disposed. Each PictureBox gets
                 ' its own Bitmap copy, so the file is released here and disposing one box's
