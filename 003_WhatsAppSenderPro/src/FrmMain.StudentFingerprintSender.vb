@@ -173,8 +173,12 @@ Partial Public Class FrmMain
     Private Sub cmbStudentFingerprintGradeFilter_SelectedIndexChanged(sender As Object, e As EventArgs)
         If studentFingerprintLoadingFilters Then Return
 
-        LoadStudentFingerprintClassFilter()
-        LoadStudentFingerprintsGrid(GetStudentFingerprintSearchText())
+        Try
+            LoadStudentFingerprintClassFilter()
+            LoadStudentFingerprintsGrid(GetStudentFingerprintSearchText())
+        Catch ex As Exception
+            AppMsg.Error("تعذر تحميل فلاتر الطلاب:" & vbCrLf & ex.Message)
+        End Try
     End Sub
 
     Private Sub StudentFingerprintFilter_SelectedIndexChanged(sender As Object, e As EventArgs)
