@@ -207,8 +207,9 @@ Partial Public Class FrmMain
                                         ' the second card runs past the right edge.
                                         Dim cardWidth As Integer = Math.Max(240, CInt((totalWidth - gap) / 2))
 
-                                        ' Only the two cards and the note are placed here. The
-                                        ' header keeps whatever bounds it has.
+                                        ' The header spans the full width above the cards, ending
+                                        ' one gap before the cards that start at y 78.
+                                        header.SetBounds(margin, 0, totalWidth, 78 - gap)
                                         providersCard.SetBounds(margin, 78, cardWidth, 132)
                                         smsPackagesCard.SetBounds(margin + cardWidth + gap, 78, cardWidth, 132)
 
