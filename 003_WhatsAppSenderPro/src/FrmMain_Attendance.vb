@@ -514,6 +514,7 @@ Partial Public Class FrmMain
         frm.Controls.Add(btnCancel)
 
         frm.ShowDialog(Me)
+        frm.Dispose()
     End Sub
     ''' <summary>
     ''' Adds a label-and-textbox row at the given top. The label sits at x=400 and the box at x=60,
