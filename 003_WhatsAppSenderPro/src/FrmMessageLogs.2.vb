@@ -296,6 +296,12 @@ Partial Public Class FrmMessageLogs
             ws.Rows(r2).RowHeight = 20
             ' The print area stops at the footer row, so nothing below it prints.
             ws.PageSetup.PrintArea = "$A$1:$I$" & r2.ToString()
+            ' The footer row is on the last printed page, so it shows the total page count.
+            Try
+                Dim pageCount As Integer = CInt(ws.PageSetup.Pages.Count)
+                If pageCount > 0 Then ws.Cells(r2, 4).Value = "صفحة " & pageCount.ToString() & " من " & pageCount.ToString()
+            Catch
+            End Try
             ' 51 saves the workbook as .xlsx. Window zoom and gridlines can only be set after
             ' activation, and they are persisted by the second Save.
             workbook.SaveAs(fileName, 51)
