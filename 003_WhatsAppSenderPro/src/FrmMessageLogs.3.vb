@@ -153,16 +153,17 @@ Partial Public Class FrmMessageLogs
     ''' </summary>
     Private Function SaveMessageReportMoeLogoToTempFile() As String
         Try
-            Dim logo As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
-            If logo Is Nothing Then Return ""
+            Using logo As Image = TryCast(My.Resources.ResourceManager.GetObject("MOE_Logo"), Image)
+                If logo Is Nothing Then Return ""
 
-            Dim tempFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "DRAVOVO_MessageReport_MOE.png")
+                Dim tempFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "DRAVOVO_MessageReport_MOE.png")
 
-            Using logoBitmap As New Bitmap(logo)
-                logoBitmap.Save(tempFile, Drawing.Imaging.ImageFormat.Png)
+                Using logoBitmap As New Bitmap(logo)
+                    logoBitmap.Save(tempFile, Drawing.Imaging.ImageFormat.Png)
+                End Using
+
+                Return tempFile
             End Using
-
-            Return tempFile
         Catch
             Return ""
         End Try
@@ -235,7 +236,7 @@ Partial Public Class FrmMessageLogs
             Dim topPos As Integer = e.MarginBounds.Top
             Dim totalWidth As Integer = e.MarginBounds.Width
 
-            Dim rightAlign As New StringFormat With {
+            Using rightAlign As New StringFormat With {
                 .Alignment = StringAlignment.Center,
                 .LineAlignment = StringAlignment.Center,
                 .FormatFlags = StringFormatFlags.DirectionRightToLeft
@@ -288,14 +289,14 @@ Partial Public Class FrmMessageLogs
 
             If totalRequestedWidth <= 0 Then totalRequestedWidth = printVisibleColumns.Count
 
-            Dim headerFormat As New StringFormat With {
+            Using headerFormat As New StringFormat With {
                 .Alignment = StringAlignment.Center,
                 .LineAlignment = StringAlignment.Center,
                 .FormatFlags = StringFormatFlags.DirectionRightToLeft,
                 .Trimming = StringTrimming.EllipsisCharacter
             }
 
-            Dim cellFormat As New StringFormat With {
+            Using cellFormat As New StringFormat With {
                 .Alignment = StringAlignment.Near,
                 .LineAlignment = StringAlignment.Near,
                 .FormatFlags = StringFormatFlags.DirectionRightToLeft,
@@ -416,6 +417,9 @@ Partial Public Class FrmMessageLogs
             End While
 
             e.HasMorePages = False
+            End Using
+            End Using
+            End Using
         End Using
     End Sub
 
