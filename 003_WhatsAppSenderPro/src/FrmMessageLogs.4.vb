@@ -92,13 +92,15 @@ Partial Public Class FrmMessageLogs
 
         AddHandler pnlTop.Paint,
         Sub(sender, e)
+            Using linePen As New Pen(Color.FromArgb(218, 224, 232))
             e.Graphics.DrawLine(
-                New Pen(Color.FromArgb(218, 224, 232)),
+                linePen,
                 0,
                 pnlTop.Height - 1,
                 pnlTop.Width,
                 pnlTop.Height - 1
             )
+            End Using
         End Sub
 
 
