@@ -10,6 +10,9 @@ Partial Public Class FrmMessageLogs
 
     Private Const ParentApiBaseUrl As String = "https://api.dravovo.com"
 
+    Private ReadOnly logsChannelCellFont As New Font("Cairo", 9.0!, FontStyle.Regular)
+    Private ReadOnly logsStatusCellFont As New Font("Cairo", 9.0!, FontStyle.Bold)
+
 #Region "Message Logs Cards"
 
     Private Sub LoadMessageLogs(Optional ByVal phoneSearch As String = "",
@@ -29,6 +32,7 @@ Partial Public Class FrmMessageLogs
                 ' With no channel selected, the grid is bound to an empty table and no query runs.
                 If selectedChannels.Count = 0 Then
                     dgvLogs.DataSource = New DataTable()
+                    UpdateSummaryCountersFromGrid()
                     Exit Sub
                 End If
 
@@ -71,9 +75,9 @@ Partial Public Class FrmMessageLogs
                         "AND (" &
                         "PhoneNumber LIKE @SmartSearch " &
                         "OR ISNULL(TemplateName, N'') LIKE @SmartSearch " &
-                        "OR ISNULL(MessageBody, N'') LIKE @SmartSearch " &
+                        If(hasMessageBodyColumn, "OR ISNULL(MessageBody, N'') LIKE @SmartSearch ", "") &
                         "OR ISNULL(MessageStatus, N'') LIKE @SmartSearch " &
-                        "OR ISNULL(SendChannel, N'') LIKE @SmartSearch" &
+                        If(hasSendChannelColumn, "OR ISNULL(SendChannel, N'') LIKE @SmartSearch", "OR N'WhatsApp' LIKE @SmartSearch") &
                         ") "
                 End If
 
@@ -524,7 +528,7 @@ Partial Public Class FrmMessageLogs
             e.CellStyle.ForeColor = Color.FromArgb(25, 105, 190)
 
             ' خط احترافي
-            e.CellStyle.Font = New Font("Cairo", 9.0!, FontStyle.Regular)
+            e.CellStyle.Font = logsChannelCellFont
 
             ' تثبيت الألوان عند التظليل
             e.CellStyle.SelectionForeColor = Color.White
@@ -543,7 +547,7 @@ Partial Public Class FrmMessageLogs
 
                 ' لون احترافي هادئ للحالة الناجحة
                 e.CellStyle.ForeColor = Color.FromArgb(0, 150, 90)
-                e.CellStyle.Font = New Font("Cairo", 9.0!, FontStyle.Bold)
+                e.CellStyle.Font = logsStatusCellFont
 
                 ' تثبيت الألوان عند التظليل
                 e.CellStyle.SelectionForeColor = Color.White
@@ -556,7 +560,7 @@ Partial Public Class FrmMessageLogs
 
                 ' لون أحمر واضح للحالة الفاشلة
                 e.CellStyle.ForeColor = Color.FromArgb(180, 50, 50)
-                e.CellStyle.Font = New Font("Cairo", 9.0!, FontStyle.Bold)
+                e.CellStyle.Font = logsStatusCellFont
 
                 ' تثبيت الألوان عند التظليل
                 e.CellStyle.SelectionForeColor = Color.White
@@ -756,6 +760,7 @@ Partial Public Class FrmMessageLogs
                                 End Sub
 
         dlg.ShowDialog(Me)
+        dlg.Dispose()
 
     End Sub
 
