@@ -677,6 +677,7 @@ Public Class FrmSendTemplate
 
         btnSendGroup.Enabled = False
         btnSend.Enabled = False
+        btnCancel.Enabled = False
 
         Dim acceptedCount As Integer = 0
         Dim failedCount As Integer = 0
@@ -799,6 +800,7 @@ Public Class FrmSendTemplate
         Finally
             btnSendGroup.Enabled = True
             btnSend.Enabled = True
+            btnCancel.Enabled = True
             ' The bar is reset and hidden on every exit path, including after an exception.
             prgSendGroup.Value = 0
             prgSendGroup.Visible = False
