@@ -1161,10 +1161,10 @@ Public Class FrmSendUnifiedMessage
             apiUrlToUse = apiUrlToUse.Replace("/api/send-notification-to-parent-mobile", "/api/send-notification-to-student-national-id")
             apiUrlToUse = apiUrlToUse.Replace("/api/sync-students", "/api/send-notification-to-student-national-id")
 
-            ' A configured URL containing none of the known paths is replaced entirely by the
-            ' address below.
+            ' A configured URL containing none of the known paths is taken as the server base
+            ' address, and the endpoint path is appended to it.
             If Not apiUrlToUse.Contains("/api/send-notification-to-student-national-id") Then
-                apiUrlToUse = "http://203.0.113.10:5218/api/send-notification-to-student-national-id"
+                apiUrlToUse = apiUrlToUse.TrimEnd("/"c) & "/api/send-notification-to-student-national-id"
             End If
 
             ' The JSON is built by hand, so every string value must go through JsonEscape.
@@ -1219,6 +1219,8 @@ Public Class FrmSendUnifiedMessage
             Return accepted
 
         Catch ex As Exception
+            Dim webEx As WebException = TryCast(ex, WebException)
+            If webEx IsNot Nothing AndAlso webEx.Response IsNot Nothing Then webEx.Response.Close()
             ' Logging never throws, so a logging failure cannot change the send result.
             SaveAppNotificationToMessageLog(parentMobile, title, body, importanceLevel, "failed", "", ex.Message)
             Return False
@@ -1296,7 +1298,16 @@ Public Class FrmSendUnifiedMessage
         value = value.Replace(Chr(13), "\n")
         value = value.Replace(Chr(10), "\n")
 
-        Return value
+        Dim sb As New StringBuilder()
+        For Each c As Char In value
+            If AscW(c) < 32 Then
+                sb.Append("\u" & AscW(c).ToString("x4"))
+            Else
+                sb.Append(c)
+            End If
+        Next
+
+        Return sb.ToString()
     End Function
 
     ''' <summary>
