@@ -71,6 +71,8 @@ Public Class FrmStudentActions
 
                 heroDescription.Left = hero.ClientSize.Width - heroDescription.Width - 30
                 heroDescription.Top = 61
+
+                hero.Invalidate()
             End Sub
 
         AddHandler hero.Resize, Sub(s, e) positionHero()
@@ -318,6 +320,8 @@ Public Class FrmStudentActions
                 titleLabel.BringToFront()
                 descriptionLabel.BringToFront()
                 arrowCircle.BringToFront()
+
+                card.Invalidate(True)
             End Sub
 
         AddHandler card.Resize, Sub(s, e) positionInsideCard()
