@@ -63,9 +63,9 @@ Public Class FrmStudentPermitReturn
 
     Private Sub BuildInterface()
         Controls.Clear()
-        BuildHeader()
-        BuildSearchPanel()
         BuildStudentCard()
+        BuildSearchPanel()
+        BuildHeader()
     End Sub
 
     Private Sub BuildHeader()
