@@ -426,6 +426,8 @@ Public Class FrmStudentPermits
 
             dialog.ShowDialog(Me)
 
+            dialog.Dispose()
+
         Catch ex As Exception
 
             ' Any failure loading or building the dialog shows this message instead of the dialog.
@@ -968,6 +970,8 @@ Public Class FrmStudentPermits
 
         dialog.ShowDialog(Me)
 
+        dialog.Dispose()
+
     End Sub
 
     Private Function CreateReturnCaptionLabel(text As String) As Label
@@ -1318,6 +1322,7 @@ Public Class FrmStudentPermits
         If fingerprintEntryEnabled Then Return
 
         If cmbReceiptPrinter Is Nothing OrElse
+           Not cmbReceiptPrinter.Enabled OrElse
            cmbReceiptPrinter.SelectedItem Is Nothing OrElse
            String.IsNullOrWhiteSpace(cmbReceiptPrinter.SelectedItem.ToString()) Then
 
@@ -1577,6 +1582,9 @@ Public Class FrmStudentPermits
             ProcessCapturedFingerprint(templateData)
 
         Catch ex As Exception
+            ' Capture pauses while the error is shown; the reset scheduled below resumes it.
+            fingerprintEntryBusy = True
+            zkCaptureTimer?.Stop()
             ' سبب؟ لإظهار الخطأ الحقيقي بدل الرسالة العامة التي كانت تخفي تفاصيل المشكلة
             Dim detailedError As Exception = ex
             If TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing Then
@@ -3868,6 +3876,7 @@ Public Class FrmStudentPermits
         ' سبب؟ داخل المدرسة بدون طابعات النقاط يتم اختيار طابعة الإيصال
         ' لذلك الطباعة حدث إجباري ولا يمكن إصدار إذن دون تحديد طابعة عاملة
         If cmbReceiptPrinter Is Nothing OrElse
+           Not cmbReceiptPrinter.Enabled OrElse
            cmbReceiptPrinter.SelectedItem Is Nothing OrElse
            String.IsNullOrWhiteSpace(cmbReceiptPrinter.SelectedItem.ToString()) Then
 
@@ -4215,9 +4224,9 @@ Public Class FrmStudentPermits
 
             cmbReceiptPrinter.Items.Clear()
             cmbReceiptPrinter.Items.Add("تعذر تحميل الطابعات")
-            cmbReceiptPrinter.SelectedIndex = 0
             ' Disabled so the change handler never saves the placeholder text as a printer name.
             cmbReceiptPrinter.Enabled = False
+            cmbReceiptPrinter.SelectedIndex = 0
 
             If btnSavePrint IsNot Nothing Then
                 btnSavePrint.Enabled = False
@@ -4232,8 +4241,8 @@ Public Class FrmStudentPermits
         If cmbReceiptPrinter.Items.Count = 0 Then
 
             cmbReceiptPrinter.Items.Add("لا توجد طابعات مثبتة")
-            cmbReceiptPrinter.SelectedIndex = 0
             cmbReceiptPrinter.Enabled = False
+            cmbReceiptPrinter.SelectedIndex = 0
 
             If btnSavePrint IsNot Nothing Then
                 btnSavePrint.Enabled = False
@@ -4420,9 +4429,13 @@ Public Class FrmStudentPermits
 
         If e.KeyCode = Keys.F2 Then
 
+            StopFingerprintEntryMode()
+
             ApplyPermitMode("دخول")
 
         ElseIf e.KeyCode = Keys.F3 Then
+
+            StopFingerprintEntryMode()
 
             ApplyPermitMode("خروج")
 
