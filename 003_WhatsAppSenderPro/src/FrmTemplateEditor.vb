@@ -83,13 +83,13 @@ Public Class FrmTemplateEditor
 
     Private Sub BuildModernForm()
         ' StartPosition is set to Manual below, so the position is computed here. With a 1920x1040
-        ' working area: Left = (1920-400)/2 = 760, and Top = CInt(382.5) - 50 = 382 - 50 = 332.
+        ' working area: Left = (1920-400)/2 = 760, and Top = CInt(270) - 50 = 270 - 50 = 220.
         ' CInt rounds halves to even.
         Me.FormBorderStyle = FormBorderStyle.None
         Me.StartPosition = FormStartPosition.CenterScreen
 
         Me.Width = 400
-        Me.Height = 275
+        Me.Height = 500
         Me.StartPosition = FormStartPosition.Manual
         Me.Left = CInt((Screen.PrimaryScreen.WorkingArea.Width - Me.Width) / 2)
         Me.Top = CInt((Screen.PrimaryScreen.WorkingArea.Height - Me.Height) / 2) - 50
