@@ -1134,6 +1134,14 @@ Public Class FrmUsersManagement
                                 End If
 
                                 currentRoleCode = Convert.ToString(dr("RoleCode")).Trim()
+
+                                ' The principal's role cannot be changed away from SCHOOL_ADMIN
+                                ' on this screen.
+                                If String.Equals(currentRoleCode, "SCHOOL_ADMIN", StringComparison.OrdinalIgnoreCase) AndAlso
+                               Not String.Equals(GetSelectedRoleCode(), "SCHOOL_ADMIN", StringComparison.OrdinalIgnoreCase) Then
+                                    Throw New InvalidOperationException(
+                                    "لا يمكن تغيير الدور الوظيفي لمدير المدرسة من شاشة إدارة المستخدمين.")
+                                End If
                                 currentMobile = NormalizeMobileNumber(
                                 Convert.ToString(dr("MobileNumber")).Trim())
 
@@ -1412,9 +1420,8 @@ Public Class FrmUsersManagement
             Return
         End If
 
-        ' The checkbox reflects the state as of the last load, save or toggle. Flipping it gives
-        ' the state to write.
-        Dim newActiveState As Boolean = Not chkIsActive.Checked
+        ' The stored state is read from the database. Flipping it gives the state to write.
+        Dim newActiveState As Boolean = Not IsUserCurrentlyActive(selectedUserID)
 
         ' The quota is checked only when activating, and before the confirmation. The user is
         ' never asked to confirm an activation that would be refused.
