@@ -305,6 +305,9 @@ Module ModuleConnection
                     File.Delete(LegacySchoolContextFile)
                 End If
             Catch
+                ' An empty per-user context stops the legacy file from being copied back.
+                EnsureZenletra7UserFolder()
+                File.WriteAllLines(SchoolContextFile, {"[SchoolContext]"}, New UTF8Encoding(False))
             End Try
         Catch ex As Exception
             Throw New InvalidOperationException("تعذر مسح اختيار المدرسة الحالية.", ex)
