@@ -332,7 +332,9 @@ Public Class StudentPermitReturnsRepository
                 "ISNULL(P.GuardianMobile,N'') AS GuardianMobile " &
                 "FROM dbo.StudentPermits P " &
                 "INNER JOIN dbo.WhatsAppContacts C ON C.ContactID=P.ContactID " &
-                "INNER JOIN dbo.StudentPermitGateLog G ON G.PermitID=P.PermitID AND ISNULL(G.IsConfirmed,0)=1 " &
+                "CROSS APPLY (SELECT TOP 1 GL.ConfirmedAt FROM dbo.StudentPermitGateLog GL " &
+                "WHERE GL.PermitID=P.PermitID AND ISNULL(GL.IsConfirmed,0)=1 " &
+                "ORDER BY ISNULL(GL.ConfirmedAt,P.PermitTime) DESC, GL.GateLogID DESC) G " &
                 "LEFT JOIN dbo.StudentPermitReturns R ON R.PermitID=P.PermitID " &
                 "WHERE P.PermitType=N'خروج' AND P.PermitDate=CAST(GETDATE() AS DATE) AND R.ReturnID IS NULL " &
                 "ORDER BY ISNULL(G.ConfirmedAt,P.PermitTime) ASC"
@@ -380,7 +382,9 @@ Public Class StudentPermitReturnsRepository
                 "FROM dbo.StudentPermitReturns R " &
                 "INNER JOIN dbo.StudentPermits P ON P.PermitID=R.PermitID " &
                 "INNER JOIN dbo.WhatsAppContacts C ON C.ContactID=R.ContactID " &
-                "LEFT JOIN dbo.StudentPermitGateLog G ON G.PermitID=P.PermitID AND ISNULL(G.IsConfirmed,0)=1 " &
+                "OUTER APPLY (SELECT TOP 1 GL.ConfirmedAt FROM dbo.StudentPermitGateLog GL " &
+                "WHERE GL.PermitID=P.PermitID AND ISNULL(GL.IsConfirmed,0)=1 " &
+                "ORDER BY ISNULL(GL.ConfirmedAt,P.PermitTime) DESC, GL.GateLogID DESC) G " &
                 "WHERE CAST(R.ReturnTime AS DATE) BETWEEN @DateFrom AND @DateTo " &
                 "ORDER BY R.ReturnTime DESC"
             Using oCmd As New SqlCommand(sSql, oConn)
