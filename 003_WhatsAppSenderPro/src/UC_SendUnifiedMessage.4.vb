@@ -69,6 +69,11 @@ Partial Public Class UC_SendUnifiedMessage
         UpdateMessagePreview()
     End Sub
 
+    Private ReadOnly footerCancelFont As New Font("Cairo", 7.0F, FontStyle.Bold)
+    Private ReadOnly footerActionFont As New Font("Cairo", 8.0F, FontStyle.Bold)
+    Private ReadOnly footerPreviousFont As New Font("Cairo", 7.2F, FontStyle.Bold)
+    Private ReadOnly methodCheckFont As New Font("Cairo", 7.5F, FontStyle.Bold)
+
     Private Sub LayoutFooter()
         If pnlFooter IsNot Nothing Then
             Dim rightX As Integer = pnlFooter.ClientSize.Width
@@ -77,7 +82,7 @@ Partial Public Class UC_SendUnifiedMessage
 
             ' إلغاء (أقصى اليسار)
             btnCancel.SetBounds(0, y, 100, h)
-            btnCancel.Font = New Font("Cairo", 7.0F, FontStyle.Bold)
+            btnCancel.Font = footerCancelFont
             btnCancel.BackColor = Color.White
             btnCancel.ForeColor = Blue
             btnCancel.Image = Nothing
@@ -88,7 +93,7 @@ Partial Public Class UC_SendUnifiedMessage
 
             ' التالي (أقصى اليمين)
             btnNext.SetBounds(rightX - 110, y, 110, h)
-            btnNext.Font = New Font("Cairo", 8.0F, FontStyle.Bold)
+            btnNext.Font = footerActionFont
             btnNext.BackColor = Blue
             btnNext.ForeColor = Color.White
             btnNext.Image = Nothing
@@ -99,7 +104,7 @@ Partial Public Class UC_SendUnifiedMessage
 
             ' إرسال (أقصى اليمين)
             btnSend.SetBounds(rightX - 155, y, 155, h)
-            btnSend.Font = New Font("Cairo", 8.0F, FontStyle.Bold)
+            btnSend.Font = footerActionFont
             btnSend.BackColor = Green
             btnSend.ForeColor = Color.White
             btnSend.Image = Nothing
@@ -110,7 +115,7 @@ Partial Public Class UC_SendUnifiedMessage
 
             ' السابق (يسار الإرسال)
             btnPrevious.SetBounds(btnSend.Left - 120, y, 110, h)
-            btnPrevious.Font = New Font("Cairo", 7.2F, FontStyle.Bold)
+            btnPrevious.Font = footerPreviousFont
             btnPrevious.BackColor = Color.White
             btnPrevious.ForeColor = Blue
             btnPrevious.Image = Nothing
@@ -128,7 +133,7 @@ Partial Public Class UC_SendUnifiedMessage
         chk.TextAlign = ContentAlignment.MiddleCenter
         chk.ImageAlign = ContentAlignment.MiddleRight
         chk.TextImageRelation = TextImageRelation.ImageBeforeText
-        chk.Font = New Font("Cairo", 7.5F, FontStyle.Bold)
+        chk.Font = methodCheckFont
         chk.Padding = New Padding(2, 0, 2, 0)
 
         If chk.Checked Then
@@ -147,7 +152,9 @@ Partial Public Class UC_SendUnifiedMessage
         Dim img As Image = GetResourceImage(iconName)
         If img IsNot Nothing Then
             ' A new 14x14 copy of the icon is made on each styling call.
+            Dim oldImage As Image = chk.Image
             chk.Image = New Bitmap(img, New Size(14, 14))
+            If oldImage IsNot Nothing Then oldImage.Dispose()
         End If
         ApplyRounded(chk, 8)
     End Sub
