@@ -124,7 +124,7 @@ Partial Public Class UC_SendUnifiedMessage
         ' whenever an expected name exists. Otherwise no student is sent to.
         If attendanceNotificationMode Then
             Dim expectedTemplateName As String = GetExpectedAttendanceMetaTemplateName()
-            If expectedTemplateName <> "" AndAlso Not String.Equals(selectedTemplate.TemplateName, expectedTemplateName, StringComparison.OrdinalIgnoreCase) Then
+            If expectedTemplateName <> "" AndAlso Not String.Equals(If(selectedTemplate Is Nothing, "", selectedTemplate.TemplateName), expectedTemplateName, StringComparison.OrdinalIgnoreCase) Then
                 summary.FailedCount = selectedStudents.Count
                 summary.FailureDetails = If(attendanceNotificationType.Trim() = "متأخر",
                                             "إشعار التأخر عبر Meta يجب أن يستخدم قالب student_late فقط.",
