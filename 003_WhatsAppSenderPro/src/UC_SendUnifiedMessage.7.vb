@@ -486,6 +486,14 @@ Partial Public Class UC_SendUnifiedMessage
                     ' 15 * 1024 * 1024 = 15,728,640 bytes.
                     maxAllowed = 15 * 1024 * 1024
 
+                Case "صوت"
+                    If ext <> ".mp3" AndAlso ext <> ".ogg" AndAlso ext <> ".m4a" AndAlso ext <> ".aac" AndAlso ext <> ".amr" Then
+                        AppMsg.Warning("نوع الملف الصوتي غير مسموح. المسموح: MP3, OGG, M4A, AAC, AMR")
+                        Return False
+                    End If
+                    ' No client-side size limit is set for audio.
+                    maxAllowed = Long.MaxValue
+
                 Case Else
                     AppMsg.Warning("اختر نوع محتوى مناسب أولاً.")
                     Return False
