@@ -26,9 +26,9 @@ Public NotInheritable Class Zenletra7PrincipalPermitBridge
     End Function
 
     Private Shared Function NumberField(body As String, name As String) As String
-        ' Digits only, followed by a comma or closing brace. Signs, decimals and quoted numbers
-        ' give "".
-        Dim pattern = """" & Regex.Escape(name) & """\s*:\s*(\d+)(?=\s*[,}])"
+        ' Digits only, followed by a comma, closing brace or the end of the body. Signs, decimals
+        ' and quoted numbers give "".
+        Dim pattern = """" & Regex.Escape(name) & """\s*:\s*(\d+)(?=\s*(?:[,}]|$))"
         Dim match = Regex.Match(body, pattern, RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
         Return If(match.Success, match.Groups(1).Value, "")
     End Function
