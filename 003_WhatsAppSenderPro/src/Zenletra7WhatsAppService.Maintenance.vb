@@ -1168,12 +1168,19 @@ Partial Public NotInheritable Class Zenletra7WhatsAppService
                     Return ""
                 End If
 
-                ' Output is read before waiting, so a full output pipe cannot block the child
-                ' process.
-                Dim output As String = proc.StandardOutput.ReadToEnd()
+                ' Both output streams are drained in the background while waiting, so a full
+                ' pipe cannot block the child process.
+                Dim outputTask As System.Threading.Tasks.Task(Of String) = proc.StandardOutput.ReadToEndAsync()
+                Dim errorTask As System.Threading.Tasks.Task(Of String) = proc.StandardError.ReadToEndAsync()
                 ' The wait is capped at ten seconds, and the id is taken from whatever output was
                 ' read.
-                proc.WaitForExit(10000)
+                If Not proc.WaitForExit(10000) Then
+                    Try
+                        proc.Kill()
+                    Catch
+                    End Try
+                End If
+                Dim output As String = If(outputTask.Wait(1000), outputTask.Result, "")
 
                 Dim rustDeskId As String = ExtractZenletra7RustDeskId(output)
 
