@@ -185,13 +185,13 @@ Partial Public NotInheritable Class Zenletra7WhatsAppService
 
         ' Backslashes are escaped first, so the backslashes added for quotes are not doubled. CR,
         ' LF and CRLF all become \n.
-        Return value.
+        Return Regex.Replace(value.
             Replace("\", "\\").
             Replace("""", "\""").
             Replace(ChrW(13) & ChrW(10), "\n").
             Replace(ChrW(13), "\n").
             Replace(ChrW(10), "\n").
-            Replace(ChrW(9), "\t")
+            Replace(ChrW(9), "\t"), "[\x00-\x1F]", Function(m) "\u" & AscW(m.Value(0)).ToString("x4"))
     End Function
 
     Private Shared Function JsonUnescape(value As String) As String
@@ -199,12 +199,27 @@ Partial Public NotInheritable Class Zenletra7WhatsAppService
             Return ""
         End If
 
-        Return value.
-            Replace("\n", ChrW(13) & ChrW(10)).
-            Replace("\r", ChrW(13)).
-            Replace("\t", ChrW(9)).
-            Replace("\""", """").
-            Replace("\\", "\")
+        ' One left-to-right pass, so an escaped backslash is never read as the start of another
+        ' escape.
+        Return Regex.Replace(value, "\\(u[0-9a-fA-F]{4}|.)", AddressOf DecodeJsonEscape)
+    End Function
+
+    Private Shared Function DecodeJsonEscape(match As Match) As String
+        Dim code As String = match.Groups(1).Value
+
+        If code.Length = 5 AndAlso code.StartsWith("u") Then
+            Return ChrW(Convert.ToInt32(code.Substring(1), 16))
+        End If
+
+        Select Case code
+            Case "n" : Return ChrW(13) & ChrW(10)
+            Case "r" : Return ChrW(13)
+            Case "t" : Return ChrW(9)
+            Case """" : Return """"
+            Case "\" : Return "\"
+            Case "/" : Return "/"
+            Case Else : Return match.Value
+        End Select
     End Function
 
 #End Region
