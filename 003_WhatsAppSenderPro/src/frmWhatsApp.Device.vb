@@ -18,6 +18,10 @@ Partial Public Class FrmWhatsAppDevice
     Private isDeviceOperation As Boolean = False
     Private isStatusPolling As Boolean = False
     ''' <summary>
+    ''' Counts started device operations, so a status reply that spans one can be recognised.
+    ''' </summary>
+    Private deviceOperationCount As Integer = 0
+    ''' <summary>
     ''' -1 means no QR page is loaded. ShowQr navigates only when this differs from the selected
     ''' device.
     ''' </summary>
@@ -605,6 +609,7 @@ Partial Public Class FrmWhatsAppDevice
 
         ' The Tag is the Integer id set when the row was added.
         selectedDeviceId = Convert.ToInt32(dgvDevices.CurrentRow.Tag)
+        qrWasRequired = False
         RefreshSelectedDevice()
 
     End Sub
@@ -640,6 +645,7 @@ Partial Public Class FrmWhatsAppDevice
 
             If Integer.TryParse(deviceIdText, newDeviceId) Then
                 selectedDeviceId = newDeviceId
+                qrWasRequired = False
             End If
 
             ' RefreshDevicesList returns at its first Await, so the list may still be loading when
@@ -680,6 +686,7 @@ Partial Public Class FrmWhatsAppDevice
             ' The flag and the stopped timer keep the list refresh and the status poll out while
             ' the request runs. Both of those methods return at once while the flag is set.
             isDeviceOperation = True
+            deviceOperationCount += 1
 
             If tmrStatus IsNot Nothing Then
                 tmrStatus.Stop()
@@ -691,6 +698,7 @@ Partial Public Class FrmWhatsAppDevice
                 ' The flag is cleared before refreshing, because RefreshDevicesList and
                 ' RefreshSelectedDevice do nothing while it is set.
                 isDeviceOperation = False
+                qrWasRequired = False
                 RefreshDevicesList(True)
                 RefreshSelectedDevice()
                 AppMsg.Success("تم قطع اتصال جهاز واتساب.")
@@ -731,6 +739,7 @@ Partial Public Class FrmWhatsAppDevice
 
         Try
             isDeviceOperation = True
+            deviceOperationCount += 1
 
             If tmrStatus IsNot Nothing Then
                 tmrStatus.Stop()
@@ -800,6 +809,7 @@ Partial Public Class FrmWhatsAppDevice
 
         Try
             isDeviceOperation = True
+            deviceOperationCount += 1
 
             If tmrStatus IsNot Nothing Then
                 tmrStatus.Stop()
@@ -1301,7 +1311,7 @@ Partial Public Class FrmWhatsAppDevice
         While idx < json.Length
             Dim ch As Char = json(idx)
 
-            ' \" \\ \n \r and \t are decoded. Any other escaped character is added as itself, so
+            ' \" \\ \n \r \t and \uXXXX are decoded. Any other escaped character is added as itself, so
             ' \/ becomes /.
             If escape Then
                 If ch = """"c Then
@@ -1314,6 +1324,9 @@ Partial Public Class FrmWhatsAppDevice
                     sb.Append(vbCr)
                 ElseIf ch = "t"c Then
                     sb.Append(vbTab)
+                ElseIf ch = "u"c AndAlso idx + 4 < json.Length Then
+                    sb.Append(ChrW(Convert.ToInt32(json.Substring(idx + 1, 4), 16)))
+                    idx += 4
                 Else
                     sb.Append(ch)
                 End If
@@ -1695,9 +1708,12 @@ Partial Public Class FrmWhatsAppDevice
                     selectedDeviceId = Convert.ToInt32(dgvDevices.Rows(0).Tag)
                 End If
 
+                If selectedDeviceId <> selectedBefore Then qrWasRequired = False
+
                 RefreshSelectedDevice()
             Else
                 ' An empty or unparsable list, or a reply without a "devices" array, ends here.
+                selectedDeviceId = 0
                 ClearDeviceFields()
                 ShowNoDevice()
             End If
@@ -1729,6 +1745,7 @@ Partial Public Class FrmWhatsAppDevice
 
         Try
             Dim requestedDeviceId As Integer = selectedDeviceId
+            Dim requestedOperationCount As Integer = deviceOperationCount
 
             Dim raw As String = Await Task.Run(Function()
                                                    Return HttpGet(ServiceUrl & "/api/status?deviceId=" & requestedDeviceId.ToString())
@@ -1737,7 +1754,7 @@ Partial Public Class FrmWhatsAppDevice
             ' Three things can change while the request runs: the selection, the start of a device
             ' operation, or the form closing. If any of them did, the reply is dropped, so a late
             ' answer for one device never fills in the fields of another.
-            If Me.IsDisposed OrElse Me.Disposing OrElse requestedDeviceId <> selectedDeviceId OrElse isDeviceOperation Then Return
+            If Me.IsDisposed OrElse Me.Disposing OrElse requestedDeviceId <> selectedDeviceId OrElse isDeviceOperation OrElse requestedOperationCount <> deviceOperationCount Then Return
 
             txtDeviceId.Text = ReadJsonNumber(ExtractObject(raw, "device"), "id")
 
@@ -1791,7 +1808,8 @@ Partial Public Class FrmWhatsAppDevice
             Else
                 ' Once a QR has been shown, a status that is neither connected nor QR-required is
                 ' treated as the link still completing. The waiting panel appears instead of the
-                ' disconnected page. qrWasRequired is cleared only when a poll reports connected.
+                ' disconnected page. qrWasRequired is cleared when a poll reports connected, when
+                ' another device is selected, or after a disconnect.
                 If qrWasRequired Then
                     txtDeviceStatus.Text = "جاري الربط"
                     txtChannelStatus.Text = "جاري الربط"
