@@ -98,7 +98,7 @@ Partial Public Class FrmFirstSetupWizard
             SaveSettingValue(SETTING_ACTIVATION_SCHOOL_CODE, ministryNumber)
             SaveSettingValue(SETTING_ACTIVATION_SCHOOL_NAME, result.SchoolName)
             SaveSettingValue(SETTING_ACTIVATION_DEVICE_KEY, GetPlatformDeviceKey())
-            SaveSettingValue(SETTING_ACTIVATION_DATE, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            SaveSettingValue(SETTING_ACTIVATION_DATE, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
 
             ResetPrincipalOtpProof()
             ActivatedSchoolCode = ministryNumber
