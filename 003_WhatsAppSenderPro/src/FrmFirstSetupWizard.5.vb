@@ -169,13 +169,16 @@ Partial Public Class FrmFirstSetupWizard
         Try
             ' If the checkbox control is absent, the location branch is used.
             If chkUseSchoolLocation IsNot Nothing AndAlso Not chkUseSchoolLocation.Checked Then
-                SaveSettingValue("DefaultCity", "")
-                SaveSettingValue("SchoolMapUrl", "")
-                SaveSettingValue("SchoolLatitude", "")
-                SaveSettingValue("SchoolLongitude", "")
-                SaveSettingValue("ShowWeatherInDashboard", "0")
                 ' The fingerprint setting is saved in both branches.
-                SaveSettingValue("EnableFingerprintDevices", If(chkEnableFingerprint.Checked, "1", "0"))
+                If Not (SaveSettingValue("DefaultCity", "") AndAlso
+                        SaveSettingValue("SchoolMapUrl", "") AndAlso
+                        SaveSettingValue("SchoolLatitude", "") AndAlso
+                        SaveSettingValue("SchoolLongitude", "") AndAlso
+                        SaveSettingValue("ShowWeatherInDashboard", "0") AndAlso
+                        SaveSettingValue("EnableFingerprintDevices", If(chkEnableFingerprint.Checked, "1", "0"))) Then
+                    ShowStepError(lblLocationStatus, "تعذر حفظ موقع المدرسة في الإعدادات.")
+                    Return False
+                End If
                 UpdateSchoolMapUrl("")
                 If txtDefaultCity IsNot Nothing Then txtDefaultCity.Text = ""
                 SavedLatitude = ""
@@ -193,8 +196,11 @@ Partial Public Class FrmFirstSetupWizard
                 If Not ok Then Return False
             End If
 
-            SaveSettingValue("EnableFingerprintDevices", If(chkEnableFingerprint.Checked, "1", "0"))
-            SaveSettingValue("ShowWeatherInDashboard", "1")
+            If Not (SaveSettingValue("EnableFingerprintDevices", If(chkEnableFingerprint.Checked, "1", "0")) AndAlso
+                    SaveSettingValue("ShowWeatherInDashboard", "1")) Then
+                ShowStepError(lblLocationStatus, "تعذر حفظ موقع المدرسة في الإعدادات.")
+                Return False
+            End If
             LocationCompleted = True
             Return True
         Catch ex As Exception
