@@ -215,6 +215,16 @@ Public Class StudentsTests
     End Sub
 
     <Fact>
+    Public Sub ImportStudents_ARowWithoutNationalId_KeepsTheStoredOne()
+        ResetDb()
+        Dim id = AddStudentRow("1012345678", "سالم أحمد", "966501112233")
+        ' The sheet's row has no national ID and matches the stored student by name and phone.
+        Assert.False(DbHelper.AddStudentContactFromImport("", "سالم أحمد", "966501112233", "الثاني", "2"))
+        Assert.Equal("1012345678", CStr(TestDb.Scalar("SELECT NationalID FROM dbo.WhatsAppContacts WHERE ContactID=@p0", id)))
+        Assert.Equal("الثاني", CStr(TestDb.Scalar("SELECT GradeName FROM dbo.WhatsAppContacts WHERE ContactID=@p0", id)))
+    End Sub
+
+    <Fact>
     Public Sub StudentsSync_SkipsAStudentWithoutNationalId()
         ResetDb()
         AddStudentRow("", "فهد بلا هوية", "966503334455")
