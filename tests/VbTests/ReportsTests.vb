@@ -114,6 +114,29 @@ Public Class ReportsTests
         End Using
     End Sub
 
+    ''' <summary>A name typed in the late-students search filters the list; erasing it lists every entry again.</summary>
+    <Fact>
+    Public Sub LateStudentsReport_ErasingTheSearch_ListsEveryLateEntryAgain()
+        StudentsTests.ResetDb()
+        For Each s In {({"1012345678", "سالم أحمد", "966501112233"}), ({"1022222222", "خالد يوسف", "966509998877"})}
+            TestDb.Exec("INSERT INTO dbo.StudentPermits(PermitNumber,ContactID,PermitType,PermitDate,PermitTime,PeriodNumber,PeriodName,Reason) VALUES(@p0,@p1,N'دخول',@p2,@p3,1,N'الحصة الأولى',N'حضور متأخر')",
+                        "IN-" & s(0), AddStudent(s(0), s(1), "الأول", "1", s(2)), Date.Today, Date.Now)
+        Next
+        Using watcher As New DialogWatcher(), main As FrmMain = StudentsTests.OpenMain()
+            Ui.Run(main, "SectionTile_Click", New Panel With {.Tag = "REPORT_LATE_STUDENTS"}, EventArgs.Empty)
+            Dim report = Ui.Loaded(Ui.All(Of FrmLateStudentsReport)(main).Single())
+            Dim grid = Ui.Field(Of DataGridView)(report, "dgvReport")
+            Dim search = Ui.Field(Of TextBox)(report, "txtStudentSearch")
+            Assert.Equal(2, grid.Rows.Count)
+
+            search.Text = "خالد"
+            Assert.True(DialogWatcher.PumpUntil(Function() grid.Rows.Count = 1, 5000))
+            search.Text = ""
+            Assert.True(DialogWatcher.PumpUntil(Function() grid.Rows.Count = 2, 3000))
+            Assert.Equal("", watcher.AllText)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MessageLog_ExportsToExcelThroughExcelAutomation()
         StudentsTests.ResetDb()
