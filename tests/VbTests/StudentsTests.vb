@@ -206,6 +206,12 @@ Public Class StudentsTests
             Assert.Equal("", data.Rows(2)(2))
             Assert.Equal("0501112233", data.Rows(0)(1))
 
+            ' Sorting the preview by a data column's header keeps every row ticked for the import.
+            Dim preview = Find(Of DataGridView)(frm, "dgvPreview")
+            Dim nameColumn = preview.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Name <> "ImportSelected")
+            Invoke(preview, "OnColumnHeaderMouseClick", New DataGridViewCellMouseEventArgs(nameColumn.Index, -1, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
+            Assert.Equal(5, preview.Rows.Cast(Of DataGridViewRow)().Count(Function(r) True.Equals(r.Cells("ImportSelected").Value)))
+
             ' With no open main window the subscription's student limit cannot be read: nothing is imported.
             Click(Find(Of Button)(frm, "btnImport"))
             Assert.Contains("للتحقق من الاشتراك", answers.AllText)
