@@ -163,8 +163,12 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub btnImportExcel_Click(sender As Object, e As EventArgs)
-        ' Controls.Clear removes the previous screen's controls without disposing them.
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
         pnlMainContent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            oldControl.Dispose()
+        Next
         pnlMainContent.Padding = New Padding(0)
 
         Dim hostPanel As New Panel()
@@ -560,7 +564,12 @@ Partial Public Class FrmMain
 
         pnlMainContent.SuspendLayout()
         Try
+            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+            pnlMainContent.Controls.CopyTo(oldControls, 0)
             pnlMainContent.Controls.Clear()
+            For Each oldControl As Control In oldControls
+                oldControl.Dispose()
+            Next
 
             Dim frm As New FrmSecondaryDevicesPreview()
             frm.TopLevel = False
