@@ -286,7 +286,12 @@ Partial Public Class FrmMain
         If pnlMainContent IsNot Nothing Then
             pnlMainContent.SuspendLayout()
             Try
+                Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+                pnlMainContent.Controls.CopyTo(oldControls, 0)
                 pnlMainContent.Controls.Clear()
+                For Each oldControl As Control In oldControls
+                    oldControl.Dispose()
+                Next
             Finally
                 pnlMainContent.ResumeLayout(True)
             End Try
