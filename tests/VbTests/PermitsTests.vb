@@ -49,6 +49,20 @@ Public Class PermitsTests
                      saved.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString() & " " & r(1).ToString() & " " & r(2).ToString() & "-" & r(3).ToString()))
     End Sub
 
+    ''' <summary>Opening the period times again releases the screen it replaces.</summary>
+    <Fact>
+    Public Sub PeriodTimes_OpenedAgain_ReleaseTheScreenTheyReplace()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Using main = Ui.Main(), watcher As New DialogWatcher()
+            Tile(main, "SCHOOL_PERIODS")
+            Dim first = Ui.All(Of FrmSchoolPeriods)(main).Single()
+            Tile(main, "SCHOOL_PERIODS")
+            Assert.True(first.IsDisposed)
+            Assert.NotSame(first, Ui.All(Of FrmSchoolPeriods)(main).Single())
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Before the exit gate has scanned anything: the students-outside list opens empty and the return
     ''' search finds no open exit for the student.
