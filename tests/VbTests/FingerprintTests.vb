@@ -44,12 +44,15 @@ Public Class FingerprintTests
         Assert.Equal(1, DeviceCount())
     End Sub
 
-    <Fact>
-    Public Sub EnrollFinger_OnTheTerminal_SavesItsTemplate()
+    ''' <summary>A national ID with a leading zero is enrolled under that same ID, the device user it was sent as.</summary>
+    <Theory>
+    <InlineData("1000000001")>
+    <InlineData("0100000001")>
+    Public Sub EnrollFinger_OnTheTerminal_SavesItsTemplate(nationalId As String)
         TestDb.Reset()
         SignIn.AsAdministrator()
-        Dim student = MainScreens.AddStudents("1", "1000000001")(0)
-        MainScreens.FeedTerminal("127.0.0.1", "FINGER|1000000001|3|" & Template(3))
+        Dim student = MainScreens.AddStudents("1", nationalId)(0)
+        MainScreens.FeedTerminal("127.0.0.1", "FINGER|" & nationalId & "|3|" & Template(3))
         Using main = MainScreens.Open()
             Using watcher As New DialogWatcher()
                 MainScreens.AddTerminal(main, "البوابة", "127.0.0.1")
@@ -81,8 +84,8 @@ Public Class FingerprintTests
         End Using
         Dim saved = CType(TestDb.Scalar("SELECT TemplateData FROM dbo.StudentFingerprints WHERE ContactID=@p0 AND FingerIndex=3", student), Byte())
         Assert.Equal(Template(3), Encoding.UTF8.GetString(saved))
-        Assert.Contains("USER|1000000001|||0|1", MainScreens.TerminalLines("127.0.0.1"))
-        Assert.Contains("TEMPLATE|1000000001|3|1|" & Template(3), MainScreens.TerminalLines("127.0.0.1"))
+        Assert.Contains("USER|" & nationalId & "|||0|1", MainScreens.TerminalLines("127.0.0.1"))
+        Assert.Contains("TEMPLATE|" & nationalId & "|3|1|" & Template(3), MainScreens.TerminalLines("127.0.0.1"))
     End Sub
 
     <Fact>
