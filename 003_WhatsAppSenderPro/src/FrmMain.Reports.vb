@@ -161,10 +161,10 @@ Partial Public Class FrmMain
 
     ''' <summary>
     ''' Quotes are doubled for the RowFilter literal and "[" becomes "[[]", since a bracket opens a
-    ''' character set in a LIKE pattern.
+    ''' character set in a LIKE pattern. "*" and "%" are wrapped the same way so they match literally.
     ''' </summary>
     Private Function EscapeReportLikeText(searchText As String) As String
-        Return If(searchText, "").Trim().Replace("'", "''").Replace("[", "[[]")
+        Return If(searchText, "").Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
     End Function
 
     ''' <summary>
