@@ -935,6 +935,9 @@ Partial Public Class FrmMain
                 Dim compactWidth As Boolean =
                     w * 0.98 < 760
 
+                ' The header spans the full width above the cards that start at y 74.
+                tabHeader.SetBounds(0, 0, w, 62)
+
                 If compactWidth Then
 
                     currentCard.Location =
