@@ -72,6 +72,20 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
+    Public Sub TeachersReport_SearchWithAnAsterisk_MatchesItAsText()
+        StudentsTests.ResetDb()
+        TestDb.Exec("INSERT INTO dbo.Teachers(NationalID,FullName,PhoneNumber,Specialization,IsActive) VALUES(N'1122334455',N'أحمد المعلم',N'0551234567',N'رياضيات',1),(N'1122334466',N'سعد المعلم',N'',N'علوم',1)")
+        Using answers As New ModalAnswerer(), main As FrmMain = StudentsTests.OpenMain()
+            StudentsTests.Invoke(main, "ShowTeachersReport")
+            Dim search = StudentsTests.Find(Of TextBox)(main, "txtTeachersReportSearch")
+            search.Text = "أحمد"
+            Assert.Equal(1, StudentsTests.Find(Of DataGridView)(main, "dgvTeachersReport").Rows.Count)
+            search.Text = "أحمد*المعلم"
+            Assert.Equal(0, StudentsTests.Find(Of DataGridView)(main, "dgvTeachersReport").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AttendanceReport_DateRange_ExportsToExcel()
         StudentsTests.ResetDb()
         Dim inRange = AddStudent("1012345678", "سالم أحمد", "الأول", "1", "966501112233")
