@@ -31,6 +31,19 @@ Public Class FingerprintTests
     End Sub
 
     <Fact>
+    Public Sub ParentAppSync_Toolbar_PlacesRefreshPlatformAndSearchSideBySide()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Using watcher As New DialogWatcher(), main = MainScreens.Open()
+            MainScreens.Run(main, "ShowParentZenletra7Sync")
+            Dim refresh = main.Controls.Find("btnRefreshParentZenletra7Sync", True)(0)
+            Dim platform = main.Controls.Find("cmbParentZenletra7Platform", True)(0)
+            Dim search = main.Controls.Find("txtParentZenletra7Search", True)(0)
+            Assert.True(refresh.Right <= platform.Left AndAlso platform.Right <= search.Left, refresh.Bounds.ToString() & platform.Bounds.ToString() & search.Bounds.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeleteTerminal_AnsweredNo_KeepsIt()
         TestDb.Reset()
         SignIn.AsAdministrator()
