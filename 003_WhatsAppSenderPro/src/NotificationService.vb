@@ -519,12 +519,12 @@ Public Class NotificationService
 
         ' Backslashes are escaped first so the escapes added afterwards are not doubled. CRLF is
         ' replaced before lone CR or LF so a Windows line break becomes a single \n.
-        Return value.Replace("\", "\\") _
+        Return System.Text.RegularExpressions.Regex.Replace(value.Replace("\", "\\") _
                     .Replace("""", "\""") _
                     .Replace(vbCrLf, "\n") _
                     .Replace(vbCr, "\n") _
                     .Replace(vbLf, "\n") _
-                    .Replace(vbTab, " ")
+                    .Replace(vbTab, " "), "[\x00-\x1F]", " ")
 
     End Function
 
