@@ -185,7 +185,11 @@ Public Class MessagesTests
     Public Sub Templates_AddThenEdit_KeepTheBodyWithItsVariables()
         TestDb.Reset()
         SignIn.AsAdministrator()
+        Dim saveOutside As New List(Of String)
         Dim fill = Sub(f As Form, name As String, body As String)
+                       ' Save must lie inside the dialog, where a user can click it.
+                       Dim save = Ui.Field(Of Button)(f, "btnSave")
+                       If Not f.ClientRectangle.Contains(f.RectangleToClient(save.RectangleToScreen(save.ClientRectangle))) Then saveOutside.Add(name)
                        Ui.Field(Of TextBox)(f, "txtTemplateName").Text = name
                        Ui.Field(Of TextBox)(f, "txtDisplayName").Text = "تنبيه الغياب"
                        Ui.Field(Of TextBox)(f, "txtMessageBody").Text = body
@@ -205,6 +209,7 @@ Public Class MessagesTests
             Assert.Contains("تم حفظ القالب بنجاح", steps.Seen(0))
             Assert.Contains("تم تعديل القالب بنجاح", steps.Seen(1))
         End Using
+        Assert.Empty(saveOutside)
         Dim saved = TestDb.Table("SELECT TemplateName, MessageBody, Status FROM dbo.WhatsAppTemplates")
         Assert.Equal(1, saved.Rows.Count)
         Assert.Equal("absence_notice|ولي أمر الطالب {اسم_الطالب} في {الصف}: تغيب ابنكم اليوم {التاريخ}|Pending", String.Join("|", saved.Rows(0).ItemArray))
