@@ -71,6 +71,22 @@ Public Class UsersTests
     End Sub
 
     <Fact>
+    Public Sub Users_ToggleDisablesAnActiveUser_WhoseBoxWasUntickedUnsaved()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Using watcher As New DialogWatcher(DialogResult.Yes), host As New Form()
+            Dim users = OpenUsersScreen(host)
+            SaveNewUser(users, "agent2", "AGENT", False)
+            Dim userId = CInt(TestDb.Scalar("SELECT UserID FROM dbo.SystemUsers WHERE UserName=N'agent2'"))
+            TestDb.Exec("UPDATE dbo.SystemUsers SET IsActive=1 WHERE UserID=@p0", userId)
+            GetType(FrmUsersManagement).GetMethod("LoadSelectedUser", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(users, {userId})
+            Field(Of CheckBox)(users, "chkIsActive").Checked = False
+            Field(Of Button)(users, "btnToggleActive").PerformClick()
+            Assert.False(CBool(TestDb.Scalar("SELECT IsActive FROM dbo.SystemUsers WHERE UserID=@p0", userId)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Users_DuplicateUserName_IsRefused()
         TestDb.Reset()
         SignIn.AsAdministrator()
