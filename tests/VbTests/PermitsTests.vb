@@ -99,6 +99,35 @@ Public Class PermitsTests
     End Sub
 
     ''' <summary>
+    ''' An exit confirmed by two gates lists the student outside once, with the latest confirmation.
+    ''' </summary>
+    <Fact>
+    Public Sub StudentsOutside_ListEachStudentOnce_WhenTwoGatesConfirmedTheExit()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Ui.AddStudents("1000000002|خالد علي القحطاني|الأول|1|0501000002")
+        TestDb.Exec("INSERT INTO dbo.StudentPermits(PermitNumber,ContactID,PermitType,PermitDate,PermitTime) SELECT N'EX-1',ContactID,N'خروج',CAST(GETDATE() AS DATE),GETDATE() FROM dbo.WhatsAppContacts")
+        For Each gateDevice In {"GATE-1", "GATE-2"}
+            TestDb.Exec("INSERT INTO dbo.StudentPermitGateLog(PermitID,ContactID,PermitNumber,ConfirmedAt,OperationResult,IsConfirmed,GateDevice) SELECT PermitID,ContactID,PermitNumber,GETDATE(),N'Confirmed',1,@p0 FROM dbo.StudentPermits", gateDevice)
+        Next
+        Dim outside As New List(Of String)
+        Using main = Ui.Main(), steps As New Steps()
+            steps.Add(Function(f) TypeOf f Is FrmStudentPermits,
+                      Sub(f)
+                          Ui.Click(f, "الطلاب خارج المدرسة")
+                          f.Close()
+                      End Sub)
+            steps.Add(Function(f) f.Controls.Count > 0 AndAlso Ui.All(Of Label)(f).Any(Function(l) l.Text = "الطلاب خارج المدرسة الآن"),
+                      Sub(f)
+                          outside.AddRange(Ui.All(Of DataGridView)(f).Single().Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("StudentName").Value) & " " & CStr(r.Cells("PermitNumber").Value)))
+                          f.Close()
+                      End Sub)
+            Tile(main, "STUDENT_PERMISSION")
+        End Using
+        Assert.Equal({"خالد علي القحطاني EX-1"}, outside)
+    End Sub
+
+    ''' <summary>
     ''' An exit permit found by name is saved and printed; the gate confirms it once by its number; the
     ''' student is then listed outside the school until the return is recorded.
     ''' </summary>
