@@ -325,6 +325,23 @@ Public Class MessagesTests
         End Using
     End Sub
 
+    ''' <summary>An MP3 picked for the audio content type passes the check that runs before its upload.</summary>
+    <Fact>
+    Public Sub UnifiedSend_AudioAttachment_PassesTheFileCheck()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Ui.AddStudents(Students(0))
+        Dim audio = IO.Path.Combine(IO.Path.GetTempPath(), "vbtests-voice.mp3")
+        IO.File.WriteAllBytes(audio, New Byte(1023) {})
+        Using main = Ui.Main(), watcher As New DialogWatcher()
+            Dim send = Ui.UnifiedSend(main)
+            Ui.Click(send, "إضافة الكل")
+            Ui.Click(send, "التالي")
+            Ui.Field(Of ComboBox)(send, "cmbContentType").SelectedItem = "صوت"
+            Assert.True(CBool(Ui.Run(send, "ValidateAttachmentFile", audio)), watcher.AllText)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MessageStatistics_CountTheLoggedMessagesByChannel()
         TestDb.Reset()
