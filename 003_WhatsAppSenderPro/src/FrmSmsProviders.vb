@@ -766,7 +766,7 @@ Public Class FrmSmsProviders
 
         Dim searchText As String = ""
         ' Single quotes are doubled because the text goes inside a quoted RowFilter literal.
-        If txtSearch IsNot Nothing Then searchText = txtSearch.Text.Trim().Replace("'", "''")
+        If txtSearch IsNot Nothing Then searchText = txtSearch.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
 
         Dim filters As New List(Of String)
 
