@@ -134,8 +134,7 @@ Partial Public Class FrmMain
 
         Dim leftX As Integer = 520
         Dim boxH As Integer = 34
-        ' The label width takes this constant's value, 180 px.
-        Dim labelW As Integer = ZK9500_MATCH_THRESHOLD
+        Dim labelW As Integer = 180
         ' Text boxes start at x = boxW and are leftX (520) wide, and labels begin 15 px after
         ' them. For a 1000 px card, boxW = 1000 - 520 - 180 - 55 = 245: the box spans 245–765 and
         ' the label 780–960, which leaves room for the 6 px accent.

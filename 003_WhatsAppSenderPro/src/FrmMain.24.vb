@@ -58,9 +58,9 @@ Partial Public Class FrmMain
         ' announcementImageX is 365.
         Dim announcementImageW = CInt(pnlAnnouncementsEditor.Width * 0.56)
         Dim announcementImageX = pnlAnnouncementsEditor.Width - announcementImageW - 75
-        Dim announcementContentX = pnlAnnouncementsEditor.Width - announcementImageW - ZK9500_MIN_SCORE_DIFFERENCE
-        Dim announcementImageContentGap = ZK9500_MIN_SCORE_DIFFERENCE
-        Dim announcementVerticalDivider As New Panel With {.Width = 1, .Height = 220, .Top = 18, .Left = announcementContentX - ZK9500_MIN_SCORE_DIFFERENCE, .BackColor = Color.FromArgb(235, 238, 243)}
+        Dim announcementContentX = pnlAnnouncementsEditor.Width - announcementImageW - 30
+        Dim announcementImageContentGap = 30
+        Dim announcementVerticalDivider As New Panel With {.Width = 1, .Height = 220, .Top = 18, .Left = announcementContentX - 30, .BackColor = Color.FromArgb(235, 238, 243)}
         pnlAnnouncementsEditor.Controls.Add(announcementVerticalDivider)
         Dim lblAnnouncementTitleHeading As New Label With {.AutoSize = False, .Text = "عنوان الخبر", .Font = New Font("Cairo", 8.5!, FontStyle.Bold), .ForeColor = headingColor, .TextAlign = ContentAlignment.MiddleRight}
         lblAnnouncementTitleHeading.SetBounds(announcementContentX, 10, announcementImageW, 22)
@@ -112,7 +112,7 @@ Partial Public Class FrmMain
         Dim picAnnouncementImage As New PictureBox With {.Name = "picAnnouncementImage", .BackColor = softColor, .BorderStyle = BorderStyle.None, .SizeMode = PictureBoxSizeMode.Zoom}
         picAnnouncementImage.SetBounds(announcementImageContentGap + announcementImageX - 108, 34, 108, 78)
         Dim btnChooseAnnouncementImage As New Button With {.Name = "btnChooseAnnouncementImage", .Text = "اختيار صورة", .Font = New Font("Cairo", 7.8!, FontStyle.Bold)}
-        btnChooseAnnouncementImage.SetBounds(announcementImageContentGap, 34, 115, ZK9500_MIN_SCORE_DIFFERENCE)
+        btnChooseAnnouncementImage.SetBounds(announcementImageContentGap, 34, 115, 30)
         btnChooseAnnouncementImage.BackColor = Color.White
         btnChooseAnnouncementImage.ForeColor = headingColor
         btnChooseAnnouncementImage.FlatStyle = FlatStyle.Flat

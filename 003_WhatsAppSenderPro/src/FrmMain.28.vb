@@ -590,7 +590,7 @@ Partial Public Class FrmMain
 
         Dim normalizedStatus As String = If(statusCode, "").Trim().ToUpperInvariant()
         Dim statusText As String = "● غير محدد"
-        Dim statusColor As Color = Color.FromArgb(ZK9500_MATCH_THRESHOLD, 190, 205)
+        Dim statusColor As Color = Color.FromArgb(180, 190, 205)
 
         Select Case normalizedStatus
             Case "ACTIVE"

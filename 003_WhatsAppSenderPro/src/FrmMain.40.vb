@@ -182,7 +182,7 @@ Partial Public Class FrmMain
 
         If whatsAppMessages > 0 Then
             Dim whatsPoint As Integer = channelsSeries.Points.AddXY("واتساب", whatsAppMessages)
-            channelsSeries.Points(whatsPoint).Color = System.Drawing.Color.FromArgb(ZK9500_MIN_SCORE_DIFFERENCE, 165, 100)
+            channelsSeries.Points(whatsPoint).Color = System.Drawing.Color.FromArgb(30, 165, 100)
         End If
 
         If smsMessages > 0 Then
@@ -243,7 +243,7 @@ Partial Public Class FrmMain
         Dim statsButton As New Button() With {
         .Text = buttonText,
         .Width = buttonWidth,
-        .Height = ZK9500_MIN_SCORE_DIFFERENCE,
+        .Height = 30,
         .Margin = New Padding(4),
         .Font = New Font("Cairo", 8, FontStyle.Bold),
         .ForeColor = Color.White,

@@ -35,9 +35,7 @@ Partial Public Class FrmMain
             page.Controls.Remove(pageHeader)
             pageHeader.Dock = DockStyle.Fill
             pageHeader.Margin = New Padding(0)
-            ' The left and right padding is ZK9500_MIN_SCORE_DIFFERENCE (30), so changing that
-            ' constant also shifts the header content.
-            pageHeader.Padding = New Padding(ZK9500_MIN_SCORE_DIFFERENCE, 14, ZK9500_MIN_SCORE_DIFFERENCE, 5)
+            pageHeader.Padding = New Padding(30, 14, 30, 5)
             Dim headerTitle As Label = TryCast(pageHeader.Controls("lblPageTitle"), Label)
             Dim headerSub As Label = TryCast(pageHeader.Controls("lblPageSubTitle"), Label)
             Dim headerAccent As Panel = TryCast(pageHeader.Controls("pnlHeaderAccent"), Panel)
@@ -352,9 +350,7 @@ Partial Public Class FrmMain
         attendancePullStartDock.Margin = New Padding(0)
         attendancePullStartDock.BackColor = Color.Transparent
 
-        ' The width passed here is ZK9500_MATCH_THRESHOLD (180), so changing that constant also
-        ' resizes this button.
-        btnAttendancePullStart = CreateManualAttendanceActionButton("سحب التسجيلات", Color.FromArgb(24, 119, 242), ZK9500_MATCH_THRESHOLD)
+        btnAttendancePullStart = CreateManualAttendanceActionButton("سحب التسجيلات", Color.FromArgb(24, 119, 242), 180)
         btnAttendancePullStart.Height = 34
         ' Start begins hidden and disabled. The status text tells the user to connect first, and
         ' the selection handler below returns the button to this state.

@@ -178,7 +178,7 @@ Partial Public Class FrmMain
             ' The selected row may now be filtered out.
             dgvFpSyncStudents.ClearSelection()
             UpdateFpSyncSummary()
-            ApplyFpSyncGridHeaderStyle(dgvFpSyncStudents, ZK9500_MIN_SCORE_DIFFERENCE, 20)
+            ApplyFpSyncGridHeaderStyle(dgvFpSyncStudents, 30, 20)
             dgvFpSyncStudents.Invalidate()
             dgvFpSyncStudents.Refresh()
         Catch ex As Exception
@@ -214,7 +214,7 @@ Partial Public Class FrmMain
             .AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             ' The students grid header height is this constant, 30.
-            .ColumnHeadersHeight = ZK9500_MIN_SCORE_DIFFERENCE
+            .ColumnHeadersHeight = 30
             .ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
             .RowTemplate.Height = 20
             .DefaultCellStyle.Font = New Font("Cairo", 7.0!, FontStyle.Regular)
@@ -262,7 +262,7 @@ Partial Public Class FrmMain
             Next
         End With
 
-        ApplyFpSyncGridHeaderStyle(dgvFpSyncStudents, ZK9500_MIN_SCORE_DIFFERENCE, 20)
+        ApplyFpSyncGridHeaderStyle(dgvFpSyncStudents, 30, 20)
     End Sub
 
     ' تنسيق ثابت للهيدر والصفوف

@@ -230,7 +230,7 @@ Partial Public Class FrmMain
         Public IsWorkingDay As Boolean = True
         Public StartTime As TimeSpan = New TimeSpan(7, 0, 0)
         Public LateGraceMinutes As Integer = 10
-        Public AbsenceCutoffTime As TimeSpan = New TimeSpan(7, ZK9500_MIN_SCORE_DIFFERENCE, 0)
+        Public AbsenceCutoffTime As TimeSpan = New TimeSpan(7, 30, 0)
         Public CheckoutStartTime As TimeSpan = New TimeSpan(12, 0, 0)
         Public ShiftEndTime As TimeSpan = New TimeSpan(13, 0, 0)
     End Class

@@ -159,10 +159,10 @@ Partial Public Class FrmMain
                 labelLeft = 10
             End If
 
-            TitleLabel.SetBounds(labelLeft, 2, labelWidth, ZK9500_MIN_SCORE_DIFFERENCE)
+            TitleLabel.SetBounds(labelLeft, 2, labelWidth, 30)
             ' The subtitle's top equals the title's height. Because the title starts at 2, the two
             ' overlap by 2 pixels.
-            SubtitleLabel.SetBounds(labelLeft, ZK9500_MIN_SCORE_DIFFERENCE, labelWidth, 25)
+            SubtitleLabel.SetBounds(labelLeft, 30, labelWidth, 25)
             ' Keeps the labels above the other controls in the header.
             TitleLabel.BringToFront()
             SubtitleLabel.BringToFront()
@@ -194,7 +194,7 @@ Partial Public Class FrmMain
             ' Labels keep a 14-pixel left inset and shrink with the card. They never go below 80
             ' wide, and the body never below 34 tall.
             Dim labelWidth As Integer = Math.Max(80, CardPanel.ClientSize.Width - 34)
-            TitleLabel.SetBounds(14, 7, labelWidth, ZK9500_MIN_SCORE_DIFFERENCE)
+            TitleLabel.SetBounds(14, 7, labelWidth, 30)
             BodyLabel.SetBounds(14, 36, labelWidth, Math.Max(34, CardPanel.ClientSize.Height - 42))
         End Sub
 

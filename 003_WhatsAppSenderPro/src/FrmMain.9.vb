@@ -764,7 +764,7 @@ Partial Public Class FrmMain
 
         pnlSearchBox.Location =
         New Point(
-            pnlBody.Width - pnlSearchBox.Width - ZK9500_MIN_SCORE_DIFFERENCE,
+            pnlBody.Width - pnlSearchBox.Width - 30,
             topY
         )
 
