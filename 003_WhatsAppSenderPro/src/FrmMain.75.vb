@@ -1,42 +1,42 @@
 Partial Public Class FrmMain
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class db
-        Public ayk As String
-        Public ayl As FrmMain
+    Partial Friend NotInheritable Class ColumnFilterMenuClosure
+        Public columnName As String
+        Public mainForm As FrmMain
 
         ''' <summary>
-        ''' Only ayk is copied; ayl must be assigned before ayn runs.
+        ''' Only columnName is copied; mainForm must be assigned before ClearColumnFilter runs.
         ''' </summary>
-        Sub New(ByVal arg0 As db)
+        Sub New(ByVal arg0 As ColumnFilterMenuClosure)
             If arg0 IsNot Nothing Then
-                Me.ayk = arg0.ayk
+                Me.columnName = arg0.columnName
             End If
         End Sub
 
-        Friend Sub aym(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.ayn()
+        Friend Sub OnAllItemClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ClearColumnFilter()
         End Sub
 
         ''' <summary>
-        ''' Only the filter named by ayk is cleared. Any other value clears nothing but still
+        ''' Only the filter named by columnName is cleared. Any other value clears nothing but still
         ''' refreshes the grid.
         ''' </summary>
-        Friend Sub ayn()
-            If Me.ayk = "GradeName" Then
-                Me.ayl.currentGradeFilter = ""
-            ElseIf Me.ayk = "ClassName" Then
-                Me.ayl.currentClassFilter = ""
-            ElseIf Me.ayk = "HasOptIn" Then
-                Me.ayl.currentOptInFilter = ""
+        Friend Sub ClearColumnFilter()
+            If Me.columnName = "GradeName" Then
+                Me.mainForm.currentGradeFilter = ""
+            ElseIf Me.columnName = "ClassName" Then
+                Me.mainForm.currentClassFilter = ""
+            ElseIf Me.columnName = "HasOptIn" Then
+                Me.mainForm.currentOptInFilter = ""
             End If
-            Me.ayl.RefreshContactsGridOnly()
+            Me.mainForm.RefreshContactsGridOnly()
         End Sub
     End Class
 
     Friend NotInheritable Class dc
         Public ayo As String
-        Public ayp As db
+        Public ayp As ColumnFilterMenuClosure
 
         Sub New(ByVal arg0 As dc)
             If arg0 IsNot Nothing Then
@@ -49,19 +49,19 @@ Partial Public Class FrmMain
         End Sub
 
         Friend Sub ayr()
-            If Me.ayp.ayk = "GradeName" Then
-                Me.ayp.ayl.currentGradeFilter = Me.ayo
-            ElseIf Me.ayp.ayk = "ClassName" Then
-                Me.ayp.ayl.currentClassFilter = Me.ayo
-            ElseIf Me.ayp.ayk = "HasOptIn" Then
+            If Me.ayp.columnName = "GradeName" Then
+                Me.ayp.mainForm.currentGradeFilter = Me.ayo
+            ElseIf Me.ayp.columnName = "ClassName" Then
+                Me.ayp.mainForm.currentClassFilter = Me.ayo
+            ElseIf Me.ayp.columnName = "HasOptIn" Then
                 ' Only this exact text maps to "1"; any other value, empty included, maps to "0".
                 If Me.ayo = "مفعل" Then
-                    Me.ayp.ayl.currentOptInFilter = "1"
+                    Me.ayp.mainForm.currentOptInFilter = "1"
                 Else
-                    Me.ayp.ayl.currentOptInFilter = "0"
+                    Me.ayp.mainForm.currentOptInFilter = "0"
                 End If
             End If
-            Me.ayp.ayl.RefreshContactsGridOnly()
+            Me.ayp.mainForm.RefreshContactsGridOnly()
         End Sub
     End Class
 
