@@ -34,34 +34,34 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dc
-        Public ayo As String
-        Public ayp As ColumnFilterMenuClosure
+    Friend NotInheritable Class ColumnFilterItemClosure
+        Public filterValue As String
+        Public menuClosure As ColumnFilterMenuClosure
 
-        Sub New(ByVal arg0 As dc)
+        Sub New(ByVal arg0 As ColumnFilterItemClosure)
             If arg0 IsNot Nothing Then
-                Me.ayo = arg0.ayo
+                Me.filterValue = arg0.filterValue
             End If
         End Sub
 
-        Friend Sub ayq(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.ayr()
+        Friend Sub OnValueItemClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ApplyColumnFilter()
         End Sub
 
-        Friend Sub ayr()
-            If Me.ayp.columnName = "GradeName" Then
-                Me.ayp.mainForm.currentGradeFilter = Me.ayo
-            ElseIf Me.ayp.columnName = "ClassName" Then
-                Me.ayp.mainForm.currentClassFilter = Me.ayo
-            ElseIf Me.ayp.columnName = "HasOptIn" Then
+        Friend Sub ApplyColumnFilter()
+            If Me.menuClosure.columnName = "GradeName" Then
+                Me.menuClosure.mainForm.currentGradeFilter = Me.filterValue
+            ElseIf Me.menuClosure.columnName = "ClassName" Then
+                Me.menuClosure.mainForm.currentClassFilter = Me.filterValue
+            ElseIf Me.menuClosure.columnName = "HasOptIn" Then
                 ' Only this exact text maps to "1"; any other value, empty included, maps to "0".
-                If Me.ayo = "مفعل" Then
-                    Me.ayp.mainForm.currentOptInFilter = "1"
+                If Me.filterValue = "مفعل" Then
+                    Me.menuClosure.mainForm.currentOptInFilter = "1"
                 Else
-                    Me.ayp.mainForm.currentOptInFilter = "0"
+                    Me.menuClosure.mainForm.currentOptInFilter = "0"
                 End If
             End If
-            Me.ayp.mainForm.RefreshContactsGridOnly()
+            Me.menuClosure.mainForm.RefreshContactsGridOnly()
         End Sub
     End Class
 
