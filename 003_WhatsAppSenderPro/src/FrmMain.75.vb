@@ -65,55 +65,55 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dd
-        Sub New(ByVal arg0 As dd)
+    Friend NotInheritable Class StudentsPageClosure
+        Sub New(ByVal arg0 As StudentsPageClosure)
             If arg0 IsNot Nothing Then
-                Me.ays = arg0.ays
-                Me.ayt = arg0.ayt
-                Me.ayu = arg0.ayu
-                Me.ayv = arg0.ayv
-                Me.ayw = arg0.ayw
-                Me.ayx = arg0.ayx
-                Me.ayy = arg0.ayy
-                Me.ayz = arg0.ayz
+                Me.searchBox = arg0.searchBox
+                Me.studentsGrid = arg0.studentsGrid
+                Me.actionsPanel = arg0.actionsPanel
+                Me.bottomBar = arg0.bottomBar
+                Me.searchPanel = arg0.searchPanel
+                Me.backButton = arg0.backButton
+                Me.studentsBody = arg0.studentsBody
+                Me.page = arg0.page
             End If
         End Sub
 
-        Friend Sub azb(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azc()
+        Friend Sub OnSearchBoxEnter(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ClearSearchPlaceholder()
         End Sub
 
-        Friend Sub azc()
-            ' This literal must match the placeholder set in aze exactly, or focusing the box
+        Friend Sub ClearSearchPlaceholder()
+            ' This literal must match the placeholder set in ShowSearchPlaceholder exactly, or focusing the box
             ' would leave the hint text in place.
-            If Me.ays.Text = "البحث بالاسم أو الهوية أو رقم الجوال" Then
-                Me.ays.Text = ""
-                Me.ays.ForeColor = Color.FromArgb(35, 45, 65)
+            If Me.searchBox.Text = "البحث بالاسم أو الهوية أو رقم الجوال" Then
+                Me.searchBox.Text = ""
+                Me.searchBox.ForeColor = Color.FromArgb(35, 45, 65)
             End If
         End Sub
 
-        Friend Sub azd(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.aze()
+        Friend Sub OnSearchBoxLeave(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ShowSearchPlaceholder()
         End Sub
 
-        Friend Sub aze()
-            If Me.ays.Text.Trim() = "" Then
-                Me.ays.Text = "البحث بالاسم أو الهوية أو رقم الجوال"
-                Me.ays.ForeColor = Color.FromArgb(135, 145, 160)
+        Friend Sub ShowSearchPlaceholder()
+            If Me.searchBox.Text.Trim() = "" Then
+                Me.searchBox.Text = "البحث بالاسم أو الهوية أو رقم الجوال"
+                Me.searchBox.ForeColor = Color.FromArgb(135, 145, 160)
             End If
         End Sub
 
-        Friend Sub azf(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azg()
+        Friend Sub OnSearchTextChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ApplySearch()
         End Sub
 
-        Friend Sub azg()
-            Dim text As String = Me.ays.Text
+        Friend Sub ApplySearch()
+            Dim text As String = Me.searchBox.Text
             ' The placeholder counts as an empty search, so the hint text never filters the grid.
             If text = "البحث بالاسم أو الهوية أو رقم الجوال" Then
                 text = ""
             End If
-            Me.aza.FilterPremiumPeopleGrid(Me.ayt, text, {
+            Me.mainForm.FilterPremiumPeopleGrid(Me.studentsGrid, text, {
                 "FullName",
                 "NationalID",
                 "PhoneNumber",
@@ -122,42 +122,42 @@ Partial Public Class FrmMain
             })
         End Sub
 
-        Friend Sub azh(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azi()
+        Friend Sub OnBottomBarResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.LayoutBottomBar()
         End Sub
 
-        Friend Sub azi()
-            ' ayu sits 18 px from the right edge and is centred vertically; integer division
+        Friend Sub LayoutBottomBar()
+            ' actionsPanel sits 18 px from the right edge and is centred vertically; integer division
             ' rounds down.
-            Me.ayu.Left = Me.ayv.ClientSize.Width - Me.ayu.Width - 18
-            Me.ayu.Top = (Me.ayv.Height - Me.ayu.Height) \ 2
-            ' ayw goes 2 px left of ayu but never closer than 16 px to the right of ayx. Where the
-            ' two conflict, ayw may overlap ayu.
-            Me.ayw.Left = Math.Max(Me.ayx.Right + 16, Me.ayu.Left - Me.ayw.Width - 2)
-            Me.ayw.Top = Me.ayu.Top
-            Me.ayx.Top = (Me.ayv.Height - Me.ayx.Height) \ 2
+            Me.actionsPanel.Left = Me.bottomBar.ClientSize.Width - Me.actionsPanel.Width - 18
+            Me.actionsPanel.Top = (Me.bottomBar.Height - Me.actionsPanel.Height) \ 2
+            ' searchPanel goes 2 px left of actionsPanel but never closer than 16 px to the right of backButton. Where the
+            ' two conflict, searchPanel may overlap actionsPanel.
+            Me.searchPanel.Left = Math.Max(Me.backButton.Right + 16, Me.actionsPanel.Left - Me.searchPanel.Width - 2)
+            Me.searchPanel.Top = Me.actionsPanel.Top
+            Me.backButton.Top = (Me.bottomBar.Height - Me.backButton.Height) \ 2
         End Sub
 
-        Friend Sub azj(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azk()
+        Friend Sub OnPageResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ResizeStudentsBody()
         End Sub
 
-        Friend Sub azk()
-            Me.ayy.Width = Me.ayz.ClientSize.Width
+        Friend Sub ResizeStudentsBody()
+            Me.studentsBody.Width = Me.page.ClientSize.Width
             ' Height never drops below 100. The rest is the client height minus a fixed 125 px and
-            ' ayv's height.
-            Me.ayy.Height = Math.Max(100, Me.ayz.ClientSize.Height - 125 - Me.ayv.Height)
+            ' bottomBar's height.
+            Me.studentsBody.Height = Math.Max(100, Me.page.ClientSize.Height - 125 - Me.bottomBar.Height)
         End Sub
 
-        Public ays As TextBox
-        Public ayt As DataGridView
-        Public ayu As FlowLayoutPanel
-        Public ayv As Panel
-        Public ayw As Panel
-        Public ayx As Button
-        Public ayy As Panel
-        Public ayz As Panel
-        Public aza As FrmMain
+        Public searchBox As TextBox
+        Public studentsGrid As DataGridView
+        Public actionsPanel As FlowLayoutPanel
+        Public bottomBar As Panel
+        Public searchPanel As Panel
+        Public backButton As Button
+        Public studentsBody As Panel
+        Public page As Panel
+        Public mainForm As FrmMain
     End Class
 
     Friend NotInheritable Class de
