@@ -160,19 +160,19 @@ Partial Public Class FrmMain
         Public mainForm As FrmMain
     End Class
 
-    Friend NotInheritable Class de
-        Public azl As Panel
-        Public azm As Panel
+    Friend NotInheritable Class HeaderAccentClosure
+        Public headerAccent As Panel
+        Public pageHeader As Panel
 
-        Friend Sub azn(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azo()
+        Friend Sub OnPageHeaderResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.PlaceHeaderAccent()
         End Sub
 
-        Friend Sub azo()
+        Friend Sub PlaceHeaderAccent()
             ' A 6 x 72 strip 56 px in from the right edge. BringToFront keeps it drawn above
             ' sibling controls.
-            Me.azl.SetBounds(Me.azm.ClientSize.Width - 56, 28, 6, 72)
-            Me.azl.BringToFront()
+            Me.headerAccent.SetBounds(Me.pageHeader.ClientSize.Width - 56, 28, 6, 72)
+            Me.headerAccent.BringToFront()
         End Sub
     End Class
 
