@@ -176,18 +176,18 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class df
-        Public azp As Panel
-        Public azq As PictureBox
-        Public azr As Label
-        Public azs As Label
-        Public azt As String
-        Public azu As System.Action
+    Friend NotInheritable Class SectionTileClosure
+        Public tile As Panel
+        Public iconBox As PictureBox
+        Public titleLabel As Label
+        Public subLabel As Label
+        Public tileTitle As String
+        Public layoutTile As System.Action
 
-        Friend Sub azv()
+        Friend Sub ArrangeTile()
             ' Clamped to at least 1 so the layout maths stays positive before the panel is sized.
-            Dim num As Integer = Math.Max(1, Me.azp.ClientSize.Width)
-            Dim num2 As Integer = Math.Max(1, Me.azp.ClientSize.Height)
+            Dim num As Integer = Math.Max(1, Me.tile.ClientSize.Width)
+            Dim num2 As Integer = Math.Max(1, Me.tile.ClientSize.Height)
             ' Below 235 px wide the compact layout uses a 48 px icon and narrower margins.
             Dim flag As Boolean = num < 235
             Dim num3 As Integer = If(flag, 48, 58)
@@ -195,7 +195,7 @@ Partial Public Class FrmMain
             ' The icon is centred vertically but never placed above y = 14. A 100 px high panel
             ' with a 58 px icon gives (100 - 58) \ 2 = 21.
             Dim num5 As Integer = Math.Max(14, (num2 - num3) \ 2)
-            Me.azq.SetBounds(num4, num5, num3, num3)
+            Me.iconBox.SetBounds(num4, num5, num3, num3)
             Dim num6 As Integer = num4 + num3 + If(flag, 8, 12)
             Dim num7 As Integer = If(flag, 18, 24)
             ' For a 300 px wide panel (not compact): num6 = 18 + 58 + 12 = 88, num8 = 80, num9 =
@@ -203,36 +203,36 @@ Partial Public Class FrmMain
             Dim num8 As Integer = Math.Max(num4 + num3 + 4, num6 - 8)
             Dim num9 As Integer = Math.Max(90, num - num8 - num7)
             Dim num10 As Integer = Math.Max(90, num - num6 - num7)
-            Me.azr.SetBounds(num8, 24, num9, 54)
-            Me.azr.TextAlign = ContentAlignment.MiddleRight
-            Me.azr.RightToLeft = RightToLeft.Yes
-            Me.azs.SetBounds(num6, 76, num10, Math.Max(38, num2 - 86))
-            Me.azs.TextAlign = ContentAlignment.MiddleCenter
-            Me.azs.RightToLeft = RightToLeft.No
+            Me.titleLabel.SetBounds(num8, 24, num9, 54)
+            Me.titleLabel.TextAlign = ContentAlignment.MiddleRight
+            Me.titleLabel.RightToLeft = RightToLeft.Yes
+            Me.subLabel.SetBounds(num6, 76, num10, Math.Max(38, num2 - 86))
+            Me.subLabel.TextAlign = ContentAlignment.MiddleCenter
+            Me.subLabel.RightToLeft = RightToLeft.No
             If flag Then
-                ' The azr font depends only on the length of azt. At 12 or more characters it
+                ' The titleLabel font depends only on the length of tileTitle. At 12 or more characters it
                 ' drops one step.
-                If Me.azt.Length >= 12 Then
-                    Me.azr.Font = New Font("Cairo", 10.0!, FontStyle.Bold)
+                If Me.tileTitle.Length >= 12 Then
+                    Me.titleLabel.Font = New Font("Cairo", 10.0!, FontStyle.Bold)
                     Return
                 End If
-                Me.azr.Font = New Font("Cairo", 11.0!, FontStyle.Bold)
+                Me.titleLabel.Font = New Font("Cairo", 11.0!, FontStyle.Bold)
                 Return
             Else
-                If Me.azt.Length >= 12 Then
-                    Me.azr.Font = New Font("Cairo", 12.0!, FontStyle.Bold)
+                If Me.tileTitle.Length >= 12 Then
+                    Me.titleLabel.Font = New Font("Cairo", 12.0!, FontStyle.Bold)
                     Return
                 End If
-                Me.azr.Font = New Font("Cairo", 13.5!, FontStyle.Bold)
+                Me.titleLabel.Font = New Font("Cairo", 13.5!, FontStyle.Bold)
             End If
         End Sub
 
-        Friend Sub azw(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.azx()
+        Friend Sub OnTileResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.RunLayoutTile()
         End Sub
 
-        Friend Sub azx()
-            Me.azu.Invoke()
+        Friend Sub RunLayoutTile()
+            Me.layoutTile.Invoke()
         End Sub
     End Class
 
