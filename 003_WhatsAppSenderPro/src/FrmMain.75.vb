@@ -236,105 +236,105 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dg
-        Sub New(ByVal arg0 As dg)
+    Friend NotInheritable Class TeachersReportClosure
+        Sub New(ByVal arg0 As TeachersReportClosure)
             If arg0 IsNot Nothing Then
-                Me.azy = arg0.azy
-                Me.azz = arg0.azz
-                Me.baa = arg0.baa
-                Me.bab = arg0.bab
-                Me.bac = arg0.bac
-                Me.bad = arg0.bad
-                Me.bae = arg0.bae
-                Me.baf = arg0.baf
-                Me.bag = arg0.bag
-                Me.bah = arg0.bah
-                Me.bai = arg0.bai
-                Me.baj = arg0.baj
-                Me.bak = arg0.bak
-                Me.bal = arg0.bal
-                Me.bam = arg0.bam
-                Me.ban = arg0.ban
-                Me.bao = arg0.bao
-                Me.bap = arg0.bap
-                Me.baq = arg0.baq
-                Me.bar = arg0.bar
-                Me.bas = arg0.bas
+                Me.refreshButton = arg0.refreshButton
+                Me.mobileStatusCombo = arg0.mobileStatusCombo
+                Me.reportGrid = arg0.reportGrid
+                Me.totalTeachers = arg0.totalTeachers
+                Me.reportTable = arg0.reportTable
+                Me.teachersWithMobile = arg0.teachersWithMobile
+                Me.teachersWithoutMobile = arg0.teachersWithoutMobile
+                Me.specializationCount = arg0.specializationCount
+                Me.totalLabel = arg0.totalLabel
+                Me.withMobileLabel = arg0.withMobileLabel
+                Me.withoutMobileLabel = arg0.withoutMobileLabel
+                Me.specializationsLabel = arg0.specializationsLabel
+                Me.isLoadingFilters = arg0.isLoadingFilters
+                Me.specializationCombo = arg0.specializationCombo
+                Me.searchBox = arg0.searchBox
+                Me.visibleCountLabel = arg0.visibleCountLabel
+                Me.applyFilter = arg0.applyFilter
+                Me.gridPanel = arg0.gridPanel
+                Me.updateStats = arg0.updateStats
+                Me.loadSpecializations = arg0.loadSpecializations
+                Me.loadMobileStatuses = arg0.loadMobileStatuses
             End If
         End Sub
 
-        Friend Sub bav(ByVal sender As Object, ByVal e As LayoutEventArgs)
-            Me.azy.SetBounds(20, Me.azz.Top, 110, Me.azz.Height)
+        Friend Sub OnPanelLayout(ByVal sender As Object, ByVal e As LayoutEventArgs)
+            Me.refreshButton.SetBounds(20, Me.mobileStatusCombo.Top, 110, Me.mobileStatusCombo.Height)
         End Sub
 
-        Friend Sub baw(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs)
-            Me.bat.FormatTeachersReportGrid(Me.baa)
+        Friend Sub OnGridBindingComplete(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs)
+            Me.mainForm.FormatTeachersReportGrid(Me.reportGrid)
         End Sub
 
-        Friend Sub bax()
-            Me.bab = Me.bac.Rows.Count
-            ' Blank or whitespace-only numbers count as missing, so bae is everything else.
-            Me.bad = (From r As DataRow In Me.bac.AsEnumerable()
+        Friend Sub RefreshStatsCards()
+            Me.totalTeachers = Me.reportTable.Rows.Count
+            ' Blank or whitespace-only numbers count as missing, so teachersWithoutMobile is everything else.
+            Me.teachersWithMobile = (From r As DataRow In Me.reportTable.AsEnumerable()
                       Where r("MobileNumber").ToString().Trim() <> ""
                       Select r).Count()
-            Me.bae = Me.bab - Me.bad
+            Me.teachersWithoutMobile = Me.totalTeachers - Me.teachersWithMobile
             ' Distinct uses the default string comparer, so values differing only in case count
             ' separately. Blanks are excluded.
-            Me.baf = (From value As String In (From r As DataRow In Me.bac.AsEnumerable()
+            Me.specializationCount = (From value As String In (From r As DataRow In Me.reportTable.AsEnumerable()
                                                Select r("Specialization").ToString().Trim())
                       Where value <> "").Distinct().Count()
             ' CR LF splits each card into a caption line and a number line.
-            Me.bag.Text = "إجمالي المعلمين" & ChrW(13) & ChrW(10) & Me.bab.ToString()
-            Me.bah.Text = "لديهم رقم جوال" & ChrW(13) & ChrW(10) & Me.bad.ToString()
-            Me.bai.Text = "بدون رقم جوال" & ChrW(13) & ChrW(10) & Me.bae.ToString()
-            Me.baj.Text = "عدد التخصصات" & ChrW(13) & ChrW(10) & Me.baf.ToString()
+            Me.totalLabel.Text = "إجمالي المعلمين" & ChrW(13) & ChrW(10) & Me.totalTeachers.ToString()
+            Me.withMobileLabel.Text = "لديهم رقم جوال" & ChrW(13) & ChrW(10) & Me.teachersWithMobile.ToString()
+            Me.withoutMobileLabel.Text = "بدون رقم جوال" & ChrW(13) & ChrW(10) & Me.teachersWithoutMobile.ToString()
+            Me.specializationsLabel.Text = "عدد التخصصات" & ChrW(13) & ChrW(10) & Me.specializationCount.ToString()
         End Sub
 
-        Friend Sub bay(ByVal preferredSpecialization As String)
-            ' bak stays set while the items are rebuilt. The selection changes raised by Clear and
-            ' SelectedItem must not reapply the filter against a half-filled list, and bbe, bbg
-            ' and bba all check it.
-            Me.bak = True
-            Me.bal.Items.Clear()
-            Me.bal.Items.Add("الكل")
-            Dim enumerable As IEnumerable(Of String) = (From value As String In (From r As DataRow In Me.bac.AsEnumerable()
+        Friend Sub FillSpecializationCombo(ByVal preferredSpecialization As String)
+            ' isLoadingFilters stays set while the items are rebuilt. The selection changes raised by Clear and
+            ' SelectedItem must not reapply the filter against a half-filled list, and HandleSpecializationChanged, HandleMobileStatusChanged
+            ' and ApplyRowFilter all check it.
+            Me.isLoadingFilters = True
+            Me.specializationCombo.Items.Clear()
+            Me.specializationCombo.Items.Add("الكل")
+            Dim enumerable As IEnumerable(Of String) = (From value As String In (From r As DataRow In Me.reportTable.AsEnumerable()
                                                                                  Select r("Specialization").ToString().Trim())
                                                         Where value <> "").Distinct().OrderBy(Function(value As String) value)
             For Each text As String In enumerable
-                Me.bal.Items.Add(text)
+                Me.specializationCombo.Items.Add(text)
             Next
             ' A previous choice is restored only if it still exists after the reload. Otherwise
             ' index 0, the catch-all entry, is selected.
-            If preferredSpecialization <> "" AndAlso Me.bal.Items.Contains(preferredSpecialization) Then
-                Me.bal.SelectedItem = preferredSpecialization
+            If preferredSpecialization <> "" AndAlso Me.specializationCombo.Items.Contains(preferredSpecialization) Then
+                Me.specializationCombo.SelectedItem = preferredSpecialization
             Else
-                Me.bal.SelectedIndex = 0
+                Me.specializationCombo.SelectedIndex = 0
             End If
-            Me.bak = False
+            Me.isLoadingFilters = False
         End Sub
 
-        Friend Sub baz(ByVal preferredStatus As String)
-            Me.bak = True
-            Me.azz.Items.Clear()
-            Me.azz.Items.Add("الكل")
-            Me.azz.Items.Add("لديهم رقم جوال")
-            Me.azz.Items.Add("بدون رقم جوال")
-            If preferredStatus <> "" AndAlso Me.azz.Items.Contains(preferredStatus) Then
-                Me.azz.SelectedItem = preferredStatus
+        Friend Sub FillMobileStatusCombo(ByVal preferredStatus As String)
+            Me.isLoadingFilters = True
+            Me.mobileStatusCombo.Items.Clear()
+            Me.mobileStatusCombo.Items.Add("الكل")
+            Me.mobileStatusCombo.Items.Add("لديهم رقم جوال")
+            Me.mobileStatusCombo.Items.Add("بدون رقم جوال")
+            If preferredStatus <> "" AndAlso Me.mobileStatusCombo.Items.Contains(preferredStatus) Then
+                Me.mobileStatusCombo.SelectedItem = preferredStatus
             Else
-                Me.azz.SelectedIndex = 0
+                Me.mobileStatusCombo.SelectedIndex = 0
             End If
-            Me.bak = False
+            Me.isLoadingFilters = False
         End Sub
 
-        Friend Sub bba()
-            If Not Me.bak Then
+        Friend Sub ApplyRowFilter()
+            If Not Me.isLoadingFilters Then
                 Dim list As List(Of String) = New List(Of String)()
                 ' Quotes are doubled to keep the value inside the RowFilter string literal. '['
                 ' becomes '[[]' because in a LIKE pattern a bracket opens a character set.
-                Dim text As String = Me.bam.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
-                Dim text2 As String = Me.bal.Text.Trim().Replace("'", "''")
-                Dim text3 As String = Me.azz.Text.Trim()
+                Dim text As String = Me.searchBox.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
+                Dim text2 As String = Me.specializationCombo.Text.Trim().Replace("'", "''")
+                Dim text3 As String = Me.mobileStatusCombo.Text.Trim()
                 If text <> "" Then
                     list.Add("(TeacherName LIKE '%" & text & "%' OR NationalID LIKE '%" & text & "%' OR MobileNumber LIKE '%" & text & "%')")
                 End If
@@ -349,137 +349,137 @@ Partial Public Class FrmMain
                 End If
                 ' With no conditions the join yields an empty string, which clears the filter and
                 ' shows every row.
-                Me.bac.DefaultView.RowFilter = String.Join(" AND ", list.ToArray())
+                Me.reportTable.DefaultView.RowFilter = String.Join(" AND ", list.ToArray())
                 ' The count is read after filtering, so it reflects the visible rows.
-                Me.ban.Text = "النتائج الظاهرة" & ChrW(13) & ChrW(10) & Me.bac.DefaultView.Count.ToString()
+                Me.visibleCountLabel.Text = "النتائج الظاهرة" & ChrW(13) & ChrW(10) & Me.reportTable.DefaultView.Count.ToString()
             End If
         End Sub
 
-        Friend Sub bbb(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbc()
+        Friend Sub OnSearchTextChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.HandleSearchTextChanged()
         End Sub
 
         ''' <summary>
-        ''' This runs bao unconditionally, unlike bbe and bbg, which skip it while bak is set.
+        ''' This runs applyFilter unconditionally, unlike HandleSpecializationChanged and HandleMobileStatusChanged, which skip it while isLoadingFilters is set.
         ''' </summary>
-        Friend Sub bbc()
-            Me.bao.Invoke()
+        Friend Sub HandleSearchTextChanged()
+            Me.applyFilter.Invoke()
         End Sub
 
-        Friend Sub bbd(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbe()
+        Friend Sub OnSpecializationChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.HandleSpecializationChanged()
         End Sub
 
-        Friend Sub bbe()
-            If Not Me.bak Then
-                Me.bao.Invoke()
+        Friend Sub HandleSpecializationChanged()
+            If Not Me.isLoadingFilters Then
+                Me.applyFilter.Invoke()
             End If
         End Sub
 
-        Friend Sub bbf(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbg()
+        Friend Sub OnMobileStatusChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.HandleMobileStatusChanged()
         End Sub
 
-        Friend Sub bbg()
-            If Not Me.bak Then
-                Me.bao.Invoke()
+        Friend Sub HandleMobileStatusChanged()
+            If Not Me.isLoadingFilters Then
+                Me.applyFilter.Invoke()
             End If
         End Sub
 
-        Friend Sub bbh(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbi()
+        Friend Sub OnRefreshClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ReloadReport()
         End Sub
 
-        Friend Sub bbi()
+        Friend Sub ReloadReport()
             Try
                 ' The button stays disabled during the reload to block a second refresh starting;
                 ' the Finally block re-enables it.
-                Me.azy.Enabled = False
-                Me.bap.SuspendLayout()
-                Me.baa.SuspendLayout()
+                Me.refreshButton.Enabled = False
+                Me.gridPanel.SuspendLayout()
+                Me.reportGrid.SuspendLayout()
                 ' The selections are read before the reload because rebuilding the combo items
                 ' clears them.
-                Dim selectedSpecialization As String = Me.bal.Text
-                Dim selectedStatus As String = Me.azz.Text
-                Dim teachersReportTable As DataTable = Me.bat.GetTeachersReportTable()
+                Dim selectedSpecialization As String = Me.specializationCombo.Text
+                Dim selectedStatus As String = Me.mobileStatusCombo.Text
+                Dim teachersReportTable As DataTable = Me.mainForm.GetTeachersReportTable()
                 ' Clear plus Merge refills the same DataTable object, so its DefaultView stays the
                 ' one bound elsewhere.
-                Me.bac.Clear()
-                Me.bac.Merge(teachersReportTable)
-                Me.baq.Invoke()
-                ' bar and bas receive the selections captured above. bao then runs after them, so
+                Me.reportTable.Clear()
+                Me.reportTable.Merge(teachersReportTable)
+                Me.updateStats.Invoke()
+                ' loadSpecializations and loadMobileStatuses receive the selections captured above. applyFilter then runs after them, so
                 ' it sees the restored choices.
-                Me.bar.Invoke(selectedSpecialization)
-                Me.bas.Invoke(selectedStatus)
-                Me.bao.Invoke()
+                Me.loadSpecializations.Invoke(selectedSpecialization)
+                Me.loadMobileStatuses.Invoke(selectedStatus)
+                Me.applyFilter.Invoke()
                 ' Clearing DataSource first makes the next assignment an actual change, so the
                 ' grid rebinds and regenerates its columns.
-                Me.baa.DataSource = Nothing
-                Me.baa.AutoGenerateColumns = True
-                Me.baa.DataSource = Me.bac.DefaultView
-                Me.bat.StyleModernGrid(Me.baa)
-                Me.bat.FormatTeachersReportGrid(Me.baa)
+                Me.reportGrid.DataSource = Nothing
+                Me.reportGrid.AutoGenerateColumns = True
+                Me.reportGrid.DataSource = Me.reportTable.DefaultView
+                Me.mainForm.StyleModernGrid(Me.reportGrid)
+                Me.mainForm.FormatTeachersReportGrid(Me.reportGrid)
                 ' One delegate instance is created and reused across refreshes.
-                If Me.bau Is Nothing Then
-                    Me.bau = New MethodInvoker(AddressOf Me.bbj)
+                If Me.formatGridInvoker Is Nothing Then
+                    Me.formatGridInvoker = New MethodInvoker(AddressOf Me.FormatReportGrid)
                 End If
                 ' BeginInvoke queues a second formatting pass that runs after pending binding and
                 ' layout messages have been processed.
-                Me.baa.BeginInvoke(Me.bau)
-                Me.baa.ClearSelection()
-                Me.baa.Refresh()
+                Me.reportGrid.BeginInvoke(Me.formatGridInvoker)
+                Me.reportGrid.ClearSelection()
+                Me.reportGrid.Refresh()
             Catch ex As Exception
                 AppMsg.Error("تعذر تحديث تقرير المعلمين:" & ChrW(13) & ChrW(10) & ex.Message)
             Finally
-                Me.baa.ResumeLayout()
-                Me.bap.ResumeLayout()
-                Me.azy.Enabled = True
+                Me.reportGrid.ResumeLayout()
+                Me.gridPanel.ResumeLayout()
+                Me.refreshButton.Enabled = True
             End Try
         End Sub
 
-        Friend Sub bbj()
-            Me.bat.FormatTeachersReportGrid(Me.baa)
+        Friend Sub FormatReportGrid()
+            Me.mainForm.FormatTeachersReportGrid(Me.reportGrid)
         End Sub
 
-        Friend Sub bbk(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbl()
+        Friend Sub OnExcelClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ExportToExcel()
         End Sub
 
-        Friend Sub bbl()
-            Me.bat.ExportTeachersReportToExcel(Me.baa, Me.bal.Text, Me.azz.Text)
+        Friend Sub ExportToExcel()
+            Me.mainForm.ExportTeachersReportToExcel(Me.reportGrid, Me.specializationCombo.Text, Me.mobileStatusCombo.Text)
         End Sub
 
-        Friend Sub bbm(ByVal a0 As Object, ByVal a1 As EventArgs)
-            Me.bbn()
+        Friend Sub OnPdfClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+            Me.ExportToPdf()
         End Sub
 
-        Friend Sub bbn()
-            Me.bat.ExportTeachersReportToPdf(Me.baa, Me.bal.Text, Me.azz.Text)
+        Friend Sub ExportToPdf()
+            Me.mainForm.ExportTeachersReportToPdf(Me.reportGrid, Me.specializationCombo.Text, Me.mobileStatusCombo.Text)
         End Sub
 
-        Public azy As Button
-        Public azz As ComboBox
-        Public baa As DataGridView
-        Public bab As Integer
-        Public bac As DataTable
-        Public bad As Integer
-        Public bae As Integer
-        Public baf As Integer
-        Public bag As Label
-        Public bah As Label
-        Public bai As Label
-        Public baj As Label
-        Public bak As Boolean
-        Public bal As ComboBox
-        Public bam As TextBox
-        Public ban As Label
-        Public bao As System.Action
-        Public bap As Panel
-        Public baq As System.Action
-        Public bar As System.Action(Of String)
-        Public bas As System.Action(Of String)
-        Public bat As FrmMain
-        Public bau As MethodInvoker
+        Public refreshButton As Button
+        Public mobileStatusCombo As ComboBox
+        Public reportGrid As DataGridView
+        Public totalTeachers As Integer
+        Public reportTable As DataTable
+        Public teachersWithMobile As Integer
+        Public teachersWithoutMobile As Integer
+        Public specializationCount As Integer
+        Public totalLabel As Label
+        Public withMobileLabel As Label
+        Public withoutMobileLabel As Label
+        Public specializationsLabel As Label
+        Public isLoadingFilters As Boolean
+        Public specializationCombo As ComboBox
+        Public searchBox As TextBox
+        Public visibleCountLabel As Label
+        Public applyFilter As System.Action
+        Public gridPanel As Panel
+        Public updateStats As System.Action
+        Public loadSpecializations As System.Action(Of String)
+        Public loadMobileStatuses As System.Action(Of String)
+        Public mainForm As FrmMain
+        Public formatGridInvoker As MethodInvoker
     End Class
 
     Partial Friend NotInheritable Class dh
@@ -546,7 +546,7 @@ Partial Public Class FrmMain
             For Each text As String In enumerable
                 Me.bcb.Items.Add(text)
             Next
-            ' As in bay, the grade is kept only if it survives the reload; otherwise the catch-all
+            ' As in FillSpecializationCombo, the grade is kept only if it survives the reload; otherwise the catch-all
             ' entry at index 0 is selected.
             If preferredGrade <> "" AndAlso Me.bcb.Items.Contains(preferredGrade) Then
                 Me.bcb.SelectedItem = preferredGrade
