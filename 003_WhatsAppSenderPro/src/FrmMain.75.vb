@@ -482,102 +482,102 @@ Partial Public Class FrmMain
         Public formatGridInvoker As MethodInvoker
     End Class
 
-    Partial Friend NotInheritable Class dh
-        Sub New(ByVal arg0 As dh)
+    Partial Friend NotInheritable Class StudentsReportClosure
+        Sub New(ByVal arg0 As StudentsReportClosure)
             If arg0 IsNot Nothing Then
-                Me.bbo = arg0.bbo
-                Me.bbp = arg0.bbp
-                Me.bbq = arg0.bbq
-                Me.bbr = arg0.bbr
-                Me.bbs = arg0.bbs
-                Me.bbt = arg0.bbt
-                Me.bbu = arg0.bbu
-                Me.bbv = arg0.bbv
-                Me.bbw = arg0.bbw
-                Me.bbx = arg0.bbx
-                Me.bby = arg0.bby
-                Me.bbz = arg0.bbz
-                Me.bca = arg0.bca
-                Me.bcb = arg0.bcb
-                Me.bcc = arg0.bcc
-                Me.bcd = arg0.bcd
-                Me.bce = arg0.bce
-                Me.bcf = arg0.bcf
-                Me.bcg = arg0.bcg
-                Me.bch = arg0.bch
-                Me.bci = arg0.bci
+                Me.refreshButton = arg0.refreshButton
+                Me.classCombo = arg0.classCombo
+                Me.reportGrid = arg0.reportGrid
+                Me.totalStudents = arg0.totalStudents
+                Me.reportTable = arg0.reportTable
+                Me.studentsWithMobile = arg0.studentsWithMobile
+                Me.gradeCount = arg0.gradeCount
+                Me.classCount = arg0.classCount
+                Me.totalLabel = arg0.totalLabel
+                Me.withMobileLabel = arg0.withMobileLabel
+                Me.gradesLabel = arg0.gradesLabel
+                Me.classesLabel = arg0.classesLabel
+                Me.isLoadingFilters = arg0.isLoadingFilters
+                Me.gradeCombo = arg0.gradeCombo
+                Me.searchBox = arg0.searchBox
+                Me.visibleCountLabel = arg0.visibleCountLabel
+                Me.applyFilter = arg0.applyFilter
+                Me.loadClasses = arg0.loadClasses
+                Me.gridPanel = arg0.gridPanel
+                Me.updateStats = arg0.updateStats
+                Me.loadGrades = arg0.loadGrades
             End If
         End Sub
 
-        Friend Sub bcl(ByVal sender As Object, ByVal e As LayoutEventArgs)
-            Me.bbo.SetBounds(20, Me.bbp.Top, 110, Me.bbp.Height)
+        Friend Sub OnPanelLayout(ByVal sender As Object, ByVal e As LayoutEventArgs)
+            Me.refreshButton.SetBounds(20, Me.classCombo.Top, 110, Me.classCombo.Height)
         End Sub
 
-        Friend Sub bcm(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs)
-            Me.bcj.FormatStudentsReportGrid(Me.bbq)
+        Friend Sub OnGridBindingComplete(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs)
+            Me.mainForm.FormatStudentsReportGrid(Me.reportGrid)
         End Sub
 
-        Friend Sub bcn()
-            Me.bbr = Me.bbs.Rows.Count
-            Me.bbt = (From r As DataRow In Me.bbs.AsEnumerable()
+        Friend Sub RefreshStatsCards()
+            Me.totalStudents = Me.reportTable.Rows.Count
+            Me.studentsWithMobile = (From r As DataRow In Me.reportTable.AsEnumerable()
                       Where r("MobileNumber").ToString().Trim() <> ""
                       Select r).Count()
-            Me.bbu = (From value As String In (From r As DataRow In Me.bbs.AsEnumerable()
+            Me.gradeCount = (From value As String In (From r As DataRow In Me.reportTable.AsEnumerable()
                                                Select r("GradeName").ToString().Trim())
                       Where value <> "").Distinct().Count()
             ' Grade and class are joined with "|" so the same class name under two grades counts
             ' twice. Grade A/1 and grade B/1 give 2. Rows with an empty ClassName are skipped.
-            Me.bbv = (From r As DataRow In Me.bbs.AsEnumerable()
+            Me.classCount = (From r As DataRow In Me.reportTable.AsEnumerable()
                       Where r("ClassName").ToString().Trim() <> ""
                       Select r("GradeName").ToString().Trim() & "|" & r("ClassName").ToString().Trim()).Distinct().Count()
-            Me.bbw.Text = "إجمالي الطلاب" & ChrW(13) & ChrW(10) & Me.bbr.ToString()
-            Me.bbx.Text = "لديهم رقم جوال" & ChrW(13) & ChrW(10) & Me.bbt.ToString()
-            Me.bby.Text = "عدد الصفوف" & ChrW(13) & ChrW(10) & Me.bbu.ToString()
-            Me.bbz.Text = "عدد الفصول" & ChrW(13) & ChrW(10) & Me.bbv.ToString()
+            Me.totalLabel.Text = "إجمالي الطلاب" & ChrW(13) & ChrW(10) & Me.totalStudents.ToString()
+            Me.withMobileLabel.Text = "لديهم رقم جوال" & ChrW(13) & ChrW(10) & Me.studentsWithMobile.ToString()
+            Me.gradesLabel.Text = "عدد الصفوف" & ChrW(13) & ChrW(10) & Me.gradeCount.ToString()
+            Me.classesLabel.Text = "عدد الفصول" & ChrW(13) & ChrW(10) & Me.classCount.ToString()
         End Sub
 
-        Friend Sub bco(ByVal preferredGrade As String)
-            Me.bca = True
-            Me.bcb.Items.Clear()
-            Me.bcb.Items.Add("الكل")
-            Dim enumerable As IEnumerable(Of String) = (From value As String In (From r As DataRow In Me.bbs.AsEnumerable()
+        Friend Sub FillGradeCombo(ByVal preferredGrade As String)
+            Me.isLoadingFilters = True
+            Me.gradeCombo.Items.Clear()
+            Me.gradeCombo.Items.Add("الكل")
+            Dim enumerable As IEnumerable(Of String) = (From value As String In (From r As DataRow In Me.reportTable.AsEnumerable()
                                                                                  Select r("GradeName").ToString().Trim())
                                                         Where value <> "").Distinct().OrderBy(Function(value As String) value)
             For Each text As String In enumerable
-                Me.bcb.Items.Add(text)
+                Me.gradeCombo.Items.Add(text)
             Next
             ' As in FillSpecializationCombo, the grade is kept only if it survives the reload; otherwise the catch-all
             ' entry at index 0 is selected.
-            If preferredGrade <> "" AndAlso Me.bcb.Items.Contains(preferredGrade) Then
-                Me.bcb.SelectedItem = preferredGrade
+            If preferredGrade <> "" AndAlso Me.gradeCombo.Items.Contains(preferredGrade) Then
+                Me.gradeCombo.SelectedItem = preferredGrade
             Else
-                Me.bcb.SelectedIndex = 0
+                Me.gradeCombo.SelectedIndex = 0
             End If
-            Me.bca = False
+            Me.isLoadingFilters = False
         End Sub
 
-        Public bbo As Button
-        Public bbp As ComboBox
-        Public bbq As DataGridView
-        Public bbr As Integer
-        Public bbs As DataTable
-        Public bbt As Integer
-        Public bbu As Integer
-        Public bbv As Integer
-        Public bbw As Label
-        Public bbx As Label
-        Public bby As Label
-        Public bbz As Label
-        Public bca As Boolean
-        Public bcb As ComboBox
-        Public bcc As TextBox
-        Public bcd As Label
-        Public bce As System.Action
-        Public bcf As System.Action(Of String)
-        Public bcg As Panel
-        Public bch As System.Action
-        Public bci As System.Action(Of String)
-        Public bcj As FrmMain
-        Public bck As MethodInvoker
+        Public refreshButton As Button
+        Public classCombo As ComboBox
+        Public reportGrid As DataGridView
+        Public totalStudents As Integer
+        Public reportTable As DataTable
+        Public studentsWithMobile As Integer
+        Public gradeCount As Integer
+        Public classCount As Integer
+        Public totalLabel As Label
+        Public withMobileLabel As Label
+        Public gradesLabel As Label
+        Public classesLabel As Label
+        Public isLoadingFilters As Boolean
+        Public gradeCombo As ComboBox
+        Public searchBox As TextBox
+        Public visibleCountLabel As Label
+        Public applyFilter As System.Action
+        Public loadClasses As System.Action(Of String)
+        Public gridPanel As Panel
+        Public updateStats As System.Action
+        Public loadGrades As System.Action(Of String)
+        Public mainForm As FrmMain
+        Public formatGridInvoker As MethodInvoker
     End Class
 End Class
