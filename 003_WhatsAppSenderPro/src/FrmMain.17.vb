@@ -193,7 +193,7 @@ Partial Public Class FrmMain
             btnWhatsAppWeb.Cursor = Cursors.Hand
 
             ' This handler runs while the dialog is still open and does not close it.
-            AddHandler btnWhatsAppWeb.Click, AddressOf New dn With {.bed = frm, .bee = Me}.beg
+            AddHandler btnWhatsAppWeb.Click, AddressOf New WhatsAppWebButtonClosure With {.hostForm = frm, .mainForm = Me}.OpenWhatsAppDeviceDialog
 
             AddHandler btnOfficial.Click, Sub()
                                               MessageBox.Show(

@@ -6,26 +6,26 @@ Imports System.Text
 Partial Public Class FrmMain
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class dn
-        Public bed As System.Windows.Forms.Form
-        Public bee As FrmMain
-        Friend Sub beg()
+    Partial Friend NotInheritable Class WhatsAppWebButtonClosure
+        Public hostForm As System.Windows.Forms.Form
+        Public mainForm As FrmMain
+        Friend Sub OpenWhatsAppDeviceDialog()
             ' WEB is saved before the device dialog opens, so it stays set even if the dialog is
             ' cancelled.
-            Me.bee.SaveSystemSetting("WhatsAppActiveProvider", "WEB")
+            Me.mainForm.SaveSystemSetting("WhatsAppActiveProvider", "WEB")
             ' The host form is hidden while the modal device dialog runs and shown again once it
             ' closes.
-            Me.bed.Hide()
+            Me.hostForm.Hide()
             Using deviceForm As New FrmWhatsAppDevice()
-                deviceForm.ShowDialog(CType(Me.bee, System.Windows.Forms.IWin32Window))
+                deviceForm.ShowDialog(CType(Me.mainForm, System.Windows.Forms.IWin32Window))
             End Using
-            Me.bed.Show()
+            Me.hostForm.Show()
         End Sub
     End Class
 
     Friend NotInheritable Class dp
         Public beh As System.Windows.Forms.Button
-        Public bei As dn
+        Public bei As WhatsAppWebButtonClosure
         Friend Sub bej(ByVal sender As Object, ByVal e As EventArgs)
             Me.bek()
         End Sub
@@ -38,15 +38,15 @@ Partial Public Class FrmMain
             End If
 
             If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
-                Dim schoolCode As String = Me.bei.bee.GetSystemSetting("PlatformActivationSchoolCode", "").Trim()
+                Dim schoolCode As String = Me.bei.mainForm.GetSystemSetting("PlatformActivationSchoolCode", "").Trim()
                 If schoolCode = "" Then
                     AppMsg.Warning("تعذر تحديد الرقم الوزاري للمدرسة الحالية.")
                     Return
                 End If
 
-                Me.bei.bed.Hide()
-                Me.bei.bee.ShowWhatsAppSchoolLinkDialog(schoolCode)
-                Me.bei.bed.Show()
+                Me.bei.hostForm.Hide()
+                Me.bei.mainForm.ShowWhatsAppSchoolLinkDialog(schoolCode)
+                Me.bei.hostForm.Show()
                 ' If the user closed the link dialog without completing it, stop silently with no
                 ' message.
                 If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
@@ -67,13 +67,13 @@ Partial Public Class FrmMain
 
                 ' The provider switches to META only after the link was created. A failed or
                 ' thrown attempt leaves the previously saved provider unchanged.
-                Me.bei.bee.SaveSystemSetting("WhatsAppActiveProvider", "META")
+                Me.bei.mainForm.SaveSystemSetting("WhatsAppActiveProvider", "META")
                 Dim psi As New ProcessStartInfo() With {
                     .FileName = result.ConnectUrl,
                     .UseShellExecute = True
                 }
                 Process.Start(psi)
-                Me.bei.bed.Close()
+                Me.bei.hostForm.Close()
             Catch ex As Exception
                 AppMsg.Error("تعذر فتح صفحة ربط Meta:" & vbCrLf & ex.Message)
             Finally
