@@ -23,13 +23,13 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dp
-        Public beh As System.Windows.Forms.Button
-        Public bei As WhatsAppWebButtonClosure
-        Friend Sub bej(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bek()
+    Friend NotInheritable Class MetaSignupButtonClosure
+        Public metaButton As System.Windows.Forms.Button
+        Public whatsAppWebClosure As WhatsAppWebButtonClosure
+        Friend Sub OnMetaButtonClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.StartMetaSignup()
         End Sub
-        Friend Sub bek()
+        Friend Sub StartMetaSignup()
             ' First tries to reopen a saved session, and prompts for linking only if that still
             ' leaves no valid session.
             If Not Zenletra7WhatsAppService.HasValidSchoolSession _
@@ -38,15 +38,15 @@ Partial Public Class FrmMain
             End If
 
             If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
-                Dim schoolCode As String = Me.bei.mainForm.GetSystemSetting("PlatformActivationSchoolCode", "").Trim()
+                Dim schoolCode As String = Me.whatsAppWebClosure.mainForm.GetSystemSetting("PlatformActivationSchoolCode", "").Trim()
                 If schoolCode = "" Then
                     AppMsg.Warning("تعذر تحديد الرقم الوزاري للمدرسة الحالية.")
                     Return
                 End If
 
-                Me.bei.hostForm.Hide()
-                Me.bei.mainForm.ShowWhatsAppSchoolLinkDialog(schoolCode)
-                Me.bei.hostForm.Show()
+                Me.whatsAppWebClosure.hostForm.Hide()
+                Me.whatsAppWebClosure.mainForm.ShowWhatsAppSchoolLinkDialog(schoolCode)
+                Me.whatsAppWebClosure.hostForm.Show()
                 ' If the user closed the link dialog without completing it, stop silently with no
                 ' message.
                 If Not Zenletra7WhatsAppService.HasValidSchoolSession Then
@@ -54,8 +54,8 @@ Partial Public Class FrmMain
                 End If
             End If
 
-            Me.beh.Enabled = False
-            Me.beh.Text = "جاري تجهيز الربط..."
+            Me.metaButton.Enabled = False
+            Me.metaButton.Text = "جاري تجهيز الربط..."
             ' The Finally block also runs on the early Return below, so the button is always
             ' re-enabled and its label restored.
             Try
@@ -67,18 +67,18 @@ Partial Public Class FrmMain
 
                 ' The provider switches to META only after the link was created. A failed or
                 ' thrown attempt leaves the previously saved provider unchanged.
-                Me.bei.mainForm.SaveSystemSetting("WhatsAppActiveProvider", "META")
+                Me.whatsAppWebClosure.mainForm.SaveSystemSetting("WhatsAppActiveProvider", "META")
                 Dim psi As New ProcessStartInfo() With {
                     .FileName = result.ConnectUrl,
                     .UseShellExecute = True
                 }
                 Process.Start(psi)
-                Me.bei.hostForm.Close()
+                Me.whatsAppWebClosure.hostForm.Close()
             Catch ex As Exception
                 AppMsg.Error("تعذر فتح صفحة ربط Meta:" & vbCrLf & ex.Message)
             Finally
-                Me.beh.Enabled = True
-                Me.beh.Text = "واتساب الرسمي عبر Meta" & vbCrLf & "ربط حساب واتساب أعمال الخاص بالمدرسة"
+                Me.metaButton.Enabled = True
+                Me.metaButton.Text = "واتساب الرسمي عبر Meta" & vbCrLf & "ربط حساب واتساب أعمال الخاص بالمدرسة"
             End Try
         End Sub
     End Class
