@@ -83,92 +83,92 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dq
-        Public bel As Integer
-        Public bem As Panel
-        Public ben As Integer
-        Public beo As Integer
-        Public bep As Integer
-        Public beq As Integer
-        Public ber As Integer
-        Public bes As Integer
-        Public bet As Integer
-        Public beu As Label
-        Public bev As TextBox
-        Public bew As Label
-        Public bex As CheckBox
-        Public bey As Label
-        Public bez As CheckBox
-        Public bfa As Label
-        Public bfb As CheckBox
-        Public bfc As Integer
-        Public bfd As Panel
-        Public bfe As Integer
-        Public bff As Integer
-        Public bfg As Integer
-        Public bfh As Integer
-        Public bfi As Integer
-        Public bfj As Label
-        Public bfk As CheckBox
-        Public bfl As Label
-        Public bfm As CheckBox
-        Public bfn As Label
-        Public bfo As CheckBox
-        Public bfp As Label
-        Public bfq As CheckBox
-        Public bfr As TextBox
-        Public bfs As Label
-        Public bft As Button
-        Public bfu As Panel
-        Public bfv As Button
-        Public bfw As Button
-        Public bfx As CheckBox
-        Public bfy As Panel
-        Public bfz As FrmMain
-        Friend Sub bga(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgb()
+    Friend NotInheritable Class SystemSettingsClosure
+        Public regionalControlLeft As Integer
+        Public regionalPanel As Panel
+        Public regionalRightPad As Integer
+        Public regionalControlWidth As Integer
+        Public regionalCheckBoxLeft As Integer
+        Public regionalCheckGap As Integer
+        Public regionalCheckBoxWidth As Integer
+        Public cityTextBoxWidth As Integer
+        Public cityTextBoxLeft As Integer
+        Public cityLabel As Label
+        Public cityTextBox As TextBox
+        Public hijriDateLabel As Label
+        Public hijriDateCheckBox As CheckBox
+        Public gregorianDateLabel As Label
+        Public gregorianDateCheckBox As CheckBox
+        Public englishNumbersLabel As Label
+        Public englishNumbersCheckBox As CheckBox
+        Public dashboardControlLeft As Integer
+        Public dashboardPanel As Panel
+        Public dashboardRightPad As Integer
+        Public dashboardControlWidth As Integer
+        Public dashboardCheckBoxLeft As Integer
+        Public dashboardCheckGap As Integer
+        Public dashboardCheckBoxWidth As Integer
+        Public weatherLabel As Label
+        Public weatherCheckBox As CheckBox
+        Public statsTilesLabel As Label
+        Public statsTilesCheckBox As CheckBox
+        Public schoolCardLabel As Label
+        Public schoolCardCheckBox As CheckBox
+        Public autoRefreshLabel As Label
+        Public autoRefreshCheckBox As CheckBox
+        Public mapUrlTextBox As TextBox
+        Public coordinatesLabel As Label
+        Public saveButton As Button
+        Public locationPanel As Panel
+        Public openMapsButton As Button
+        Public fixLocationButton As Button
+        Public fingerprintCheckBox As CheckBox
+        Public fingerprintPanel As Panel
+        Public mainForm As FrmMain
+        Friend Sub OnRegionalPanelResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutRegionalPanel()
         End Sub
-        Friend Sub bgb()
-            ' Right-to-left layout: labels sit at column bel, and checkboxes sit at bep to their
-            ' left. For example, width 800, ben 20, beo 30 gives bel 750. Then beq 120, ber 10
-            ' gives bep 620, and bet 20 gives text box width max(150, 620-120-20) = 480.
-            Me.bel = Me.bem.ClientSize.Width - Me.ben - Me.beo
-            Me.bep = Me.bel - Me.beq - Me.ber
+        Friend Sub LayoutRegionalPanel()
+            ' Right-to-left layout: labels sit at column regionalControlLeft, and checkboxes sit at regionalCheckBoxLeft to their
+            ' left. For example, width 800, regionalRightPad 20, regionalControlWidth 30 gives regionalControlLeft 750. Then regionalCheckGap 120, regionalCheckBoxWidth 10
+            ' gives regionalCheckBoxLeft 620, and cityTextBoxLeft 20 gives text box width max(150, 620-120-20) = 480.
+            Me.regionalControlLeft = Me.regionalPanel.ClientSize.Width - Me.regionalRightPad - Me.regionalControlWidth
+            Me.regionalCheckBoxLeft = Me.regionalControlLeft - Me.regionalCheckGap - Me.regionalCheckBoxWidth
             ' The text box is never narrower than 150 pixels, however narrow the panel gets.
-            Me.bes = Math.Max(150, Me.bep - Me.beq - Me.bet)
-            Me.beu.Left = Me.bel
-            Me.bev.Left = Me.bet
-            Me.bev.Width = Me.bes
-            Me.bew.Left = Me.bel
-            Me.bex.Left = Me.bep
-            Me.bey.Left = Me.bel
-            Me.bez.Left = Me.bep
-            Me.bfa.Left = Me.bel
-            Me.bfb.Left = Me.bep
+            Me.cityTextBoxWidth = Math.Max(150, Me.regionalCheckBoxLeft - Me.regionalCheckGap - Me.cityTextBoxLeft)
+            Me.cityLabel.Left = Me.regionalControlLeft
+            Me.cityTextBox.Left = Me.cityTextBoxLeft
+            Me.cityTextBox.Width = Me.cityTextBoxWidth
+            Me.hijriDateLabel.Left = Me.regionalControlLeft
+            Me.hijriDateCheckBox.Left = Me.regionalCheckBoxLeft
+            Me.gregorianDateLabel.Left = Me.regionalControlLeft
+            Me.gregorianDateCheckBox.Left = Me.regionalCheckBoxLeft
+            Me.englishNumbersLabel.Left = Me.regionalControlLeft
+            Me.englishNumbersCheckBox.Left = Me.regionalCheckBoxLeft
         End Sub
-        Friend Sub bgc(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgd()
+        Friend Sub OnDashboardPanelResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutDashboardPanel()
         End Sub
-        Friend Sub bgd()
-            ' Same two-column right-to-left layout as bgb: labels at bfc, checkboxes at bfg.
-            Me.bfc = Me.bfd.ClientSize.Width - Me.bfe - Me.bff
-            Me.bfg = Me.bfc - Me.bfh - Me.bfi
-            Me.bfj.Left = Me.bfc
-            Me.bfk.Left = Me.bfg
-            Me.bfl.Left = Me.bfc
-            Me.bfm.Left = Me.bfg
-            Me.bfn.Left = Me.bfc
-            Me.bfo.Left = Me.bfg
-            Me.bfp.Left = Me.bfc
-            Me.bfq.Left = Me.bfg
+        Friend Sub LayoutDashboardPanel()
+            ' Same two-column right-to-left layout as LayoutRegionalPanel: labels at dashboardControlLeft, checkboxes at dashboardCheckBoxLeft.
+            Me.dashboardControlLeft = Me.dashboardPanel.ClientSize.Width - Me.dashboardRightPad - Me.dashboardControlWidth
+            Me.dashboardCheckBoxLeft = Me.dashboardControlLeft - Me.dashboardCheckGap - Me.dashboardCheckBoxWidth
+            Me.weatherLabel.Left = Me.dashboardControlLeft
+            Me.weatherCheckBox.Left = Me.dashboardCheckBoxLeft
+            Me.statsTilesLabel.Left = Me.dashboardControlLeft
+            Me.statsTilesCheckBox.Left = Me.dashboardCheckBoxLeft
+            Me.schoolCardLabel.Left = Me.dashboardControlLeft
+            Me.schoolCardCheckBox.Left = Me.dashboardCheckBoxLeft
+            Me.autoRefreshLabel.Left = Me.dashboardControlLeft
+            Me.autoRefreshCheckBox.Left = Me.dashboardCheckBoxLeft
         End Sub
-        Friend Sub bge(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgf()
+        Friend Sub OnSaveLocationClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.SaveMapLocation()
         End Sub
-        Friend Sub bgf()
-            Dim mapUrl As String = Me.bfr.Text.Trim()
+        Friend Sub SaveMapLocation()
+            Dim mapUrl As String = Me.mapUrlTextBox.Text.Trim()
             If mapUrl = "" Then
-                Me.bfz.ShowStyledMessage("تنبيه", "الرجاء لصق رابط موقع المدرسة من Google Maps.", "warning")
+                Me.mainForm.ShowStyledMessage("تنبيه", "الرجاء لصق رابط موقع المدرسة من Google Maps.", "warning")
                 Return
             End If
             Dim latitude As String = ""
@@ -176,55 +176,55 @@ Partial Public Class FrmMain
             ' The URL is saved before extraction, so it persists even when no coordinates are
             ' found. On failure, the previously saved latitude and longitude are left as they
             ' were.
-            Me.bfz.SaveSystemSetting("SchoolMapUrl", mapUrl)
-            If Me.bfz.TryExtractMapCoordinates(mapUrl, latitude, longitude) Then
-                Me.bfz.SaveSystemSetting("SchoolLatitude", latitude)
-                Me.bfz.SaveSystemSetting("SchoolLongitude", longitude)
-                Me.bfs.Text = "الإحداثيات: " & latitude & " , " & longitude
-                Me.bfz.ShowStyledMessage("تم تثبيت الموقع", "تم حفظ رابط الموقع والإحداثيات بنجاح.", "success")
+            Me.mainForm.SaveSystemSetting("SchoolMapUrl", mapUrl)
+            If Me.mainForm.TryExtractMapCoordinates(mapUrl, latitude, longitude) Then
+                Me.mainForm.SaveSystemSetting("SchoolLatitude", latitude)
+                Me.mainForm.SaveSystemSetting("SchoolLongitude", longitude)
+                Me.coordinatesLabel.Text = "الإحداثيات: " & latitude & " , " & longitude
+                Me.mainForm.ShowStyledMessage("تم تثبيت الموقع", "تم حفظ رابط الموقع والإحداثيات بنجاح.", "success")
             Else
-                Me.bfs.Text = "الإحداثيات: لم يتم استخراجها من الرابط"
-                Me.bfz.ShowStyledMessage("تم حفظ الرابط", "تم حفظ رابط الموقع، لكن لم يتم استخراج الإحداثيات من الرابط." & vbCrLf & "يفضل نسخ رابط يحتوي على إحداثيات واضحة من Google Maps.", "warning")
+                Me.coordinatesLabel.Text = "الإحداثيات: لم يتم استخراجها من الرابط"
+                Me.mainForm.ShowStyledMessage("تم حفظ الرابط", "تم حفظ رابط الموقع، لكن لم يتم استخراج الإحداثيات من الرابط." & vbCrLf & "يفضل نسخ رابط يحتوي على إحداثيات واضحة من Google Maps.", "warning")
             End If
         End Sub
-        Friend Sub bgg(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgh()
+        Friend Sub OnLocationPanelResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutLocationPanel()
         End Sub
-        Friend Sub bgh()
+        Friend Sub LayoutLocationPanel()
             ' Buttons are right-aligned with a 45 px margin and 10 px gaps, and the text box fills
             ' what is left, minimum 220. For example, width 900, button widths 100/80/80, text box
             ' Left 20 gives Lefts 755, 665, 575 and text box width 545.
-            Me.bft.Left = Me.bfu.ClientSize.Width - Me.bft.Width - 45
-            Me.bfv.Left = Me.bft.Left - Me.bfv.Width - 10
-            Me.bfw.Left = Me.bfv.Left - Me.bfw.Width - 10
-            Me.bfr.Width = Math.Max(220, Me.bfw.Left - Me.bfr.Left - 10)
+            Me.saveButton.Left = Me.locationPanel.ClientSize.Width - Me.saveButton.Width - 45
+            Me.openMapsButton.Left = Me.saveButton.Left - Me.openMapsButton.Width - 10
+            Me.fixLocationButton.Left = Me.openMapsButton.Left - Me.fixLocationButton.Width - 10
+            Me.mapUrlTextBox.Width = Math.Max(220, Me.fixLocationButton.Left - Me.mapUrlTextBox.Left - 10)
         End Sub
-        Friend Sub bgi(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgj()
+        Friend Sub OnSaveClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.SaveAllSettings()
         End Sub
-        Friend Sub bgj()
-            Me.bfz.SaveSystemSetting("DefaultCity", Me.bev.Text.Trim())
+        Friend Sub SaveAllSettings()
+            Me.mainForm.SaveSystemSetting("DefaultCity", Me.cityTextBox.Text.Trim())
             ' Booleans are stored as the strings "1" and "0".
-            Me.bfz.SaveSystemSetting("ShowHijriDate", If(Me.bex.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("ShowGregorianDate", If(Me.bez.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("UseEnglishNumbers", If(Me.bfb.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("ShowWeatherInDashboard", If(Me.bfk.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("ShowStatsTiles", If(Me.bfm.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("ShowSchoolCard", If(Me.bfo.Checked, "1", "0"))
-            Me.bfz.SaveSystemSetting("AutoRefreshStats", If(Me.bfq.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("ShowHijriDate", If(Me.hijriDateCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("ShowGregorianDate", If(Me.gregorianDateCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("UseEnglishNumbers", If(Me.englishNumbersCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("ShowWeatherInDashboard", If(Me.weatherCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("ShowStatsTiles", If(Me.statsTilesCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("ShowSchoolCard", If(Me.schoolCardCheckBox.Checked, "1", "0"))
+            Me.mainForm.SaveSystemSetting("AutoRefreshStats", If(Me.autoRefreshCheckBox.Checked, "1", "0"))
             ' This overwrites SchoolMapUrl with the current text but does not re-extract
-            ' coordinates. The saved latitude and longitude keep whatever bgf last stored.
-            Me.bfz.SaveSystemSetting("SchoolMapUrl", Me.bfr.Text.Trim())
-            Me.bfz.SaveSystemSetting("EnableFingerprintDevices", If(Me.bfx.Checked, "1", "0"))
+            ' coordinates. The saved latitude and longitude keep whatever SaveMapLocation last stored.
+            Me.mainForm.SaveSystemSetting("SchoolMapUrl", Me.mapUrlTextBox.Text.Trim())
+            Me.mainForm.SaveSystemSetting("EnableFingerprintDevices", If(Me.fingerprintCheckBox.Checked, "1", "0"))
             ' Runs after all settings are saved so the status bar reflects the new values.
-            Me.bfz.UpdateStatusBar()
-            Me.bfz.ShowStyledMessage("تم الحفظ", "تم حفظ إعدادات النظام بنجاح.", "success")
+            Me.mainForm.UpdateStatusBar()
+            Me.mainForm.ShowStyledMessage("تم الحفظ", "تم حفظ إعدادات النظام بنجاح.", "success")
         End Sub
-        Friend Sub bgk(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgl()
+        Friend Sub OnFingerprintPanelResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutFingerprintPanel()
         End Sub
-        Friend Sub bgl()
-            Me.bfx.Left = Me.bfy.ClientSize.Width - Me.bfx.Width - 35
+        Friend Sub LayoutFingerprintPanel()
+            Me.fingerprintCheckBox.Left = Me.fingerprintPanel.ClientSize.Width - Me.fingerprintCheckBox.Width - 35
         End Sub
     End Class
 

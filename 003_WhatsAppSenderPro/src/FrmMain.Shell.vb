@@ -17,19 +17,19 @@ Partial Public Class FrmMain
     End Sub
 
     ''' <summary>
-    ''' The save written for these controls is dq.bgj (FrmMain.77.vb); the eleventh argument is
+    ''' The save written for these controls is SystemSettingsClosure.SaveAllSettings (FrmMain.77.vb); the eleventh argument is
     ''' passed as Nothing and not read.
     ''' </summary>
     Private Sub HandleSaveSystemSettings(txtDefaultCity As TextBox, chkShowHijriDate As CheckBox, chkShowGregorianDate As CheckBox,
                                          chkUseEnglishNumbers As CheckBox, chkShowWeather As CheckBox, chkShowStatsTiles As CheckBox,
                                          chkShowSchoolCard As CheckBox, chkAutoRefreshStats As CheckBox, txtMapUrl As TextBox,
                                          lblCoordinates As Label, unusedControl As Control, chkEnableFingerprintDevices As CheckBox)
-        Dim settingsSaver As New dq With {
-            .bev = txtDefaultCity, .bex = chkShowHijriDate, .bez = chkShowGregorianDate, .bfb = chkUseEnglishNumbers,
-            .bfk = chkShowWeather, .bfm = chkShowStatsTiles, .bfo = chkShowSchoolCard, .bfq = chkAutoRefreshStats,
-            .bfr = txtMapUrl, .bfs = lblCoordinates, .bfx = chkEnableFingerprintDevices, .bfz = Me
+        Dim settingsSaver As New SystemSettingsClosure With {
+            .cityTextBox = txtDefaultCity, .hijriDateCheckBox = chkShowHijriDate, .gregorianDateCheckBox = chkShowGregorianDate, .englishNumbersCheckBox = chkUseEnglishNumbers,
+            .weatherCheckBox = chkShowWeather, .statsTilesCheckBox = chkShowStatsTiles, .schoolCardCheckBox = chkShowSchoolCard, .autoRefreshCheckBox = chkAutoRefreshStats,
+            .mapUrlTextBox = txtMapUrl, .coordinatesLabel = lblCoordinates, .fingerprintCheckBox = chkEnableFingerprintDevices, .mainForm = Me
         }
-        settingsSaver.bgj()
+        settingsSaver.SaveAllSettings()
     End Sub
 
     ''' <summary>
