@@ -228,21 +228,21 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dr
-        Public bgm As Color
-        Public bgn As Form
-        Friend Sub bgo(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
-            Using pen1 As New Pen(Me.bgm, 1.0F)
+    Friend NotInheritable Class BorderedDialogClosure
+        Public borderColor As Color
+        Public dialogForm As Form
+        Friend Sub OnDialogPaint(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
+            Using pen1 As New Pen(Me.borderColor, 1.0F)
                 ' Width-1 and Height-1 keep the 1 px border inside the form, since DrawRectangle
                 ' draws one pixel past the given size.
-                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.bgn.Width - 1, Me.bgn.Height - 1)
+                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.dialogForm.Width - 1, Me.dialogForm.Height - 1)
             End Using
         End Sub
-        Friend Sub bgp(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgq()
+        Friend Sub OnCloseClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.CloseDialog()
         End Sub
-        Friend Sub bgq()
-            Me.bgn.Close()
+        Friend Sub CloseDialog()
+            Me.dialogForm.Close()
         End Sub
     End Class
 
