@@ -246,30 +246,30 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class ds
-        Public bgr As Color
-        Public bgs As Form
-        Public bgt As Boolean
-        Friend Sub bgu(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
-            Using pen1 As New Pen(Me.bgr, 1.0F)
-                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.bgs.Width - 1, Me.bgs.Height - 1)
+    Friend NotInheritable Class ConfirmDialogClosure
+        Public borderColor As Color
+        Public dialogForm As Form
+        Public confirmed As Boolean
+        Friend Sub OnDialogPaint(ByVal senderObj As Object, ByVal eArgs As PaintEventArgs)
+            Using pen1 As New Pen(Me.borderColor, 1.0F)
+                eArgs.Graphics.DrawRectangle(pen1, 0, 0, Me.dialogForm.Width - 1, Me.dialogForm.Height - 1)
             End Using
         End Sub
-        Friend Sub bgv(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgw()
+        Friend Sub OnConfirmClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ConfirmAndClose()
         End Sub
-        Friend Sub bgw()
-            ' bgt records which button closed the form and is set before Close so closing handlers
+        Friend Sub ConfirmAndClose()
+            ' confirmed records which button closed the form and is set before Close so closing handlers
             ' see it. It stays False if the form is closed any other way.
-            Me.bgt = True
-            Me.bgs.Close()
+            Me.confirmed = True
+            Me.dialogForm.Close()
         End Sub
-        Friend Sub bgx(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bgy()
+        Friend Sub OnCancelClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.CancelAndClose()
         End Sub
-        Friend Sub bgy()
-            Me.bgt = False
-            Me.bgs.Close()
+        Friend Sub CancelAndClose()
+            Me.confirmed = False
+            Me.dialogForm.Close()
         End Sub
     End Class
 
