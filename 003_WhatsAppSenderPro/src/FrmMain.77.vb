@@ -273,76 +273,76 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class du
-        Public bgz As TextBox
-        Public bha As DataGridView
-        Public bhb As FlowLayoutPanel
-        Public bhc As Panel
-        Public bhd As Panel
-        Public bhe As Button
-        Public bhf As Panel
-        Public bhg As Panel
-        Public bhh As FrmMain
-        Public Sub New(ByVal source As du)
+    Friend NotInheritable Class TeachersPageLayoutClosure
+        Public searchTextBox As TextBox
+        Public teachersGrid As DataGridView
+        Public buttonsPanel As FlowLayoutPanel
+        Public bottomBar As Panel
+        Public searchPanel As Panel
+        Public backButton As Button
+        Public bodyPanel As Panel
+        Public pageContainer As Panel
+        Public mainForm As FrmMain
+        Public Sub New(ByVal source As TeachersPageLayoutClosure)
             If source Is Nothing Then Return
-            Me.bgz = source.bgz
-            Me.bha = source.bha
-            Me.bhb = source.bhb
-            Me.bhc = source.bhc
-            Me.bhd = source.bhd
-            Me.bhe = source.bhe
-            Me.bhf = source.bhf
-            Me.bhg = source.bhg
+            Me.searchTextBox = source.searchTextBox
+            Me.teachersGrid = source.teachersGrid
+            Me.buttonsPanel = source.buttonsPanel
+            Me.bottomBar = source.bottomBar
+            Me.searchPanel = source.searchPanel
+            Me.backButton = source.backButton
+            Me.bodyPanel = source.bodyPanel
+            Me.pageContainer = source.pageContainer
         End Sub
-        Friend Sub bhi(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhj()
+        Friend Sub OnSearchEnter(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ClearSearchPlaceholder()
         End Sub
-        Friend Sub bhj()
-            ' This text must match the placeholder set in bhl and checked in bhn exactly, or the
+        Friend Sub ClearSearchPlaceholder()
+            ' This text must match the placeholder set in ShowSearchPlaceholder and checked in FilterTeachers exactly, or the
             ' placeholder will be treated as a real search.
-            If Me.bgz.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص" Then
-                Me.bgz.Text = ""
-                Me.bgz.ForeColor = Color.FromArgb(35, 45, 65)
+            If Me.searchTextBox.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص" Then
+                Me.searchTextBox.Text = ""
+                Me.searchTextBox.ForeColor = Color.FromArgb(35, 45, 65)
             End If
         End Sub
-        Friend Sub bhk(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhl()
+        Friend Sub OnSearchLeave(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ShowSearchPlaceholder()
         End Sub
-        Friend Sub bhl()
+        Friend Sub ShowSearchPlaceholder()
             ' Whitespace-only input counts as empty and brings back the grey placeholder.
-            If Me.bgz.Text.Trim() = "" Then
-                Me.bgz.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص"
-                Me.bgz.ForeColor = Color.FromArgb(135, 145, 160)
+            If Me.searchTextBox.Text.Trim() = "" Then
+                Me.searchTextBox.Text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص"
+                Me.searchTextBox.ForeColor = Color.FromArgb(135, 145, 160)
             End If
         End Sub
-        Friend Sub bhm(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhn()
+        Friend Sub OnSearchTextChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.FilterTeachers()
         End Sub
-        Friend Sub bhn()
-            Dim text As String = Me.bgz.Text
+        Friend Sub FilterTeachers()
+            Dim text As String = Me.searchTextBox.Text
             ' The placeholder is treated as an empty filter so the grid is not filtered by it.
             If text = "البحث بالاسم أو الهوية أو رقم الجوال أو التخصص" Then text = ""
-            Me.bhh.FilterPremiumPeopleGrid(Me.bha, text, New String() {"FullName", "NationalID", "PhoneNumber", "Specialization"})
+            Me.mainForm.FilterPremiumPeopleGrid(Me.teachersGrid, text, New String() {"FullName", "NationalID", "PhoneNumber", "Specialization"})
         End Sub
-        Friend Sub bho(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhp()
+        Friend Sub OnBottomBarResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutBottomBar()
         End Sub
-        Friend Sub bhp()
-            Me.bhb.Left = Me.bhc.ClientSize.Width - Me.bhb.Width - 18
+        Friend Sub LayoutBottomBar()
+            Me.buttonsPanel.Left = Me.bottomBar.ClientSize.Width - Me.buttonsPanel.Width - 18
             ' Integer division centres the panel vertically, rounding down by one pixel at most.
-            Me.bhb.Top = ((Me.bhc.Height - Me.bhb.Height) \ 2)
-            ' Sits 2 px left of bhb but never closer than 16 px to the right edge of bhe.
-            Me.bhd.Left = Math.Max(Me.bhe.Right + 16, Me.bhb.Left - Me.bhd.Width - 2)
-            Me.bhd.Top = Me.bhb.Top
-            Me.bhe.Top = ((Me.bhc.Height - Me.bhe.Height) \ 2)
+            Me.buttonsPanel.Top = ((Me.bottomBar.Height - Me.buttonsPanel.Height) \ 2)
+            ' Sits 2 px left of buttonsPanel but never closer than 16 px to the right edge of backButton.
+            Me.searchPanel.Left = Math.Max(Me.backButton.Right + 16, Me.buttonsPanel.Left - Me.searchPanel.Width - 2)
+            Me.searchPanel.Top = Me.buttonsPanel.Top
+            Me.backButton.Top = ((Me.bottomBar.Height - Me.backButton.Height) \ 2)
         End Sub
-        Friend Sub bhq(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhr()
+        Friend Sub OnPageResize(ByVal sender As Object, ByVal e As EventArgs)
+            Me.LayoutBodyPanel()
         End Sub
-        Friend Sub bhr()
-            Me.bhf.Width = Me.bhg.ClientSize.Width
+        Friend Sub LayoutBodyPanel()
+            Me.bodyPanel.Width = Me.pageContainer.ClientSize.Width
             ' Reserves 125 px plus the header panel height, with a minimum height of 100.
-            Me.bhf.Height = Math.Max(100, Me.bhg.ClientSize.Height - 125 - Me.bhc.Height)
+            Me.bodyPanel.Height = Math.Max(100, Me.pageContainer.ClientSize.Height - 125 - Me.bottomBar.Height)
         End Sub
     End Class
 
