@@ -346,21 +346,21 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dv
-        Public bhs As DataGridView
-        Public bht As FrmMain
-        Public Sub New(ByVal source As dv)
+    Friend NotInheritable Class DeletedTeachersRestoreClosure
+        Public archiveGrid As DataGridView
+        Public mainForm As FrmMain
+        Public Sub New(ByVal source As DeletedTeachersRestoreClosure)
             If source Is Nothing Then Return
-            Me.bhs = source.bhs
+            Me.archiveGrid = source.archiveGrid
         End Sub
-        Friend Sub bhu(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhv()
+        Friend Sub OnRestoreClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RestoreSelectedTeachers()
         End Sub
-        Friend Sub bhv()
+        Friend Sub RestoreSelectedTeachers()
             ' The archive is reloaded after restoring so the restored rows disappear from the
             ' grid.
-            Me.bht.RestoreSelectedDeletedTeachers(Me.bhs)
-            Me.bht.ShowDeletedTeachersArchive()
+            Me.mainForm.RestoreSelectedDeletedTeachers(Me.archiveGrid)
+            Me.mainForm.ShowDeletedTeachersArchive()
         End Sub
     End Class
 
