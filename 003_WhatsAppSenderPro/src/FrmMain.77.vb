@@ -364,13 +364,13 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dw
-        Public bhw As UC_SendUnifiedMessage
-        Friend Sub bhx(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bhy()
+    Friend NotInheritable Class SendMessageBackClosure
+        Public sendMessageControl As UC_SendUnifiedMessage
+        Friend Sub OnBackClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.GoBack()
         End Sub
-        Friend Sub bhy()
-            Me.bhw.HandleStandardBackButton()
+        Friend Sub GoBack()
+            Me.sendMessageControl.HandleStandardBackButton()
         End Sub
     End Class
 
