@@ -374,19 +374,19 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Friend NotInheritable Class dx
-        Public bhz As FrmMessageLogs
-        Friend Sub bia(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bib()
+    Friend NotInheritable Class MessageLogsExportClosure
+        Public logsForm As FrmMessageLogs
+        Friend Sub OnExportExcelClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ExportToExcel()
         End Sub
-        Friend Sub bib()
-            Me.bhz.ExportLogsToExcel()
+        Friend Sub ExportToExcel()
+            Me.logsForm.ExportLogsToExcel()
         End Sub
-        Friend Sub bic(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bid()
+        Friend Sub OnExportPdfClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ExportToPdf()
         End Sub
-        Friend Sub bid()
-            Me.bhz.ExportLogsToPdf()
+        Friend Sub ExportToPdf()
+            Me.logsForm.ExportLogsToPdf()
         End Sub
     End Class
 
