@@ -390,114 +390,114 @@ Partial Public Class FrmMain
         End Sub
     End Class
 
-    Partial Friend NotInheritable Class dy
-        Public bie As UmAlQuraCalendar
-        Public bif As ComboBox
-        Public big As ComboBox
-        Public bih As ComboBox
-        Public bii As Label
-        Public bij As TextBox
-        Public bik As Label
-        Public bil As TextBox
-        Public bim As Label
-        Public bin As Func(Of Date, String)
-        Public bio As DateTimePicker
-        Public bip As ComboBox
-        Public biq As String
-        Public bir As PictureBox
-        Public bis As PictureBox
-        Public bit As ComboBox
-        Public biu As Action
-        Public biv As DateTimePicker
-        Public biw As CheckBox
-        Public bix As ComboBox
-        Public biy As Label
-        Public biz As Action
-        Public bja As Func(Of String, String)
-        Public bjb As Button
-        Public bjc As Func(Of String, String)
-        Public bjd As Func(Of String, String, String, String, String, String, String, String, Date, Nullable(Of Date), Boolean)
-        Public bje As FrmMain
-        Public Sub New(ByVal source As dy)
+    Partial Friend NotInheritable Class AnnouncementEditorClosure
+        Public hijriCalendar As UmAlQuraCalendar
+        Public classCombo As ComboBox
+        Public gradeCombo As ComboBox
+        Public studentCombo As ComboBox
+        Public previewTitleLabel As Label
+        Public titleTextBox As TextBox
+        Public previewBodyLabel As Label
+        Public bodyTextBox As TextBox
+        Public previewDateLabel As Label
+        Public formatDate As Func(Of Date, String)
+        Public publishDatePicker As DateTimePicker
+        Public publishTimeCombo As ComboBox
+        Public imagePath As String
+        Public imagePictureBox As PictureBox
+        Public previewPictureBox As PictureBox
+        Public targetCombo As ComboBox
+        Public classLoader As Action
+        Public expiryDatePicker As DateTimePicker
+        Public hasExpiryCheckBox As CheckBox
+        Public expiryTimeCombo As ComboBox
+        Public expiryTimeLabel As Label
+        Public refreshPreview As Action
+        Public jsonString As Func(Of String, String)
+        Public publishButton As Button
+        Public uploadImage As Func(Of String, String)
+        Public syncAnnouncement As Func(Of String, String, String, String, String, String, String, String, Date, Nullable(Of Date), Boolean)
+        Public mainForm As FrmMain
+        Public Sub New(ByVal source As AnnouncementEditorClosure)
             If source Is Nothing Then Return
-            Me.bie = source.bie
-            Me.bif = source.bif
-            Me.big = source.big
-            Me.bih = source.bih
-            Me.bii = source.bii
-            Me.bij = source.bij
-            Me.bik = source.bik
-            Me.bil = source.bil
-            Me.bim = source.bim
-            Me.bin = source.bin
-            Me.bio = source.bio
-            Me.bip = source.bip
-            Me.biq = source.biq
-            Me.bir = source.bir
-            Me.bis = source.bis
-            Me.bit = source.bit
-            Me.biu = source.biu
-            Me.biv = source.biv
-            Me.biw = source.biw
-            Me.bix = source.bix
-            Me.biy = source.biy
-            Me.biz = source.biz
-            Me.bja = source.bja
-            Me.bjb = source.bjb
-            Me.bjc = source.bjc
-            Me.bjd = source.bjd
+            Me.hijriCalendar = source.hijriCalendar
+            Me.classCombo = source.classCombo
+            Me.gradeCombo = source.gradeCombo
+            Me.studentCombo = source.studentCombo
+            Me.previewTitleLabel = source.previewTitleLabel
+            Me.titleTextBox = source.titleTextBox
+            Me.previewBodyLabel = source.previewBodyLabel
+            Me.bodyTextBox = source.bodyTextBox
+            Me.previewDateLabel = source.previewDateLabel
+            Me.formatDate = source.formatDate
+            Me.publishDatePicker = source.publishDatePicker
+            Me.publishTimeCombo = source.publishTimeCombo
+            Me.imagePath = source.imagePath
+            Me.imagePictureBox = source.imagePictureBox
+            Me.previewPictureBox = source.previewPictureBox
+            Me.targetCombo = source.targetCombo
+            Me.classLoader = source.classLoader
+            Me.expiryDatePicker = source.expiryDatePicker
+            Me.hasExpiryCheckBox = source.hasExpiryCheckBox
+            Me.expiryTimeCombo = source.expiryTimeCombo
+            Me.expiryTimeLabel = source.expiryTimeLabel
+            Me.refreshPreview = source.refreshPreview
+            Me.jsonString = source.jsonString
+            Me.publishButton = source.publishButton
+            Me.uploadImage = source.uploadImage
+            Me.syncAnnouncement = source.syncAnnouncement
         End Sub
         ''' <summary>
         ''' UmAlQuraCalendar throws for dates outside its supported range. Such dates fall back to a
         ''' Gregorian yyyy/MM/dd string.
         ''' </summary>
-        Friend Function bjf(ByVal value As Date) As String
+        Friend Function FormatHijriDate(ByVal value As Date) As String
             Try
-                Return Me.bie.GetDayOfMonth(value).ToString("00") & " / " & Me.bie.GetMonth(value).ToString("00") & " / " & Me.bie.GetYear(value).ToString("0000") & " هـ"
+                Return Me.hijriCalendar.GetDayOfMonth(value).ToString("00") & " / " & Me.hijriCalendar.GetMonth(value).ToString("00") & " / " & Me.hijriCalendar.GetYear(value).ToString("0000") & " هـ"
             Catch
                 Return value.ToString("yyyy/MM/dd")
             End Try
         End Function
-        Friend Sub bjg()
+        Friend Sub LoadClasses()
             ' Cleared and disabled first, so a missing grade or a failed query leaves the class
             ' list empty and disabled.
-            Me.bif.Items.Clear()
-            Me.bif.Enabled = False
-            If Me.big.SelectedItem Is Nothing Then Exit Sub
+            Me.classCombo.Items.Clear()
+            Me.classCombo.Enabled = False
+            If Me.gradeCombo.SelectedItem Is Nothing Then Exit Sub
             ' The "all classes" entry is always index 0, and it is selected after loading.
-            Me.bif.Items.Add("كل فصول الصف")
+            Me.classCombo.Items.Add("كل فصول الصف")
             Try
                 Using conn As New SqlClient.SqlConnection(ModuleConnection.ConnectionString)
                     conn.Open()
                     ' NULL IsActive counts as active. Names are trimmed and blank class names are
                     ' dropped, so the grade parameter is trimmed to match.
                     Using cmd As New SqlClient.SqlCommand("SELECT DISTINCT LTRIM(RTRIM(ISNULL(ClassName,N''))) AS ClassName FROM dbo.WhatsAppContacts WHERE ISNULL(IsActive,1)=1 AND LTRIM(RTRIM(ISNULL(GradeName,N'')))=@GradeName AND LTRIM(RTRIM(ISNULL(ClassName,N'')))<>N'' ORDER BY ClassName", conn)
-                        cmd.Parameters.AddWithValue("@GradeName", Me.big.SelectedItem.ToString().Trim())
+                        cmd.Parameters.AddWithValue("@GradeName", Me.gradeCombo.SelectedItem.ToString().Trim())
                         Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader()
                             Do While reader.Read()
-                                Me.bif.Items.Add(reader("ClassName").ToString())
+                                Me.classCombo.Items.Add(reader("ClassName").ToString())
                             Loop
                         End Using
                     End Using
                 End Using
-                Me.bif.Enabled = True
-                Me.bif.SelectedIndex = 0
+                Me.classCombo.Enabled = True
+                Me.classCombo.SelectedIndex = 0
             Catch ex As Exception
                 AppMsg.Error("تعذر تحميل الفصول." & vbCrLf & ex.Message)
             End Try
         End Sub
-        Friend Sub bjh()
+        Friend Sub LoadStudents()
             ' Unbinds first, so the list is empty whenever grade or class is missing or the query
             ' fails.
-            Me.bih.DataSource = Nothing
-            If Me.big.SelectedItem Is Nothing OrElse Me.bif.SelectedItem Is Nothing Then Exit Sub
+            Me.studentCombo.DataSource = Nothing
+            If Me.gradeCombo.SelectedItem Is Nothing OrElse Me.classCombo.SelectedItem Is Nothing Then Exit Sub
             Try
                 Dim tbl As New DataTable()
                 Using conn As New SqlClient.SqlConnection(ModuleConnection.ConnectionString)
                     conn.Open()
                     Using cmd As New SqlClient.SqlCommand("SELECT ContactID, LTRIM(RTRIM(ISNULL(FullName,N''))) AS FullName FROM dbo.WhatsAppContacts WHERE ISNULL(IsActive,1)=1 AND LTRIM(RTRIM(ISNULL(GradeName,N'')))=@GradeName AND LTRIM(RTRIM(ISNULL(ClassName,N'')))=@ClassName AND LTRIM(RTRIM(ISNULL(FullName,N'')))<>N'' ORDER BY FullName", conn)
-                        cmd.Parameters.AddWithValue("@GradeName", Me.big.SelectedItem.ToString().Trim())
-                        cmd.Parameters.AddWithValue("@ClassName", Me.bif.SelectedItem.ToString().Trim())
+                        cmd.Parameters.AddWithValue("@GradeName", Me.gradeCombo.SelectedItem.ToString().Trim())
+                        cmd.Parameters.AddWithValue("@ClassName", Me.classCombo.SelectedItem.ToString().Trim())
                         Using adp As New SqlClient.SqlDataAdapter(cmd)
                             adp.Fill(tbl)
                         End Using
@@ -505,123 +505,123 @@ Partial Public Class FrmMain
                 End Using
                 ' DisplayMember and ValueMember are set before DataSource so the binding picks
                 ' them up in a single pass.
-                Me.bih.DisplayMember = "FullName"
-                Me.bih.ValueMember = "ContactID"
-                Me.bih.DataSource = tbl
+                Me.studentCombo.DisplayMember = "FullName"
+                Me.studentCombo.ValueMember = "ContactID"
+                Me.studentCombo.DataSource = tbl
                 ' Leaves no student preselected after binding.
-                Me.bih.SelectedIndex = -1
+                Me.studentCombo.SelectedIndex = -1
             Catch ex As Exception
                 AppMsg.Error("تعذر تحميل الطلاب." & vbCrLf & ex.Message)
             End Try
         End Sub
-        Friend Sub bji()
+        Friend Sub UpdatePreview()
             ' Blank fields show placeholder text in the preview rather than an empty card.
-            Dim title As String = If(Me.bij.Text.Trim() = "", "عنوان الخبر", Me.bij.Text.Trim())
-            Dim body As String = If(Me.bil.Text.Trim() = "", "سيظهر نص الخبر هنا...", Me.bil.Text.Trim())
-            Me.bii.Text = title
-            Me.bik.Text = body
-            Me.bim.Text = Me.bin(Me.bio.Value.Date) & "   •   " & Me.bip.Text
+            Dim title As String = If(Me.titleTextBox.Text.Trim() = "", "عنوان الخبر", Me.titleTextBox.Text.Trim())
+            Dim body As String = If(Me.bodyTextBox.Text.Trim() = "", "سيظهر نص الخبر هنا...", Me.bodyTextBox.Text.Trim())
+            Me.previewTitleLabel.Text = title
+            Me.previewBodyLabel.Text = body
+            Me.previewDateLabel.Text = Me.formatDate(Me.publishDatePicker.Value.Date) & "   •   " & Me.publishTimeCombo.Text
         End Sub
-        Friend Sub bjj(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjk()
+        Friend Sub OnChooseImageClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ChooseImage()
         End Sub
-        Friend Sub bjk()
+        Friend Sub ChooseImage()
             Using ofd As New OpenFileDialog()
                 ofd.Title = "اختيار صورة الخبر"
                 ofd.Filter = "ملفات الصور|*.jpg;*.jpeg;*.png|JPEG|*.jpg;*.jpeg|PNG|*.png"
                 ofd.Multiselect = False
-                If ofd.ShowDialog(Me.bje) <> System.Windows.Forms.DialogResult.OK Then Exit Sub
+                If ofd.ShowDialog(Me.mainForm) <> System.Windows.Forms.DialogResult.OK Then Exit Sub
                 Try
-                    Me.biq = ofd.FileName
+                    Me.imagePath = ofd.FileName
                     ' Image.FromFile keeps the file locked until the image is disposed. Copying it
                     ' into new Bitmaps lets the Using release the file right away.
-                    Using img As Image = Image.FromFile(Me.biq)
+                    Using img As Image = Image.FromFile(Me.imagePath)
                         ' The previous images are disposed before being replaced. Nothing is
                         ' disposed if FromFile throws, because the Using is never entered.
-                        If Me.bir.Image IsNot Nothing Then Me.bir.Image.Dispose()
-                        If Me.bis.Image IsNot Nothing Then Me.bis.Image.Dispose()
+                        If Me.imagePictureBox.Image IsNot Nothing Then Me.imagePictureBox.Image.Dispose()
+                        If Me.previewPictureBox.Image IsNot Nothing Then Me.previewPictureBox.Image.Dispose()
                         ' Each picture box gets its own Bitmap, so disposing one box's image never
                         ' affects the other.
-                        Me.bir.Image = New Bitmap(img)
-                        Me.bis.Image = New Bitmap(img)
+                        Me.imagePictureBox.Image = New Bitmap(img)
+                        Me.previewPictureBox.Image = New Bitmap(img)
                     End Using
                 Catch ex As Exception
                     ' On a failed load the stored path is cleared, so no image path is kept for a
                     ' file that could not be read.
-                    Me.biq = ""
+                    Me.imagePath = ""
                     AppMsg.Error("تعذر تحميل الصورة." & vbCrLf & ex.Message)
                 End Try
             End Using
         End Sub
-        Friend Sub bjl(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjm()
+        Friend Sub OnTargetChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ApplyTarget()
         End Sub
-        Friend Sub bjm()
-            Me.big.SelectedIndex = -1
-            Me.bif.Items.Clear()
+        Friend Sub ApplyTarget()
+            Me.gradeCombo.SelectedIndex = -1
+            Me.classCombo.Items.Clear()
             ' Index 1 is the grade-targeted option. Any other target disables both grade and class
             ' lists, and the grade selection is always reset.
-            If Me.bit.SelectedIndex = 1 Then
-                Me.big.Enabled = True
-                Me.bif.Enabled = False
+            If Me.targetCombo.SelectedIndex = 1 Then
+                Me.gradeCombo.Enabled = True
+                Me.classCombo.Enabled = False
             Else
-                Me.big.Enabled = False
-                Me.bif.Enabled = False
+                Me.gradeCombo.Enabled = False
+                Me.classCombo.Enabled = False
             End If
         End Sub
-        Friend Sub bjn(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjo()
+        Friend Sub OnGradeChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.ReloadClassesForGrade()
         End Sub
-        Friend Sub bjo()
+        Friend Sub ReloadClassesForGrade()
             ' Classes are reloaded only for grade targeting, and only once a grade is chosen.
-            If Me.bit.SelectedIndex = 1 Then
-                If Me.big.SelectedItem Is Nothing Then
-                    Me.bif.Items.Clear()
-                    Me.bif.Enabled = False
+            If Me.targetCombo.SelectedIndex = 1 Then
+                If Me.gradeCombo.SelectedItem Is Nothing Then
+                    Me.classCombo.Items.Clear()
+                    Me.classCombo.Enabled = False
                 Else
-                    Me.biu.Invoke()
+                    Me.classLoader.Invoke()
                 End If
             End If
         End Sub
-        Friend Sub bjp(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjq()
+        Friend Sub OnHasExpiryChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.UpdateExpiryControls()
         End Sub
-        Friend Sub bjq()
+        Friend Sub UpdateExpiryControls()
             ' The scheduling controls are enabled and disabled together with the checkbox.
-            Me.biv.Enabled = Me.biw.Checked
-            Me.bix.Enabled = Me.biw.Checked
-            Me.biy.Enabled = Me.biw.Checked
+            Me.expiryDatePicker.Enabled = Me.hasExpiryCheckBox.Checked
+            Me.expiryTimeCombo.Enabled = Me.hasExpiryCheckBox.Checked
+            Me.expiryTimeLabel.Enabled = Me.hasExpiryCheckBox.Checked
         End Sub
-        Friend Sub bjr(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjs()
+        Friend Sub OnTitleTextChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RefreshPreviewForTitle()
         End Sub
-        Friend Sub bjs()
-            Me.biz.Invoke()
+        Friend Sub RefreshPreviewForTitle()
+            Me.refreshPreview.Invoke()
         End Sub
-        Friend Sub bjt(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bju()
+        Friend Sub OnBodyTextChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RefreshPreviewForBody()
         End Sub
-        Friend Sub bju()
-            Me.biz.Invoke()
+        Friend Sub RefreshPreviewForBody()
+            Me.refreshPreview.Invoke()
         End Sub
-        Friend Sub bjv(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjw()
+        Friend Sub OnPublishDateChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RefreshPreviewForPublishDate()
         End Sub
-        Friend Sub bjw()
-            Me.biz.Invoke()
+        Friend Sub RefreshPreviewForPublishDate()
+            Me.refreshPreview.Invoke()
         End Sub
-        Friend Sub bjx(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bjy()
+        Friend Sub OnPublishTimeChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Me.RefreshPreviewForPublishTime()
         End Sub
-        Friend Sub bjy()
-            Me.biz.Invoke()
+        Friend Sub RefreshPreviewForPublishTime()
+            Me.refreshPreview.Invoke()
         End Sub
         ''' <summary>
         ''' Either returns True or throws; it never returns False. Every string value goes through
-        ''' bja before being placed between quotes, and the dates use the round-trip "o" format with
+        ''' jsonString before being placed between quotes, and the dates use the round-trip "o" format with
         ''' the invariant culture.
         ''' </summary>
-        Friend Function bjz(ByVal schoolCodeValue As String, ByVal schoolNameValue As String, ByVal titleValue As String, ByVal bodyValue As String, ByVal imageUrlValue As String, ByVal targetTypeValue As String, ByVal gradeNameValue As String, ByVal classNameValue As String, ByVal publishedAtValue As Date, ByVal expiresAtValue As Nullable(Of Date)) As Boolean
+        Friend Function SyncAnnouncementToServer(ByVal schoolCodeValue As String, ByVal schoolNameValue As String, ByVal titleValue As String, ByVal bodyValue As String, ByVal imageUrlValue As String, ByVal targetTypeValue As String, ByVal gradeNameValue As String, ByVal classNameValue As String, ByVal publishedAtValue As Date, ByVal expiresAtValue As Nullable(Of Date)) As Boolean
             ' This sets TLS 1.2 for the whole process through ServicePointManager, so every later
             ' HTTP connection in the app is affected too.
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -630,19 +630,19 @@ Partial Public Class FrmMain
             Dim expiresPart As String = "null"
             ' When there is no expiry, the value is the JSON literal null without quotes.
             ' Otherwise it is a quoted ISO 8601 string.
-            If expiresAtValue.HasValue Then expiresPart = """" & Me.bja(expiresAtValue.Value.ToString("o", CultureInfo.InvariantCulture)) & """"
+            If expiresAtValue.HasValue Then expiresPart = """" & Me.jsonString(expiresAtValue.Value.ToString("o", CultureInfo.InvariantCulture)) & """"
 
             Dim json As String =
-                "{""schoolCode"":""" & Me.bja(schoolCodeValue) & """," &
-                """schoolName"":""" & Me.bja(schoolNameValue) & """," &
-                """title"":""" & Me.bja(titleValue) & """," &
-                """body"":""" & Me.bja(bodyValue) & """," &
-                """imageUrl"":""" & Me.bja(imageUrlValue) & """," &
-                """targetType"":""" & Me.bja(targetTypeValue) & """," &
-                """gradeName"":""" & Me.bja(gradeNameValue) & """," &
-                """className"":""" & Me.bja(classNameValue) & """," &
+                "{""schoolCode"":""" & Me.jsonString(schoolCodeValue) & """," &
+                """schoolName"":""" & Me.jsonString(schoolNameValue) & """," &
+                """title"":""" & Me.jsonString(titleValue) & """," &
+                """body"":""" & Me.jsonString(bodyValue) & """," &
+                """imageUrl"":""" & Me.jsonString(imageUrlValue) & """," &
+                """targetType"":""" & Me.jsonString(targetTypeValue) & """," &
+                """gradeName"":""" & Me.jsonString(gradeNameValue) & """," &
+                """className"":""" & Me.jsonString(classNameValue) & """," &
                 """targetNationalId"":""""," &
-                """publishedAt"":""" & Me.bja(publishedAtValue.ToString("o", CultureInfo.InvariantCulture)) & """," &
+                """publishedAt"":""" & Me.jsonString(publishedAtValue.ToString("o", CultureInfo.InvariantCulture)) & """," &
                 """expiresAt"":" & expiresPart & "}"
 
             Dim request As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(url), HttpWebRequest)
@@ -682,8 +682,8 @@ Partial Public Class FrmMain
 
             Return True
         End Function
-        Friend Sub bka(ByVal sender As Object, ByVal e As EventArgs)
-            Me.bkb()
+        Friend Sub OnPublishClick(ByVal sender As Object, ByVal e As EventArgs)
+            Me.PublishAnnouncement()
         End Sub
     End Class
 

@@ -623,12 +623,12 @@ Partial Public Class FrmMain
         inputCard.Invalidate()
     End Sub
 
-    Partial Friend NotInheritable Class dy
+    Partial Friend NotInheritable Class AnnouncementEditorClosure
         ''' <summary>
         ''' Publish button of this editor: the same checks and INSERT as the announcements dialog.
         ''' </summary>
-        Friend Sub bkb()
-            Me.bje.BtnPublishAnnouncement_Click(Me.bij, Me.bil, Me.bit, Me.big, Me.bif, Function() Me.bio.Value, Function() Me.biv.Value, Me.biw, If(Me.biq, ""), Me.bjb.FindForm(), Me.bjb, EventArgs.Empty)
+        Friend Sub PublishAnnouncement()
+            Me.mainForm.BtnPublishAnnouncement_Click(Me.titleTextBox, Me.bodyTextBox, Me.targetCombo, Me.gradeCombo, Me.classCombo, Function() Me.publishDatePicker.Value, Function() Me.expiryDatePicker.Value, Me.hasExpiryCheckBox, If(Me.imagePath, ""), Me.publishButton.FindForm(), Me.publishButton, EventArgs.Empty)
         End Sub
     End Class
 
