@@ -14,7 +14,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnAllItemClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnAllItemClick(ByVal sender As Object, ByVal e As EventArgs)
             Me.ClearColumnFilter()
         End Sub
 
@@ -44,7 +44,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnValueItemClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnValueItemClick(ByVal sender As Object, ByVal e As EventArgs)
             Me.ApplyColumnFilter()
         End Sub
 
@@ -79,7 +79,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnSearchBoxEnter(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnSearchBoxEnter(ByVal sender As Object, ByVal e As EventArgs)
             Me.ClearSearchPlaceholder()
         End Sub
 
@@ -92,7 +92,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnSearchBoxLeave(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnSearchBoxLeave(ByVal sender As Object, ByVal e As EventArgs)
             Me.ShowSearchPlaceholder()
         End Sub
 
@@ -103,7 +103,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnSearchTextChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnSearchTextChanged(ByVal sender As Object, ByVal e As EventArgs)
             Me.ApplySearch()
         End Sub
 
@@ -122,7 +122,7 @@ Partial Public Class FrmMain
             })
         End Sub
 
-        Friend Sub OnBottomBarResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnBottomBarResize(ByVal sender As Object, ByVal e As EventArgs)
             Me.LayoutBottomBar()
         End Sub
 
@@ -138,7 +138,7 @@ Partial Public Class FrmMain
             Me.backButton.Top = (Me.bottomBar.Height - Me.backButton.Height) \ 2
         End Sub
 
-        Friend Sub OnPageResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnPageResize(ByVal sender As Object, ByVal e As EventArgs)
             Me.ResizeStudentsBody()
         End Sub
 
@@ -164,7 +164,7 @@ Partial Public Class FrmMain
         Public headerAccent As Panel
         Public pageHeader As Panel
 
-        Friend Sub OnPageHeaderResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnPageHeaderResize(ByVal sender As Object, ByVal e As EventArgs)
             Me.PlaceHeaderAccent()
         End Sub
 
@@ -186,30 +186,30 @@ Partial Public Class FrmMain
 
         Friend Sub ArrangeTile()
             ' Clamped to at least 1 so the layout maths stays positive before the panel is sized.
-            Dim num As Integer = Math.Max(1, Me.tile.ClientSize.Width)
-            Dim num2 As Integer = Math.Max(1, Me.tile.ClientSize.Height)
+            Dim tileWidth As Integer = Math.Max(1, Me.tile.ClientSize.Width)
+            Dim tileHeight As Integer = Math.Max(1, Me.tile.ClientSize.Height)
             ' Below 235 px wide the compact layout uses a 48 px icon and narrower margins.
-            Dim flag As Boolean = num < 235
-            Dim num3 As Integer = If(flag, 48, 58)
-            Dim num4 As Integer = If(flag, 12, 18)
+            Dim compact As Boolean = tileWidth < 235
+            Dim iconSize As Integer = If(compact, 48, 58)
+            Dim iconLeft As Integer = If(compact, 12, 18)
             ' The icon is centred vertically but never placed above y = 14. A 100 px high panel
             ' with a 58 px icon gives (100 - 58) \ 2 = 21.
-            Dim num5 As Integer = Math.Max(14, (num2 - num3) \ 2)
-            Me.iconBox.SetBounds(num4, num5, num3, num3)
-            Dim num6 As Integer = num4 + num3 + If(flag, 8, 12)
-            Dim num7 As Integer = If(flag, 18, 24)
-            ' For a 300 px wide panel (not compact): num6 = 18 + 58 + 12 = 88, num8 = 80, num9 =
-            ' 300 - 80 - 24 = 196 and num10 = 188. Both widths are held at 90 or more.
-            Dim num8 As Integer = Math.Max(num4 + num3 + 4, num6 - 8)
-            Dim num9 As Integer = Math.Max(90, num - num8 - num7)
-            Dim num10 As Integer = Math.Max(90, num - num6 - num7)
-            Me.titleLabel.SetBounds(num8, 24, num9, 54)
+            Dim iconTop As Integer = Math.Max(14, (tileHeight - iconSize) \ 2)
+            Me.iconBox.SetBounds(iconLeft, iconTop, iconSize, iconSize)
+            Dim textLeft As Integer = iconLeft + iconSize + If(compact, 8, 12)
+            Dim rightMargin As Integer = If(compact, 18, 24)
+            ' For a 300 px wide panel (not compact): textLeft = 18 + 58 + 12 = 88, titleLeft = 80, titleWidth =
+            ' 300 - 80 - 24 = 196 and subWidth = 188. Both widths are held at 90 or more.
+            Dim titleLeft As Integer = Math.Max(iconLeft + iconSize + 4, textLeft - 8)
+            Dim titleWidth As Integer = Math.Max(90, tileWidth - titleLeft - rightMargin)
+            Dim subWidth As Integer = Math.Max(90, tileWidth - textLeft - rightMargin)
+            Me.titleLabel.SetBounds(titleLeft, 24, titleWidth, 54)
             Me.titleLabel.TextAlign = ContentAlignment.MiddleRight
             Me.titleLabel.RightToLeft = RightToLeft.Yes
-            Me.subLabel.SetBounds(num6, 76, num10, Math.Max(38, num2 - 86))
+            Me.subLabel.SetBounds(textLeft, 76, subWidth, Math.Max(38, tileHeight - 86))
             Me.subLabel.TextAlign = ContentAlignment.MiddleCenter
             Me.subLabel.RightToLeft = RightToLeft.No
-            If flag Then
+            If compact Then
                 ' The titleLabel font depends only on the length of tileTitle. At 12 or more characters it
                 ' drops one step.
                 If Me.tileTitle.Length >= 12 Then
@@ -227,7 +227,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnTileResize(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnTileResize(ByVal sender As Object, ByVal e As EventArgs)
             Me.RunLayoutTile()
         End Sub
 
@@ -332,19 +332,19 @@ Partial Public Class FrmMain
                 Dim list As List(Of String) = New List(Of String)()
                 ' Quotes are doubled to keep the value inside the RowFilter string literal. '['
                 ' becomes '[[]' because in a LIKE pattern a bracket opens a character set.
-                Dim text As String = Me.searchBox.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
-                Dim text2 As String = Me.specializationCombo.Text.Trim().Replace("'", "''")
-                Dim text3 As String = Me.mobileStatusCombo.Text.Trim()
-                If text <> "" Then
-                    list.Add("(TeacherName LIKE '%" & text & "%' OR NationalID LIKE '%" & text & "%' OR MobileNumber LIKE '%" & text & "%')")
+                Dim searchText As String = Me.searchBox.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("*", "[*]").Replace("%", "[%]")
+                Dim specialization As String = Me.specializationCombo.Text.Trim().Replace("'", "''")
+                Dim mobileStatus As String = Me.mobileStatusCombo.Text.Trim()
+                If searchText <> "" Then
+                    list.Add("(TeacherName LIKE '%" & searchText & "%' OR NationalID LIKE '%" & searchText & "%' OR MobileNumber LIKE '%" & searchText & "%')")
                 End If
                 ' The catch-all entry means no specialization condition.
-                If text2 <> "" AndAlso text2 <> "الكل" Then
-                    list.Add("Specialization = '" & text2 & "'")
+                If specialization <> "" AndAlso specialization <> "الكل" Then
+                    list.Add("Specialization = '" & specialization & "'")
                 End If
-                If text3 = "لديهم رقم جوال" Then
+                If mobileStatus = "لديهم رقم جوال" Then
                     list.Add("MobileNumber <> ''")
-                ElseIf text3 = "بدون رقم جوال" Then
+                ElseIf mobileStatus = "بدون رقم جوال" Then
                     list.Add("MobileNumber = ''")
                 End If
                 ' With no conditions the join yields an empty string, which clears the filter and
@@ -355,7 +355,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnSearchTextChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnSearchTextChanged(ByVal sender As Object, ByVal e As EventArgs)
             Me.HandleSearchTextChanged()
         End Sub
 
@@ -366,7 +366,7 @@ Partial Public Class FrmMain
             Me.applyFilter.Invoke()
         End Sub
 
-        Friend Sub OnSpecializationChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnSpecializationChanged(ByVal sender As Object, ByVal e As EventArgs)
             Me.HandleSpecializationChanged()
         End Sub
 
@@ -376,7 +376,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnMobileStatusChanged(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnMobileStatusChanged(ByVal sender As Object, ByVal e As EventArgs)
             Me.HandleMobileStatusChanged()
         End Sub
 
@@ -386,7 +386,7 @@ Partial Public Class FrmMain
             End If
         End Sub
 
-        Friend Sub OnRefreshClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnRefreshClick(ByVal sender As Object, ByVal e As EventArgs)
             Me.ReloadReport()
         End Sub
 
@@ -441,7 +441,7 @@ Partial Public Class FrmMain
             Me.mainForm.FormatTeachersReportGrid(Me.reportGrid)
         End Sub
 
-        Friend Sub OnExcelClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnExcelClick(ByVal sender As Object, ByVal e As EventArgs)
             Me.ExportToExcel()
         End Sub
 
@@ -449,7 +449,7 @@ Partial Public Class FrmMain
             Me.mainForm.ExportTeachersReportToExcel(Me.reportGrid, Me.specializationCombo.Text, Me.mobileStatusCombo.Text)
         End Sub
 
-        Friend Sub OnPdfClick(ByVal a0 As Object, ByVal a1 As EventArgs)
+        Friend Sub OnPdfClick(ByVal sender As Object, ByVal e As EventArgs)
             Me.ExportToPdf()
         End Sub
 
