@@ -17,7 +17,7 @@ Partial Public Class FrmMain
             ' closes.
             Me.hostForm.Hide()
             Using deviceForm As New FrmWhatsAppDevice()
-                deviceForm.ShowDialog(CType(Me.mainForm, System.Windows.Forms.IWin32Window))
+                deviceForm.ShowDialog(Me.mainForm)
             End Using
             Me.hostForm.Show()
         End Sub
