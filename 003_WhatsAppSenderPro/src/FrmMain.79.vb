@@ -358,13 +358,7 @@ Partial Public Class FrmMain
 
                 If y + rowHeight > e.MarginBounds.Bottom Then
                     e.HasMorePages = True
-                    titleFont.Dispose()
-                    infoFont.Dispose()
-                    headerFont.Dispose()
-                    rowFont.Dispose()
-                    percentFont.Dispose()
-                    sf.Dispose()
-                    Return
+                    Exit While
                 End If
 
                 currentX = x + usableWidth
@@ -454,8 +448,7 @@ Partial Public Class FrmMain
                 y += rowHeight
             End While
 
-            e.HasMorePages = False
-
+            ' HasMorePages starts False on every page, and the loop sets it only when rows remain.
             titleFont.Dispose()
             infoFont.Dispose()
             headerFont.Dispose()
