@@ -256,12 +256,7 @@ Partial Public Class FrmMain
             ' Layout stays suspended while the panel content is swapped. The catch block below
             ' resumes it if any step fails.
             pnlMainContent.SuspendLayout()
-            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-            pnlMainContent.Controls.CopyTo(oldControls, 0)
-            pnlMainContent.Controls.Clear()
-            For Each oldControl As Control In oldControls
-                oldControl.Dispose()
-            Next
+            ClearMainContent()
             pnlMainContent.Padding = New Padding(0)
 
             Dim frm As New FrmSchoolPeriods()
@@ -315,12 +310,7 @@ Partial Public Class FrmMain
         ' changed together.
         Try
             pnlMainContent.SuspendLayout()
-            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-            pnlMainContent.Controls.CopyTo(oldControls, 0)
-            pnlMainContent.Controls.Clear()
-            For Each oldControl As Control In oldControls
-                oldControl.Dispose()
-            Next
+            ClearMainContent()
             pnlMainContent.Padding = New Padding(0)
 
             Dim frm As New FrmLateStudentsReport()

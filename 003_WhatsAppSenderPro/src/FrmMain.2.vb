@@ -26,12 +26,7 @@ Partial Public Class FrmMain
             EnsureNoorUploadTables()
             pnlMainContent.SuspendLayout()
 
-            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-            pnlMainContent.Controls.CopyTo(oldControls, 0)
-            pnlMainContent.Controls.Clear()
-            For Each oldControl As Control In oldControls
-                oldControl.Dispose()
-            Next
+            ClearMainContent()
             pnlMainContent.BackColor = Color.FromArgb(242, 247, 247)
             pnlMainContent.Padding = New Padding(16, 10, 16, 10)
             pnlMainContent.RightToLeft = RightToLeft.Yes

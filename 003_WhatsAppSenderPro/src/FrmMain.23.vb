@@ -163,12 +163,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub btnImportExcel_Click(sender As Object, e As EventArgs)
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
         pnlMainContent.Padding = New Padding(0)
 
         Dim hostPanel As New Panel()
@@ -564,12 +559,7 @@ Partial Public Class FrmMain
 
         pnlMainContent.SuspendLayout()
         Try
-            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-            pnlMainContent.Controls.CopyTo(oldControls, 0)
-            pnlMainContent.Controls.Clear()
-            For Each oldControl As Control In oldControls
-                oldControl.Dispose()
-            Next
+            ClearMainContent()
 
             Dim frm As New FrmSecondaryDevicesPreview()
             frm.TopLevel = False

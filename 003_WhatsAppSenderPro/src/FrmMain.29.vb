@@ -286,12 +286,7 @@ Partial Public Class FrmMain
         If pnlMainContent IsNot Nothing Then
             pnlMainContent.SuspendLayout()
             Try
-                Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-                pnlMainContent.Controls.CopyTo(oldControls, 0)
-                pnlMainContent.Controls.Clear()
-                For Each oldControl As Control In oldControls
-                    oldControl.Dispose()
-                Next
+                ClearMainContent()
             Finally
                 pnlMainContent.ResumeLayout(True)
             End Try

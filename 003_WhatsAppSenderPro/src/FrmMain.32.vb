@@ -9,12 +9,7 @@ Partial Public Class FrmMain
         ' Layout is held while the old screen is removed and the two docked children are added,
         ' then resumed so that docking runs once.
         pnlMainContent.SuspendLayout()
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
 
         ' pnlMainContent is shared by every screen, and ShowSchoolInfo leaves 25/20 padding on it.
         ' Padding and AutoScroll are reset here before anything is measured.
@@ -421,12 +416,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ShowImportOperations()
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
 
         ' ================= عنوان الصفحة =================
@@ -515,12 +505,7 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub ShowSchoolInfo()
         ' إعداد قسم بيانات المدرسة بتنسيق بطاقات المنصة مع لوجو بجانب البيانات لتقليل الفراغات
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
         ' The padding shrinks pnlSchool, which is docked Fill; all sizes below are measured from
         ' its ClientSize.

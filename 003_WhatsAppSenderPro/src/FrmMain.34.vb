@@ -458,16 +458,9 @@ Partial Public Class FrmMain
     End Function
 
     Private Sub btnImportTeachersDashboard_Click(sender As Object, e As EventArgs)
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
         ' The previous content is disposed once this click has finished, since the clicked
         ' button may be part of it.
-        BeginInvoke(New Action(Sub()
-                                   For Each oldControl As Control In oldControls
-                                       oldControl.Dispose()
-                                   Next
-                               End Sub))
+        ClearMainContent(afterThisEvent:=True)
         pnlMainContent.Padding = New Padding(0)
         pnlMainContent.Margin = New Padding(0)
         pnlMainContent.AutoScroll = False
@@ -499,16 +492,9 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub btnImportStudentsDashboard_Click(sender As Object, e As EventArgs)
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
         ' The previous content is disposed once this click has finished, since the clicked
         ' button may be part of it.
-        BeginInvoke(New Action(Sub()
-                                   For Each oldControl As Control In oldControls
-                                       oldControl.Dispose()
-                                   Next
-                               End Sub))
+        ClearMainContent(afterThisEvent:=True)
         pnlMainContent.Padding = New Padding(0)
         pnlMainContent.Margin = New Padding(0)
         pnlMainContent.AutoScroll = False

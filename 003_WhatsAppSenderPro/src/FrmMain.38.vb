@@ -329,10 +329,7 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub ShowMessageStatistics()
         pnlMainContent.SuspendLayout()
-        For controlIndex = pnlMainContent.Controls.Count - 1 To 0 Step -1
-            pnlMainContent.Controls(controlIndex).Dispose()
-        Next
-        pnlMainContent.Controls.Clear()
+        ClearMainContent()
         pnlMainContent.AutoScroll = False
         pnlMainContent.Padding = New Padding(0)
         pnlMainContent.BackColor = Color.FromArgb(242, 245, 249)

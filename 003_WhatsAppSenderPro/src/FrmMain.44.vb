@@ -133,12 +133,7 @@ Partial Public Class FrmMain
         If pnlMainContent Is Nothing Then Exit Sub
         pnlMainContent.SuspendLayout()
         Try
-            Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-            pnlMainContent.Controls.CopyTo(oldControls, 0)
-            pnlMainContent.Controls.Clear()
-            For Each oldControl As Control In oldControls
-                oldControl.Dispose()
-            Next
+            ClearMainContent()
             Dim frm As New FrmUsersManagement() With {
                 .TopLevel = False,
                 .FormBorderStyle = FormBorderStyle.None,

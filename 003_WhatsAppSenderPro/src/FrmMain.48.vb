@@ -430,12 +430,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub OpenStudentActionsInsideMain()
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
 
         Dim form As New FrmStudentActions()
 

@@ -17,6 +17,23 @@ Partial Public Class FrmMain
     End Sub
 
     ''' <summary>
+    ''' Removes the screen shown in pnlMainContent and disposes it, so its window handles and fonts
+    ''' are released. With afterThisEvent the disposal waits until the event being handled has
+    ''' finished, for a click whose button is part of that screen.
+    ''' </summary>
+    Private Sub ClearMainContent(Optional afterThisEvent As Boolean = False)
+        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
+        pnlMainContent.Controls.CopyTo(oldControls, 0)
+        pnlMainContent.Controls.Clear()
+        Dim disposeOld As Action = Sub()
+                                       For Each oldControl As Control In oldControls
+                                           oldControl.Dispose()
+                                       Next
+                                   End Sub
+        If afterThisEvent Then BeginInvoke(disposeOld) Else disposeOld()
+    End Sub
+
+    ''' <summary>
     ''' The save written for these controls is SystemSettingsClosure.SaveAllSettings (FrmMain.77.vb); the eleventh argument is
     ''' passed as Nothing and not read.
     ''' </summary>

@@ -235,12 +235,7 @@ Partial Public Class FrmMain
     End Sub
     Private Sub ShowWelcomeScreen()
         ' Clearing first keeps repeated calls from stacking dashboards.
-        Dim oldControls(pnlMainContent.Controls.Count - 1) As Control
-        pnlMainContent.Controls.CopyTo(oldControls, 0)
-        pnlMainContent.Controls.Clear()
-        For Each oldControl As Control In oldControls
-            oldControl.Dispose()
-        Next
+        ClearMainContent()
         pnlMainContent.BackColor = Color.FromArgb(245, 247, 250)
 
         ' Each section defaults to shown; any stored value other than "1" hides it.
