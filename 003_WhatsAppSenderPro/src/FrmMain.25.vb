@@ -547,15 +547,8 @@ Partial Public Class FrmMain
         ' Other inputs update it only when one of these fires next.
         Dim showDatePicker As Action(Of Boolean) = Sub(isExpiry) ShowAnnDatePicker(isExpiry, maxDate, today, formatDate, dlgAnnouncement, dtmPickExpiry, dtmPickPublish)
         AddHandler cmbGrade.SelectedIndexChanged, Sub(s, e) AnnGradeCmb_SelectedIndexChanged(Sub() UpdateAnnClassCombo(cmbClass, cmbGrade), s, e)
-        AddHandler cmbTargetScope.SelectedIndexChanged,
-            Sub()
-                Dim specificGrade As Boolean = cmbTargetScope.SelectedIndex <> 0
-                lblGrade.Visible = specificGrade
-                cmbGrade.Visible = specificGrade
-                lblClass.Visible = specificGrade
-                cmbClass.Visible = specificGrade
-                updateAnnouncementPreview.Invoke()
-            End Sub
+        AddHandler cmbTargetScope.SelectedIndexChanged, Sub(s, e) AnnTargetCmb_SelectedIndexChanged(cmbTargetScope, cmbGrade, lblGrade, lblClass, cmbClass, s, e)
+        AddHandler cmbTargetScope.SelectedIndexChanged, Sub() updateAnnouncementPreview.Invoke()
         AddHandler chkExpiry.CheckedChanged, Sub(s, e) AnnNoExpiryChk_Checked(datePanel2, chkExpiry, s, e)
         AddHandler btncalendarPublish.Click, Sub(s, e) BtnAnnPublishDate_Click(showDatePicker, s, e)
         AddHandler dtmPickPublish.Click, Sub(s, e) TxtAnnPublishDate_Click(showDatePicker, s, e)
