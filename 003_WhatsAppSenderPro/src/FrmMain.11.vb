@@ -724,7 +724,7 @@ Partial Public Class FrmMain
             Using conn As New SqlClient.SqlConnection(ConnectionString)
                 conn.Open()
                 ' Contacts with a NULL IsActive count as active. Results are ordered by FullName.
-                Dim sql As String = "SELECT ContactID, ISNULL(NationalID, '') AS NationalID, FullName AS StudentName, ISNULL(GradeName, '') AS GradeName, ISNULL(ClassName, '') AS ClassName, PhoneNumber AS MobileNumber, '' AS GuardianName, '' AS SourceName FROM Contacts WHERE ISNULL(IsActive, 1) = 1 ORDER BY FullName"
+                Dim sql As String = "SELECT ContactID, ISNULL(NationalID, '') AS NationalID, FullName AS StudentName, ISNULL(GradeName, '') AS GradeName, ISNULL(ClassName, '') AS ClassName, PhoneNumber AS MobileNumber, '' AS GuardianName, '' AS SourceName FROM WhatsAppContacts WHERE ISNULL(IsActive, 1) = 1 ORDER BY FullName"
 
                 Using cmd As New SqlClient.SqlCommand(sql, conn)
                     Using reader = cmd.ExecuteReader()

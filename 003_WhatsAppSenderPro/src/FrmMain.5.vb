@@ -257,9 +257,10 @@ Partial Public Class FrmMain
                         If values.Length < 3 OrElse Not Integer.TryParse(values(0), attendanceId) Then Continue For
 
                         Dim state = values(1).Trim()
-                        ' Only Saved lines are applied. Lines with any other state leave their
-                        ' item row unchanged.
-                        If state <> "Saved" Then Continue For
+                        ' Lines with a state the upload grid knows (Saved, Matched, Filled,
+                        ' NotFound, NeedsReview or Error) are applied. Lines with any other state
+                        ' leave their item row unchanged.
+                        If Array.IndexOf({"Saved", "Matched", "Filled", "NotFound", "NeedsReview", "Error"}, state) < 0 Then Continue For
 
                         Dim message = ""
                         Try

@@ -53,7 +53,7 @@ Module ModuleConnection
         Try
             Dim shortId As Byte(), hash As Byte()
             Using rsa As New RSACryptoServiceProvider(2048,
-                New CspParameters() With {.KeyContainerName = "DRAVOVO_SecondaryApproval_RSA_v1"})
+                New CspParameters() With {.KeyContainerName = "DRAVOVO_SecondaryApproval_RSA_v1", .Flags = CspProviderFlags.UseMachineKeyStore})
                 rsa.PersistKeyInCsp = True
                 Dim publicKeyBlob() As Byte = rsa.ExportCspBlob(False)
                 Using sha As SHA256 = SHA256.Create()
@@ -103,7 +103,7 @@ Module ModuleConnection
         Try
             Dim hash As Byte()
             Using rsa As New RSACryptoServiceProvider(2048,
-                New CspParameters() With {.KeyContainerName = "DRAVOVO_SecondaryApproval_RSA_v1"})
+                New CspParameters() With {.KeyContainerName = "DRAVOVO_SecondaryApproval_RSA_v1", .Flags = CspProviderFlags.UseMachineKeyStore})
                 rsa.PersistKeyInCsp = True
                 Using sha As SHA256 = SHA256.Create()
                     hash = sha.ComputeHash(rsa.ExportCspBlob(False))

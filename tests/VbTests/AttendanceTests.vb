@@ -173,4 +173,26 @@ Public Class AttendanceTests
         Assert.Equal("غائب", MainScreens.StatusOf(ids(2), day))
     End Sub
 
+    <Fact>
+    Public Sub NoorUpload_ResultFile_AppliesMatchedAndNotFoundLines_ToItemsAndBatch()
+        TestDb.Reset()
+        SignIn.AsAdministrator()
+        Dim batch = Guid.NewGuid()
+        Dim results = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "DRAVOVO", "NoorBridge", "results")
+        Using watcher As New DialogWatcher(), main = MainScreens.Open()
+            MainScreens.Run(main, "ShowNoorUpload")
+            TestDb.Exec("INSERT INTO dbo.NoorUploadBatches(BatchID,AttendanceDate,BatchState,TotalItems) VALUES(@p0,@p1,N'Queued',2)", batch, Date.Today)
+            For Each attendanceId In {11, 12}
+                TestDb.Exec("INSERT INTO dbo.NoorUploadItems(BatchID,AttendanceID,ContactID,StudentName,AttendanceStatus,NoorStatus,UploadState) VALUES(@p0,@p1,1,N'طالب',N'غائب',N'غائب',N'Queued')", batch, attendanceId)
+            Next
+            Directory.CreateDirectory(results)
+            Dim identity = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(CStr(StudentsTests.Invoke(main, "GetNoorDatabaseIdentity"))))
+            File.WriteAllLines(Path.Combine(results, batch.ToString() & ".result"),
+                               {String.Join(vbTab, "DRAVOVO-NOOR-RESULT", "2", batch.ToString(), "", identity), "11" & vbTab & "Matched" & vbTab & "", "12" & vbTab & "NotFound" & vbTab & ""})
+            Assert.True(CBool(StudentsTests.Invoke(main, "ImportNoorBridgeResults")))
+        End Using
+        Assert.Equal("Matched|NotFound", String.Join("|", TestDb.Table("SELECT UploadState FROM dbo.NoorUploadItems ORDER BY AttendanceID").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("InProgress", CStr(TestDb.Scalar("SELECT BatchState FROM dbo.NoorUploadBatches WHERE BatchID=@p0", batch)))
+    End Sub
+
 End Class

@@ -103,6 +103,10 @@ Public Class StudentsTests
 
             Assert.True(CBool(Invoke(main, "DeleteStudent", id)))
             Assert.False(CBool(TestDb.Scalar("SELECT IsActive FROM dbo.WhatsAppContacts WHERE ContactID=@p0", id)))
+            ' Reloading the list (as clearing a column filter does) shows the other student only.
+            Invoke(main, "RefreshContactsGridOnly")
+            Dim rows = DirectCast(Field(Of DataGridView)(main, "dgvContactsMain").DataSource, DataTable).Rows.Cast(Of DataRow)()
+            Assert.Equal("خالد يوسف", rows.Single()("StudentName"))
         End Using
     End Sub
 
